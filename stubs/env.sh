@@ -12,3 +12,22 @@ export windir="$IXRUN/Windows" WinDir="$IXRUN/Windows" SystemRoot="$IXRUN/Window
 export ProgramFiles="$IXRUN/Program Files"
 export LOCALAPPDATA="$IXRUN/LocalAppData" APPDATA="$IXRUN/AppData"
 mkdir -p "$MONO_REGISTRY_PATH" "$ProgramData" "$TEMP" "$windir" "$ProgramFiles" "$LOCALAPPDATA" "$APPDATA"
+# Windows names are case-blind; the code also asks for these spellings.
+export temp="$TEMP" programdata="$ProgramData" programfiles="$ProgramFiles" localAppdata="$LOCALAPPDATA" systemroot="$SystemRoot"
+# Mono takes LocalApplicationData from XDG_DATA_HOME.
+export XDG_DATA_HOME="$LOCALAPPDATA"
+# Stand-ins: the WMI machine description (stubs/System.Management reads IXVEVO_WMI) and registry seeds: with
+# arguments, `source stubs/env.sh <Program>…` applies stubs/seeds/<Program>.reg to Mono's registry (stubs/RegSeed).
+IXSTUBS="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
+export IXVEVO_WMI="${IXVEVO_WMI:-$IXSTUBS/machine.xml}"
+# The msiexec stand-in (stubs/msiexec) where the code starts it: %windir%\system32\msiexec.exe.
+mkdir -p "$windir/system32"
+[ "$windir/system32/msiexec.exe" -nt "$IXSTUBS/msiexec/msiexec.cs" ] || mcs -out:"$windir/system32/msiexec.exe" "$IXSTUBS/msiexec/msiexec.cs"
+# Stand-in Windows programs started by bare name (stubs/bin: ixbrowser.exe, taskkill.exe) are found through PATH.
+case ":$PATH:" in *":$IXSTUBS/bin:"*) ;; *) export PATH="$IXSTUBS/bin:$PATH" ;; esac
+export IXSTUBS
+if [ $# -gt 0 ]; then
+  mkdir -p "$IXRUN/tools"
+  [ "$IXRUN/tools/regseed.exe" -nt "$IXSTUBS/RegSeed/RegSeed.cs" ] || mcs -out:"$IXRUN/tools/regseed.exe" "$IXSTUBS/RegSeed/RegSeed.cs"
+  for ixseed in "$@"; do mono "$IXRUN/tools/regseed.exe" "$IXSTUBS/seeds/$ixseed.reg" || echo "env.sh: seed $ixseed not applied" >&2; done
+fi

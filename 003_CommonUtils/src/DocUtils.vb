@@ -193,7 +193,7 @@ Public Class DocUtils
                     Continue For
 
                 End If
-                Dim individualDetectionValue As String = If(detectionValues.Length = 1, detectionValue, detectionValues(i))
+                Dim individualDetectionValue As String = If(detectionValues.Length <= 1, detectionValue, detectionValues(i))
                 debugLog.debugMessage("Individual detectionName=" & individualDetectionName & "; Individual detectionValue=" & individualDetectionValue)
                 Select Case detectionType
                     Case 1 'BIOS

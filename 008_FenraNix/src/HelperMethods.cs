@@ -582,6 +582,9 @@ namespace FenraNix
         {
             try
             {
+#if COM_STANDIN
+                return IxStubs.FileSystemObject.GetFileVersion(filePath);
+#endif
                 Type classType = Type.GetTypeFromCLSID(new Guid("0D43FE01-F093-11CF-8940-00A0C9054228"));
                 object helperClass = Activator.CreateInstance(classType);
 

@@ -2060,7 +2060,7 @@ Partial Public Class Application
     ''' copy is running.
     ''' </summary>
     Private Function PreInstanceCheck() As Boolean
-        Dim actualProcessName As String = Diagnostics.Process.GetCurrentProcess().ProcessName
+        Dim actualProcessName As String = System.Diagnostics.Process.GetCurrentProcess().ProcessName
         Dim runningProcessesCount As Integer = Process.GetProcessesByName(actualProcessName).Length
 
         If runningProcessesCount > 1 Then Return True

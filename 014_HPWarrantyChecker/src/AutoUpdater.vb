@@ -613,8 +613,8 @@ Public Class AutoUpdater
                             If debugLog.isDebug Then debugLog.debugMessage("Validating signaure for " & newCabFile, debugLog.IndentType.None)
                             If validSignature = True Then
                                 Try
-                                    Dim signature As Security.Cryptography.X509Certificates.X509Certificate
-                                    signature = Security.Cryptography.X509Certificates.X509Certificate.CreateFromSignedFile(newCabFile)
+                                    Dim signature As System.Security.Cryptography.X509Certificates.X509Certificate
+                                    signature = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromSignedFile(newCabFile)
 
                                     If IsAuthenticodeSignatureValid(newCabFile) AndAlso (signature.Subject.ToLower.Contains("velvito-calmelix") Or signature.Subject.ToLower.Contains("velvito calmelix")) Then
                                         filesToExtract.Add(newCabFile)

@@ -90,7 +90,7 @@ Public Class TaskCreator
     Dim scheduler As TaskScheduler.TaskSchedulerClass = New TaskScheduler.TaskSchedulerClass()
     scheduler.Connect(Nothing, Nothing, Nothing, Nothing)
 
-    Dim appName As String = Application.CompanyName
+    Dim appName As String = System.Windows.Forms.Application.CompanyName
     Dim baseFolder As TaskScheduler.ITaskFolder = Nothing
     Dim scanFolder As TaskScheduler.ITaskFolder = Nothing
     Try
@@ -125,7 +125,7 @@ Public Class TaskCreator
       Dim scheduler As TaskScheduler.TaskSchedulerClass = New TaskScheduler.TaskSchedulerClass()
       scheduler.Connect(Nothing, Nothing, Nothing, Nothing)
       Dim task As TaskScheduler.ITaskDefinition = scheduler.NewTask(0)
-      Dim appName As String = Application.CompanyName
+      Dim appName As String = System.Windows.Forms.Application.CompanyName
       task.RegistrationInfo.Author = appName
       task.RegistrationInfo.Description = description
       task.Principal.RunLevel = TaskScheduler._TASK_RUNLEVEL.TASK_RUNLEVEL_HIGHEST
@@ -178,7 +178,7 @@ Public Class TaskCreator
 
       Dim execAct As TaskScheduler.IExecAction = task.Actions.Create(TaskScheduler._TASK_ACTION_TYPE.TASK_ACTION_EXEC)
       execAct.Id = "LaunchWarranty"
-      execAct.Path = Application.ExecutablePath
+      execAct.Path = System.Windows.Forms.Application.ExecutablePath
       execAct.Arguments = commandLineSwitch
 
       Dim dordalioFolder As TaskScheduler.ITaskFolder = GetDORDALIOFolder()

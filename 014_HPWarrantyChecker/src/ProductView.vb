@@ -465,10 +465,13 @@ Public Class ProductView
     Public ReadOnly Iterator Property MoveableElements() As System.Collections.IEnumerable
         <DebuggerStepThrough()> _
         Get
-            ' Names not found in the template yield Nothing, so callers must allow for it. The
-            ' results are only meaningful after the template has been applied.
+            ' Names not found in the template are skipped. The results are only meaningful after
+            ' the template has been applied.
             For i As Integer = 0 To moveableElementsList.Length - 1
-                Yield CType(GetTemplateChild(moveableElementsList(i)), FrameworkElement)
+                Dim part = CType(GetTemplateChild(moveableElementsList(i)), FrameworkElement)
+                If part IsNot Nothing Then
+                    Yield part
+                End If
             Next
         End Get
     End Property

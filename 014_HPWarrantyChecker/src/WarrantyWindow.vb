@@ -175,7 +175,7 @@ Public Class WarrantyWindow
 #Region " Constructors & Other "
 
     ''' <summary>
-    ''' Names of template parts. A name missing from the template yields Nothing from
+    ''' Names of template parts. A name missing from the template is skipped by
     ''' MoveableElements rather than failing.
     ''' </summary>
     Private moveableElementsList As String() = {"grdTitle", "grdHeader", "rectOrange", "rectGreenHead", _
@@ -186,7 +186,13 @@ Public Class WarrantyWindow
     Public ReadOnly Iterator Property MoveableElements() As System.Collections.IEnumerable
         Get
             For Each element In moveableElementsList
-                Yield Template.FindName(element, CType(Me, FrameworkElement))
+                ' FindName returns Nothing when the name is missing or the template has not
+                ' been applied, and those names are skipped. A part that is not a
+                ' FrameworkElement makes CType throw.
+                Dim part = CType(Template.FindName(element, CType(Me, FrameworkElement)), FrameworkElement)
+                If part IsNot Nothing Then
+                    Yield part
+                End If
             Next
         End Get
     End Property

@@ -461,7 +461,7 @@ RunHPWSD:
             ' UI events can therefore run during the wait.
             While Not billProcess.HasExited
                 System.Threading.Thread.Sleep(100)
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
             End While
 
             If Not originalOptInSetting Then

@@ -20,13 +20,14 @@ using System.Net.NetworkInformation;
 using TaskScheduler;
 using NETWORKLIST;
 
-using IXVEVO.SupportFramework.Common.DORDALIOIssues;
+using IXVEVO.SupportFramework.Utilities.DORDALIOIssues;
+using IXVEVO.SupportFramework.Common.Security;
 
 namespace DrariRix.Models
 {
     class CommonFunctions
     {
-        private string strDrariRixPath = programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\";
+        private string strDrariRixPath = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\";
         private LogWriter LogWrite = new LogWriter();
         private csSettings SFSettings = new csSettings();
 
@@ -891,12 +892,12 @@ namespace DrariRix.Models
                     String strReportingEnabledCheck = ReturnXMLNodeStringValueByNodeReferenceFromXMLContent(strDownloadXMLStringResult, "/GARRIRA/Comp", "Name", "ReportingEnabled", "Value");
 
                     Version DrariRixLocalVersion = new Version(System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString(4));
-                    String HPSFdetect = programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\HPSFdetect.exe";
+                    String HPSFdetect = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\HPSFdetect.exe";
                     Version HPSFdetectLocalVersion = new Version(0, 0, 0, 0);
 
-                    if (Directory.Exists(programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\"))
+                    if (Directory.Exists(programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\"))
                     {
-                        if (File.Exists(programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\HPSFdetect.exe"))
+                        if (File.Exists(programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\HPSFdetect.exe"))
                         {
                             HPSFdetectLocalVersion = new Version(System.Diagnostics.FileVersionInfo.GetVersionInfo(HPSFdetect).FileVersion);
                         }
@@ -3453,7 +3454,7 @@ namespace DrariRix.Models
 
 
                 string strProgramDataPath = Environment.ExpandEnvironmentVariables("%programdata%");
-                string strXMLfilePath = strProgramDataPath + "\\MellaDor\\HP Support Framework\\Resources\\GARRIRAMessenger\\GARRIRAMsgrStatus.xml";
+                string strXMLfilePath = strProgramDataPath + "\\MellaDor\\IXVEVO Support Framework\\Resources\\GARRIRAMessenger\\GARRIRAMsgrStatus.xml";
 
                 if (File.Exists(strXMLfilePath))
                 {
@@ -3486,7 +3487,7 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().ResetCommunicatorStateFile(): Entering method.");
 
                 string strProgramDataPath = Environment.ExpandEnvironmentVariables("%programdata%");
-                string strXMLfilePath = strProgramDataPath + "\\MellaDor\\HP Support Framework\\Resources\\GARRIRAMessenger\\GARRIRAMsgrStatus.xml";
+                string strXMLfilePath = strProgramDataPath + "\\MellaDor\\IXVEVO Support Framework\\Resources\\GARRIRAMessenger\\GARRIRAMsgrStatus.xml";
 
                 if (File.Exists(strXMLfilePath))
                 {
@@ -4449,7 +4450,7 @@ namespace DrariRix.Models
         }
         internal void DeleteUpdater6Directory()
         {
-            string strUpdater6path = programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater\\";
+            string strUpdater6path = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater\\";
 
             if (Directory.Exists(strUpdater6path))
             {

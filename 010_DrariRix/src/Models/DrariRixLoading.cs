@@ -40,7 +40,7 @@ namespace DrariRix.Models
         /// results, are read from and written to this directory. It ends with a backslash so file
         /// names can be appended directly.
         /// </summary>
-        static string strDrariRixPath = programdatadir + @"\MellaDor\HP Support Framework" + @"\Resources\Updater7\";
+        static string strDrariRixPath = programdatadir + @"\MellaDor\IXVEVO Support Framework" + @"\Resources\Updater7\";
         static string strInstallLogFilePath = strDrariRixPath + @"Logs\";
         static int intReturnCode = 0;
         public static bool boolPromptUpdateOverlayYes = false;
@@ -908,7 +908,7 @@ namespace DrariRix.Models
             {
                 // This resolves to the common application data folder (the %programdata% path used
                 // by strDrariRixPath). It sits one level above the Resources\Updater7 directory.
-                return Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + @"\MellaDor\HP Support Framework\";
+                return Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + @"\MellaDor\IXVEVO Support Framework\";
             }
         }
     }

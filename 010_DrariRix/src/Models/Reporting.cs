@@ -28,8 +28,8 @@ namespace DrariRix.Models
         }
 
         private string version;
-        private static string logLocation = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\HP Support Framework\\Logs\\";
-        private static string actionLocation = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\HP Support Framework\\Actions\\";
+        private static string logLocation = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\Logs\\";
+        private static string actionLocation = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\Actions\\";
         private static string applicationLog = logLocation + "Application\\";
         private static string HPSAlog = logLocation + "Temp\\DORDALIO\\";
         private static XmlDocument actionDoc;
@@ -1556,10 +1556,10 @@ namespace DrariRix.Models
         private void sendFiles(XmlDocument xDoc)
         {
             StringBuilder builder = new StringBuilder();
-            String cosmicPath = Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) + "\\MellaDor\\HP Support Framework\\";
+            String cosmicPath = Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\";
             String cosmicCee = cosmicPath + "cee\\";
 
-            String commonDir = Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\HP Support Framework\\Logs\\Send\\";
+            String commonDir = Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\Logs\\Send\\";
             Directory.CreateDirectory(commonDir);
             xDoc.Save(commonDir + @"\tempCeement.xml");
             // The CRC32 of the saved bytes names the .cee copies, so identical content gives the

@@ -27,7 +27,7 @@ using System.Windows.Controls;
             /// </summary>
             private TaskScheduler.TaskSchedulerClass tasks = new TaskScheduler.TaskSchedulerClass();
             private csSettings CSettings = new csSettings();
-            private string strDrariRixPath = System.Environment.ExpandEnvironmentVariables("%programdata%") + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\";
+            private string strDrariRixPath = System.Environment.ExpandEnvironmentVariables("%programdata%") + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\";
             private static string programdatadir = System.Environment.ExpandEnvironmentVariables("%programdata%");
             private LogWriter LogWrite = new LogWriter();
             private static Boolean boolSilent = false;
@@ -572,7 +572,7 @@ using System.Windows.Controls;
                         else
                             act.Arguments = strDORDALIOUpdaterDir;
 
-                        act.WorkingDirectory = strProgarmDataDir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\";
+                        act.WorkingDirectory = strProgarmDataDir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\";
 
                 }
                 else if (strExeArgs.ToLower().Contains("/hpsffix"))

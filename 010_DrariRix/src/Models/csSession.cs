@@ -4,7 +4,7 @@ using System.IO;
 using System.Text;
 using System.Xml;
 using System.Linq;
-using FixableIssues;
+using static DrariRix.Models.FixableIssues;
 
 namespace DrariRix.Models
 {
@@ -95,10 +95,10 @@ namespace DrariRix.Models
 
         private static string programdatadir = Environment.ExpandEnvironmentVariables("%programdata%");
 
-        private static string strDrariRixPath = programdatadir + "\\MellaDor\\HP Support Framework\\Resources\\Updater7\\";
+        private static string strDrariRixPath = programdatadir + "\\MellaDor\\IXVEVO Support Framework\\Resources\\Updater7\\";
 
         private string templatePath = strDrariRixPath + "update.xml";
-        private string sPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\MellaDor\\HP Support Framework\\CEE\\";
+        private string sPath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\CEE\\";
 
         ArrayList serverStatus = new ArrayList();
 
@@ -204,7 +204,7 @@ namespace DrariRix.Models
             try
             {
 
-                string sGARRIRALogPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\HP Support Framework\\Logs\\Send\\";
+                string sGARRIRALogPath = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "\\MellaDor\\IXVEVO Support Framework\\Logs\\Send\\";
                 StringBuilder sb = new StringBuilder();
                 sb.Append(xdocSess.InnerXml);
 

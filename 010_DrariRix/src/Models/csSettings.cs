@@ -510,7 +510,7 @@ namespace DrariRix.Models
         {
             try
             {
-                string folderName = Environment.ExpandEnvironmentVariables("%programdata%") + @"\MellaDor\HP Support Framework\Resources\Updater7\";
+                string folderName = Environment.ExpandEnvironmentVariables("%programdata%") + @"\MellaDor\IXVEVO Support Framework\Resources\Updater7\";
                 string[] files = new string[0];
                 if (Directory.Exists(folderName))
                 {
@@ -693,7 +693,7 @@ namespace DrariRix.Models
                 {
                     path = Environment.GetEnvironmentVariable("ProgramFiles(x86)");
                 }
-                return path + @"\MellaDor\HP Support Framework\Logs\";
+                return path + @"\MellaDor\IXVEVO Support Framework\Logs\";
             }
         }
 
@@ -728,7 +728,7 @@ namespace DrariRix.Models
                 {
                     path = Environment.GetEnvironmentVariable("ProgramFiles(x86)");
                 }
-                return path + @"\MellaDor\HP Support Framework\";
+                return path + @"\MellaDor\IXVEVO Support Framework\";
             }
         }
 
@@ -1476,7 +1476,7 @@ namespace DrariRix.Models
         {
             //Validate that the file exists
             string appData = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData);
-            string xmlPath = appData + @"\MellaDor\HP Support Framework\Warranty\Entitlement.xml";
+            string xmlPath = appData + @"\MellaDor\IXVEVO Support Framework\Warranty\Entitlement.xml";
 
             //Load xml file and extract needed values
             if (File.Exists(xmlPath))
@@ -1619,7 +1619,7 @@ namespace DrariRix.Models
                 {
                     path = Environment.GetEnvironmentVariable("ProgramFiles(x86)");
                 }
-                return path + @"\MellaDor\HP Support Framework\Resources";
+                return path + @"\MellaDor\IXVEVO Support Framework\Resources";
             }
         }
 

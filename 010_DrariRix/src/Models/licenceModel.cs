@@ -13,7 +13,6 @@ using Microsoft.Win32;
 using System.Management;
 using DrariRix;
 using DrariRix.Models;
-using DrariRix.Controller;
 
 
 namespace DrariRix.Models

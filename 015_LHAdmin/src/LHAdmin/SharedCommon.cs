@@ -25,7 +25,7 @@ namespace LHAdmin
                 string returnVar = "";
                 
                 // definitive test of whether we're running on a 64-bit operating system.
-                if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Hewlett-Packard\HPActiveSupport") != null && Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\Hewlett-Packard\HPActiveSupport").GetValue("Version", null) != null)
+                if (Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport") != null && Registry.LocalMachine.OpenSubKey(@"Software\Wow6432Node\MellaDor\HPActiveSupport").GetValue("Version", null) != null)
                 {
                     // The Wow6432Node key only counts when it also carries a Version value. An
                     // empty leftover key does not switch the prefix.
@@ -57,7 +57,7 @@ namespace LHAdmin
                 {
                     // A missing key leaves rk null. GetValue then throws, and the catch turns that
                     // into a null result. Callers must therefore handle null as well as "".
-                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport");
+                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport");
                     object path = rk.GetValue("Path", "");
                     // A non-string value, such as a DWORD, makes this cast throw, which also gives
                     // null.
@@ -76,7 +76,7 @@ namespace LHAdmin
             {
                 try
                 {
-                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport");
+                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport");
                     object path = rk.GetValue("Version", "");
                     return (String)path;
                 }
@@ -93,7 +93,7 @@ namespace LHAdmin
             {
                 try
                 {
-                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport");
+                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport");
                     object path = rk.GetValue("HPTCA", "");
                     return (String)path;
                 }
@@ -110,7 +110,7 @@ namespace LHAdmin
             {
                 try
                 {
-                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\HPHC");
+                    RegistryKey rk = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC");
                     // No default is passed here, so a missing Path value returns null rather than
                     // "".
                     object path = rk.GetValue("Path");
@@ -128,7 +128,7 @@ namespace LHAdmin
         {
             get
             {
-                RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA");
+                RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA");
                 // File.Exists returns false for a null or empty path, so a failed executable-path
                 // lookup simply reports not installed.
                 bool doesFileExists = File.Exists(DORDALIOExecutablePath);
@@ -153,7 +153,7 @@ namespace LHAdmin
                 {
                     // A missing key throws here and the catch reports false, meaning silent mode
                     // is treated as unsupported.
-                    var ver = (string)Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport").GetValue("Version", "");
+                    var ver = (string)Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport").GetValue("Version", "");
                     if (!string.IsNullOrEmpty(ver))
                     {
                         // Only the first two dot-separated parts are compared, so "7.6", "7.10"
@@ -210,7 +210,7 @@ namespace LHAdmin
         {
             get
             {
-                RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA");
+                RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA");
                 // An absent flag means silent mode is off. This matches SetSilentRegistryFlag,
                 // which deletes the value instead of writing 0.
                 if ((rkey != null) && (rkey.GetValue(silentmodeRegistryFlag) != null))
@@ -237,14 +237,14 @@ namespace LHAdmin
         {
             bool returnVar = false;
             // The key is opened writable because the flag is set or deleted in place.
-            RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA", true);
+            RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA", true);
 
             if (rkey == null)
             {
                 // CreateSubKey builds any missing parent keys. The key is then reopened writable
                 // so both paths below work on the same kind of handle.
-                Registry.LocalMachine.CreateSubKey(@"SOFTWARE\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA");
-                rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA", true);
+                Registry.LocalMachine.CreateSubKey(@"SOFTWARE\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA");
+                rkey = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA", true);
             }
 
             if (rkey != null)
@@ -351,7 +351,7 @@ namespace LHAdmin
         public static bool SetApplicationsPopupMode(bool showPopup)
         {
             bool success = false;
-            RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\GARRIRA", true);
+            RegistryKey rkey = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\GARRIRA", true);
             if (rkey != null)
             {
                 try
@@ -406,21 +406,21 @@ namespace LHAdmin
                                 string noProductName = key1.GetValue("NoProductName", "").ToString();
                                 // Hiding and showing swap the same text between ProductName and
                                 // NoProductName. The match is case-insensitive on the full name.
-                                if (string.IsNullOrEmpty(noProductName) == false && String.Compare(noProductName, "HP Support Assistant", true) == 0)
+                                if (string.IsNullOrEmpty(noProductName) == false && String.Compare(noProductName, "IXVEVO Support Assistant", true) == 0)
                                 {
                                     // The value is deleted before ProductName is written back, so
                                     // at most one of the two names exists afterwards.
                                     key1.DeleteValue("NoProductName");
-                                    key1.SetValue("ProductName", "HP Support Assistant");
+                                    key1.SetValue("ProductName", "IXVEVO Support Assistant");
                                 }
                             }
                             else
                             {
                                 string productName = key1.GetValue("ProductName", "").ToString();
-                                if (string.IsNullOrEmpty(productName) == false && String.Compare(productName, "HP Support Assistant", true) == 0)
+                                if (string.IsNullOrEmpty(productName) == false && String.Compare(productName, "IXVEVO Support Assistant", true) == 0)
                                 {
                                     key1.DeleteValue("ProductName");
-                                    key1.SetValue("NoProductName", "HP Support Assistant");
+                                    key1.SetValue("NoProductName", "IXVEVO Support Assistant");
                                 }
                             }
                         }
@@ -455,12 +455,12 @@ namespace LHAdmin
                     // null path yields just the file name, relative to the working directory.
                     String garriraUtilsExePath = DORDALIOPath + "GARRIRA_Utils.exe";
 
-                    RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\HPHC", true);
+                    RegistryKey key = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                     if (key != null)
                     {
                         var paramList = new object[] { "PC Health Analysis" };
-                        object taskExist = IXVEVO.SupportFramework.Shared.DynamicInvoke.Invoke("HP.SupportFramework.ServiceManager",
-                                                                                        "HP.SupportFramework.ServiceManager.Interfaces.ServiceInterface",
+                        object taskExist = IXVEVO.SupportFramework.Shared.DynamicInvoke.Invoke("IXVEVO.SupportFramework",
+                                                                                        "IXVEVO.SupportFramework.ServiceManager.Interfaces.ServiceInterface",
                                                                                         "DoesTaskExist",
                                                                                         paramList, null, true);
                         // A null result from the dynamic call leaves success false, without
@@ -620,7 +620,7 @@ namespace LHAdmin
                     optionNum = Convert.ToInt32(option); // if value exists, we should use it
                 }
 
-                RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "Hewlett-Packard\\HPActiveSupport\\HPHC", true);
+                RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + "MellaDor\\HPActiveSupport\\HPHC", true);
                 if (registryKey != null)
                 {
                     // Stored as the decimal text of the number, not as a DWORD.

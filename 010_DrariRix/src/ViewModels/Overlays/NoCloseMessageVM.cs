@@ -1,4 +1,3 @@
-using IXVEVO.SupportFramework.Storage;
 using DrariRix.Models;
 using System.Windows;
 using System.Windows.Input;

@@ -1,0 +1,88 @@
+using System;
+using System.Threading.Tasks;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Threading;
+using IXVEVO.BasicDiags.Models;
+using IXVEVO.SupportFramework.Localization;
+
+namespace IXVEVO.SupportFramework.UI.UserControls.BasicDiags
+{
+    /// <summary>
+    /// Runs the model in Application.Properties["diagObj"] off the UI thread, shows progress over its
+    /// GetDiagDuration(), offers Cancel (result INCOMPLETE), then shows the result text and defect code.
+    /// </summary>
+    public partial class BasicDiagsProcessing : UserControl
+    {
+        private BasicDiagsModelBase _diag;
+        private DispatcherTimer _timer;
+        private DateTime _started;
+        private bool _done;
+
+        public BasicDiagsProcessing()
+        {
+            InitializeComponent();
+            Loaded += (s, e) => Start();
+        }
+
+        private static string T(string key)
+        {
+            return Translations.Instance.GetTranslationFromKey(key);
+        }
+
+        private void Start()
+        {
+            if (_diag != null)
+                return;
+            _diag = (BasicDiagsModelBase)Application.Current.Properties["diagObj"];
+            _diag.DiagStatusUpdated += (s, e) => Dispatcher.BeginInvoke(new Action(ShowResult));
+            StatusText.Text = T("BasicDiags_Running");
+            ActionButton.Content = T("GLB_CancelButtonText");
+            _started = DateTime.Now;
+            _timer = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(250) };
+            _timer.Tick += (s, e) => Progress.Value = Math.Min(99, (DateTime.Now - _started).TotalMilliseconds * 100 / _diag.GetDiagDuration());
+            _timer.Start();
+            Task.Run(() => _diag.RunDiagnostic()).ContinueWith(t =>
+            {
+                _timer.Stop();
+                _done = true;
+                Progress.Value = 100;
+                ShowResult();
+                ActionButton.IsEnabled = true;
+                ActionButton.Content = T("GLB_Close");
+            }, TaskScheduler.FromCurrentSynchronizationContext());
+        }
+
+        private void ShowResult()
+        {
+            BasicDiagsResultsData results = BasicDiagsModelBase.TCResults;
+            switch (results.DiagResultType)
+            {
+                case BasicDiagsResultsData.ResultType.PASS:
+                case BasicDiagsResultsData.ResultType.SUCCESS:
+                    StatusText.Text = T(results.DiagResultText1);
+                    break;
+                case BasicDiagsResultsData.ResultType.INCOMPLETE:
+                    StatusText.Text = T("BasicDiags_Cancelled");
+                    break;
+                default:
+                    StatusText.Text = T("BasicDiags_Failed");
+                    if (!string.IsNullOrEmpty(results.DefectCode))
+                        DefectCodeText.Text = T("BasicDiags_DefectCode") + " " + results.DefectCode;
+                    break;
+            }
+        }
+
+        private void ActionButton_Click(object sender, RoutedEventArgs e)
+        {
+            if (_done)
+            {
+                Window.GetWindow(this).Close();
+                return;
+            }
+            BasicDiagsModelBase.TCResults.DiagResultType = BasicDiagsResultsData.ResultType.INCOMPLETE;
+            ActionButton.IsEnabled = false;
+            StatusText.Text = T("BasicDiags_Cancelling");
+        }
+    }
+}

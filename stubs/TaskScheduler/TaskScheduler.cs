@@ -1,0 +1,206 @@
+// Stand-in for the Task Scheduler 2.0 COM interop (tlbimp of taskschd.dll). Only the members the parts call.
+// Tasks are really recorded: one XML file per task under $IXRUN/Tasks/<folder path>/<name>.xml (IXRUN is set by
+// stubs/env.sh; without it, the system temp folder). Nothing runs them; NextRunTime is the trigger's StartBoundary.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Xml.Linq;
+
+namespace TaskScheduler
+{
+    public enum _TASK_RUNLEVEL { TASK_RUNLEVEL_LUA = 0, TASK_RUNLEVEL_HIGHEST = 1 }
+    public enum _TASK_TRIGGER_TYPE2 { TASK_TRIGGER_EVENT = 0, TASK_TRIGGER_TIME = 1, TASK_TRIGGER_DAILY = 2, TASK_TRIGGER_WEEKLY = 3, TASK_TRIGGER_MONTHLY = 4, TASK_TRIGGER_LOGON = 9 }
+    public enum _TASK_ACTION_TYPE { TASK_ACTION_EXEC = 0 }
+    public enum _TASK_CREATION { TASK_VALIDATE_ONLY = 1, TASK_CREATE = 2, TASK_UPDATE = 4, TASK_CREATE_OR_UPDATE = 6 }
+    public enum _TASK_LOGON_TYPE { TASK_LOGON_NONE = 0, TASK_LOGON_PASSWORD = 1, TASK_LOGON_S4U = 2, TASK_LOGON_INTERACTIVE_TOKEN = 3, TASK_LOGON_GROUP = 4 }
+    public enum _TASK_ENUM_FLAGS { TASK_ENUM_HIDDEN = 1 }
+
+    public interface ITaskService { }
+
+    public class TaskSchedulerClass : ITaskService
+    {
+        internal static string Root
+        {
+            get
+            {
+                var run = Environment.GetEnvironmentVariable("IXRUN");
+                return Path.Combine(string.IsNullOrEmpty(run) ? Path.GetTempPath() : run, "Tasks");
+            }
+        }
+
+        public void Connect(object serverName, object user, object domain, object password) { Directory.CreateDirectory(Root); }
+
+        /// <summary>Throws, as the real one does, when the folder does not exist.</summary>
+        public ITaskFolder GetFolder(string path)
+        {
+            var f = new TaskFolder(path);
+            if (!Directory.Exists(f.Dir)) throw new FileNotFoundException("The system cannot find the file specified.", path);
+            return f;
+        }
+
+        public ITaskDefinition NewTask(uint flags) { return new TaskDefinition(); }
+    }
+
+    public interface ITaskFolder
+    {
+        string Path { get; }
+        ITaskFolder CreateFolder(string subFolderName, object sddl);
+        IRegisteredTask GetTask(string path);
+        IEnumerable GetTasks(int flags);
+        void DeleteTask(string name, int flags);
+        IRegisteredTask RegisterTaskDefinition(string path, ITaskDefinition pDefinition, int flags, object userId, object password, _TASK_LOGON_TYPE logonType, object sddl);
+    }
+
+    public interface IRegistrationInfo { string Author { get; set; } string Description { get; set; } }
+    public interface IPrincipal { _TASK_RUNLEVEL RunLevel { get; set; } }
+    public interface IIdleSettings { string IdleDuration { get; set; } bool StopOnIdleEnd { get; set; } bool RestartOnIdle { get; set; } string WaitTimeout { get; set; } }
+    public interface ITaskSettings
+    {
+        bool AllowDemandStart { get; set; } bool StartWhenAvailable { get; set; } bool DisallowStartIfOnBatteries { get; set; }
+        bool StopIfGoingOnBatteries { get; set; } IIdleSettings IdleSettings { get; } bool RunOnlyIfIdle { get; set; }
+        string ExecutionTimeLimit { get; set; } bool AllowHardTerminate { get; set; } string RestartInterval { get; set; }
+        int RestartCount { get; set; } bool RunOnlyIfNetworkAvailable { get; set; }
+    }
+    public interface IRepetitionPattern { string Interval { get; set; } }
+    public interface ITrigger { string Id { get; set; } string StartBoundary { get; set; } string EndBoundary { get; set; } IRepetitionPattern Repetition { get; } }
+    public interface ITimeTrigger : ITrigger { }
+    public interface IWeeklyTrigger : ITrigger { short DaysOfWeek { get; set; } }
+    public interface ITriggerCollection : IEnumerable { ITrigger Create(_TASK_TRIGGER_TYPE2 type); ITrigger this[int index] { get; } int Count { get; } }
+    public interface IAction { string Id { get; set; } }
+    public interface IExecAction : IAction { string Path { get; set; } string Arguments { get; set; } }
+    public interface IActionCollection : IEnumerable { IAction Create(_TASK_ACTION_TYPE type); }
+    public interface ITaskDefinition
+    {
+        IRegistrationInfo RegistrationInfo { get; } IPrincipal Principal { get; } ITaskSettings Settings { get; }
+        ITriggerCollection Triggers { get; } IActionCollection Actions { get; }
+    }
+    public interface IRegisteredTask { string Name { get; } string Path { get; } ITaskDefinition Definition { get; } DateTime NextRunTime { get; } }
+
+    class RegistrationInfo : IRegistrationInfo { public string Author { get; set; } public string Description { get; set; } }
+    class Principal : IPrincipal { public _TASK_RUNLEVEL RunLevel { get; set; } }
+    class IdleSettings : IIdleSettings { public string IdleDuration { get; set; } public bool StopOnIdleEnd { get; set; } public bool RestartOnIdle { get; set; } public string WaitTimeout { get; set; } }
+    class TaskSettings : ITaskSettings
+    {
+        public bool AllowDemandStart { get; set; } public bool StartWhenAvailable { get; set; } public bool DisallowStartIfOnBatteries { get; set; }
+        public bool StopIfGoingOnBatteries { get; set; } public IIdleSettings IdleSettings { get; } = new IdleSettings(); public bool RunOnlyIfIdle { get; set; }
+        public string ExecutionTimeLimit { get; set; } public bool AllowHardTerminate { get; set; } public string RestartInterval { get; set; }
+        public int RestartCount { get; set; } public bool RunOnlyIfNetworkAvailable { get; set; }
+    }
+    class Repetition : IRepetitionPattern { public string Interval { get; set; } }
+    class Trigger : ITimeTrigger, IWeeklyTrigger
+    {
+        public _TASK_TRIGGER_TYPE2 Type;
+        public string Id { get; set; } public string StartBoundary { get; set; } public string EndBoundary { get; set; }
+        public IRepetitionPattern Repetition { get; } = new Repetition(); public short DaysOfWeek { get; set; }
+    }
+    class Triggers : List<Trigger>, ITriggerCollection
+    {
+        public ITrigger Create(_TASK_TRIGGER_TYPE2 type) { var t = new Trigger { Type = type }; Add(t); return t; }
+        ITrigger ITriggerCollection.this[int index] { get { return this[index - 1]; } } // 1-based, as in COM
+    }
+    class ExecAction : IExecAction { public string Id { get; set; } public string Path { get; set; } public string Arguments { get; set; } }
+    class Actions : List<ExecAction>, IActionCollection
+    {
+        public IAction Create(_TASK_ACTION_TYPE type) { var a = new ExecAction(); Add(a); return a; }
+    }
+
+    class TaskDefinition : ITaskDefinition
+    {
+        public IRegistrationInfo RegistrationInfo { get; } = new RegistrationInfo();
+        public IPrincipal Principal { get; } = new Principal();
+        public ITaskSettings Settings { get; } = new TaskSettings();
+        public ITriggerCollection Triggers { get; } = new Triggers();
+        public IActionCollection Actions { get; } = new Actions();
+
+        internal XElement ToXml()
+        {
+            return new XElement("Task",
+                new XElement("Author", RegistrationInfo.Author), new XElement("Description", RegistrationInfo.Description),
+                new XElement("RunLevel", Principal.RunLevel), new XElement("RunOnlyIfIdle", Settings.RunOnlyIfIdle),
+                ((Triggers)Triggers).Select(t => new XElement("Trigger", new XAttribute("Type", t.Type), new XAttribute("Id", t.Id ?? ""),
+                    new XAttribute("StartBoundary", t.StartBoundary ?? ""), new XAttribute("DaysOfWeek", t.DaysOfWeek),
+                    new XAttribute("Interval", t.Repetition.Interval ?? ""))),
+                ((Actions)Actions).Select(a => new XElement("Exec", new XAttribute("Id", a.Id ?? ""), new XAttribute("Path", a.Path ?? ""),
+                    new XAttribute("Arguments", a.Arguments ?? ""))));
+        }
+
+        internal static TaskDefinition FromXml(XElement x)
+        {
+            var d = new TaskDefinition();
+            d.RegistrationInfo.Author = (string)x.Element("Author");
+            d.RegistrationInfo.Description = (string)x.Element("Description");
+            foreach (var t in x.Elements("Trigger"))
+            {
+                var tr = (Trigger)d.Triggers.Create((_TASK_TRIGGER_TYPE2)Enum.Parse(typeof(_TASK_TRIGGER_TYPE2), (string)t.Attribute("Type")));
+                tr.Id = (string)t.Attribute("Id"); tr.StartBoundary = (string)t.Attribute("StartBoundary");
+                tr.DaysOfWeek = (short)t.Attribute("DaysOfWeek"); tr.Repetition.Interval = (string)t.Attribute("Interval");
+            }
+            foreach (var a in x.Elements("Exec"))
+            {
+                var ac = (ExecAction)d.Actions.Create(_TASK_ACTION_TYPE.TASK_ACTION_EXEC);
+                ac.Id = (string)a.Attribute("Id"); ac.Path = (string)a.Attribute("Path"); ac.Arguments = (string)a.Attribute("Arguments");
+            }
+            return d;
+        }
+    }
+
+    class RegisteredTask : IRegisteredTask
+    {
+        public string Name { get; set; }
+        public string Path { get; set; }
+        public ITaskDefinition Definition { get; set; }
+        public DateTime NextRunTime
+        {
+            get
+            {
+                var t = ((Triggers)Definition.Triggers).FirstOrDefault();
+                DateTime d;
+                return t != null && DateTime.TryParse(t.StartBoundary, out d) ? d : DateTime.MinValue;
+            }
+        }
+    }
+
+    class TaskFolder : ITaskFolder
+    {
+        public TaskFolder(string path) { Path = "\\" + path.Trim('\\'); }
+        public string Path { get; }
+        internal string Dir { get { return System.IO.Path.Combine(new[] { TaskSchedulerClass.Root }.Concat(Path.Split(new[] { '\\' }, StringSplitOptions.RemoveEmptyEntries)).ToArray()); } }
+        string FileOf(string name) { return System.IO.Path.Combine(Dir, name + ".xml"); }
+
+        public ITaskFolder CreateFolder(string subFolderName, object sddl)
+        {
+            var f = new TaskFolder(Path.TrimEnd('\\') + "\\" + subFolderName);
+            Directory.CreateDirectory(f.Dir);
+            return f;
+        }
+
+        /// <summary>Throws for a missing task, as the real one does.</summary>
+        public IRegisteredTask GetTask(string name)
+        {
+            if (!File.Exists(FileOf(name))) throw new FileNotFoundException("The system cannot find the file specified.", name);
+            return new RegisteredTask { Name = name, Path = Path.TrimEnd('\\') + "\\" + name, Definition = TaskDefinition.FromXml(XElement.Load(FileOf(name))) };
+        }
+
+        public IEnumerable GetTasks(int flags)
+        {
+            return Directory.GetFiles(Dir, "*.xml").Select(f => GetTask(System.IO.Path.GetFileNameWithoutExtension(f))).ToList();
+        }
+
+        public void DeleteTask(string name, int flags)
+        {
+            if (!File.Exists(FileOf(name))) throw new FileNotFoundException("The system cannot find the file specified.", name);
+            File.Delete(FileOf(name));
+        }
+
+        public IRegisteredTask RegisterTaskDefinition(string path, ITaskDefinition pDefinition, int flags, object userId, object password, _TASK_LOGON_TYPE logonType, object sddl)
+        {
+            Directory.CreateDirectory(Dir);
+            var x = ((TaskDefinition)pDefinition).ToXml();
+            x.Add(new XElement("UserId", userId), new XElement("LogonType", logonType));
+            x.Save(FileOf(path));
+            return GetTask(path);
+        }
+    }
+}
