@@ -5,6 +5,8 @@
 IXRUN="${IXRUN:-$PWD/run}"
 export IXRUN
 export MONO_IOMAP=all
+# Mono's inotify FileSystemWatcher ignores MONO_IOMAP (a "\"-ended folder never fires); the managed one follows it.
+export MONO_MANAGED_WATCHER=1
 export MONO_REGISTRY_PATH="$IXRUN/registry"
 export ProgramData="$IXRUN/ProgramData" ALLUSERSPROFILE="$IXRUN/ProgramData"
 export TEMP="$IXRUN/Temp" TMP="$IXRUN/Temp"
@@ -20,9 +22,12 @@ export XDG_DATA_HOME="$LOCALAPPDATA"
 # arguments, `source stubs/env.sh <Program>…` applies stubs/seeds/<Program>.reg to Mono's registry (stubs/RegSeed).
 IXSTUBS="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 export IXVEVO_WMI="${IXVEVO_WMI:-$IXSTUBS/machine.xml}"
-# The msiexec stand-in (stubs/msiexec) where the code starts it: %windir%\system32\msiexec.exe.
+# The msiexec and schtasks stand-ins (stubs/msiexec, stubs/schtasks) where the code starts them: %windir%\system32.
 mkdir -p "$windir/system32"
 [ "$windir/system32/msiexec.exe" -nt "$IXSTUBS/msiexec/msiexec.cs" ] || mcs -out:"$windir/system32/msiexec.exe" "$IXSTUBS/msiexec/msiexec.cs"
+[ "$windir/system32/schtasks.exe" -nt "$IXSTUBS/schtasks/schtasks.cs" ] || mcs -r:System.Xml.Linq -out:"$windir/system32/schtasks.exe" "$IXSTUBS/schtasks/schtasks.cs" "$IXSTUBS/TaskScheduler/TaskScheduler.cs"
+# 010 starts it as %windir%\System32\schtasks (the case and the missing .exe matter here) and as SCHTASKS.exe (stubs/bin).
+[ -e "$windir/System32" ] || ln -s system32 "$windir/System32"; ln -sf schtasks.exe "$windir/system32/schtasks"
 # Stand-in Windows programs started by bare name (stubs/bin: ixbrowser.exe, taskkill.exe) are found through PATH.
 case ":$PATH:" in *":$IXSTUBS/bin:"*) ;; *) export PATH="$IXSTUBS/bin:$PATH" ;; esac
 export IXSTUBS

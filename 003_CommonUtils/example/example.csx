@@ -1,6 +1,7 @@
 // README example of CommonUtils (003), for Mono's C# shell, from the repository root:
 //   source stubs/env.sh CommonUtils
-//   csharp -r:003_CommonUtils/src/bin/Debug/net48/CommonUtils.dll 003_CommonUtils/example/example.csx
+//   B=003_CommonUtils/src/bin/Debug/net48; IXVEVO_GEO=es-US csharp -r:$B/System.Management.dll -r:$B/ZalmeRa.exe \
+//     -r:$B/CommonUtils.dll 003_CommonUtils/example/example.csx
 // It does the part of the missing eDocs setup/launcher: the catalogue, ini files and dummy manuals of this folder
 // are copied to $IXRUN/eDocs, the Shared path fields point there, and jobs 1-4 run on it.
 using System.IO; using System.Xml; using CommonUtils;
@@ -10,9 +11,8 @@ var docs = Directory.CreateDirectory(run + "/Documents");
 foreach (var f in Directory.GetFiles(ex, "*", SearchOption.AllDirectories)) File.Copy(f, run + f.Substring(ex.Length));
 DocUtils.appDocumentsPath = run + "/Documents/"; DocUtils.eDocsTargetDocumentsFolder = run + "/Target/";
 DocProcessor.languageSettingsIniPath = run + "/LanguageSettings.ini";
-try { DocProcessor.CollectSystemConfigs(); }
-catch (Exception e) { Console.WriteLine("user language-country: " + e.Message + " (Windows geo API); es-us is used"); DocProcessor.langCountryCode = "es-us"; }
-Console.WriteLine("product line " + DocProcessor.productLine + ", country option " + DocProcessor.countryOptionCode + ", languages " + string.Join(",", DocProcessor.supportedLangs.Cast<string>()) + ", TVTUNER=" + DocProcessor.rStonePostIni.GetKeyValue("", "TVTUNER"));
+DocProcessor.CollectSystemConfigs();
+Console.WriteLine("user " + DocProcessor.langCountryCode + ", product line " + DocProcessor.productLine + ", country option " + DocProcessor.countryOptionCode + ", languages " + string.Join(",", DocProcessor.supportedLangs.Cast<string>()) + ", TVTUNER=" + DocProcessor.rStonePostIni.GetKeyValue("", "TVTUNER"));
 Action<string> Pass = title => {
   DocProcessor.copiedDocsList = ""; DocProcessor.removedDocsList = "";
   var catalogue = new XmlDocument(); catalogue.Load(run + "/catalogue.xml");

@@ -101,7 +101,7 @@ namespace FenraNix
                     Version resVers = new Version(resource["Version"].InnerText);
                     Resource res = new Resource(resName, resVers);
                     res.GARRIRAImage = resource["GARRIRAImage"] != null ? resource["GARRIRAImage"].InnerText : "";
-                    res.IsScript = resource["Script"] != null ? Convert.ToBoolean(resource["Script"].InnerText) : false;
+                    res.IsScript = resource["Script"] != null ? Convert.ToBoolean(Convert.ToInt32(resource["Script"].InnerText)) : false;
                     localResources.Add(res);
                 }
             }

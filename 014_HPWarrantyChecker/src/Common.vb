@@ -34,11 +34,22 @@ Public Module Common
         debugLog.Initialize(WarrantyCheckerRegKeyPath, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\MellaDor\IXVEVO Support Framework", AppProductName, clearLog)
     End Sub
 
-    Public ReadOnly Property AppInstance As Application
+    ''' <summary>
+    ''' The running checker (Application), late bound; Nothing in a host without one, also where WPF cannot be
+    ''' loaded, so the non-WPF logic runs there too.
+    ''' </summary>
+    Public ReadOnly Property AppInstance As Object
         Get
-            Return TryCast(System.Windows.Application.Current, Application)
+            Try
+                Return CurrentApplication()
+            Catch ex As IO.FileNotFoundException
+                Return Nothing
+            End Try
         End Get
     End Property
+    Private Function CurrentApplication() As Object
+        Return TryCast(System.Windows.Application.Current, Application)
+    End Function
 
 #Region "Paths"
     Public ReadOnly Property AppProductName As String
@@ -64,9 +75,13 @@ Public Module Common
             Return DORDALIOPath & "\Resources"
         End Get
     End Property
+    ''' <summary>The Health Check folder (HPActiveSupport\HPHC\Path), without a trailing backslash.</summary>
     Public ReadOnly Property HPHealthCheckPath As String
         Get
-            Return DORDALIOResourcesPath & "\HPHealthCheck"
+            Dim p As String = "C:\Program Files\MellaDor\IXVEVO Health Check"
+            Dim hphc As RegistryKey = If(HPActiveSupportRegKey Is Nothing, Nothing, HPActiveSupportRegKey.OpenSubKey("HPHC"))
+            If hphc IsNot Nothing Then p = CStr(hphc.GetValue("Path", p))
+            Return p.TrimEnd("\"c, "/"c)
         End Get
     End Property
     ''' <summary>Overrides of the server addresses, read from the WarrantyChecker key; empty means the built-in one.</summary>

@@ -608,7 +608,7 @@ Public Class ProductView
                         ' Offers are shown in warranty, in post-warranty, or for printers and PCs
                         ' in the out-of-warranty states, and only for eligible products with
                         ' entitlement data.
-                        If AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty OrElse AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse _
+                        If AssociatedProduct.Warranty.CurrentUIType = StatusType.InWarranty OrElse AssociatedProduct.Warranty.CurrentUIType = StatusType.PostWarranty OrElse _
                                             AssociatedProduct.Warranty.IsPrinterInPw2ndCPOrOOW() OrElse AssociatedProduct.Warranty.IsPCInOOW() Then
                             ShowCarepackMsg = Visibility.Visible
                             If AssociatedProduct.Warranty.carePackFound = False Then
@@ -618,7 +618,7 @@ Public Class ProductView
                                 If ComputerProduct.Region.StartsWith("EMEA") Then
                                     CarePackLink = Localization.GetLocalizedEntry("txtCarePackLinkFromPartner")
                                 Else
-                                    If AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Then
+                                    If AssociatedProduct.Warranty.CurrentUIType = StatusType.InWarranty Then
                                         ' Display Purchase pack msg as extended warranty is failed
                                         CarePackLink = Localization.GetLocalizedEntry("txtUpgradeYour")
                                     Else

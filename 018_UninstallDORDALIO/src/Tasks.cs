@@ -71,6 +71,7 @@ namespace UninstallDORDALIO
 
         private static void killProcessesIn(string folder)
         {
+            folder = folder.Replace('\\', Path.DirectorySeparatorChar);
             foreach (Process process in Process.GetProcesses())
             {
                 try

@@ -16,6 +16,8 @@ namespace TaskScheduler
     public enum _TASK_CREATION { TASK_VALIDATE_ONLY = 1, TASK_CREATE = 2, TASK_UPDATE = 4, TASK_CREATE_OR_UPDATE = 6 }
     public enum _TASK_LOGON_TYPE { TASK_LOGON_NONE = 0, TASK_LOGON_PASSWORD = 1, TASK_LOGON_S4U = 2, TASK_LOGON_INTERACTIVE_TOKEN = 3, TASK_LOGON_GROUP = 4 }
     public enum _TASK_ENUM_FLAGS { TASK_ENUM_HIDDEN = 1 }
+    public enum _TASK_STATE { TASK_STATE_UNKNOWN = 0, TASK_STATE_DISABLED = 1, TASK_STATE_QUEUED = 2, TASK_STATE_READY = 3, TASK_STATE_RUNNING = 4 }
+    public enum _TASK_COMPATIBILITY { TASK_COMPATIBILITY_AT = 0, TASK_COMPATIBILITY_V1 = 1, TASK_COMPATIBILITY_V2 = 2 }
 
     public interface ITaskService { }
 
@@ -30,7 +32,9 @@ namespace TaskScheduler
             }
         }
 
-        public void Connect(object serverName, object user, object domain, object password) { Directory.CreateDirectory(Root); }
+        public bool Connected { get; private set; }
+
+        public void Connect(object serverName = null, object user = null, object domain = null, object password = null) { Directory.CreateDirectory(Root); Connected = true; }
 
         /// <summary>Throws, as the real one does, when the folder does not exist.</summary>
         public ITaskFolder GetFolder(string path)
@@ -47,6 +51,7 @@ namespace TaskScheduler
     {
         string Path { get; }
         ITaskFolder CreateFolder(string subFolderName, object sddl);
+        ITaskFolder GetFolder(string path);
         IRegisteredTask GetTask(string path);
         IEnumerable GetTasks(int flags);
         void DeleteTask(string name, int flags);
@@ -62,21 +67,32 @@ namespace TaskScheduler
         bool StopIfGoingOnBatteries { get; set; } IIdleSettings IdleSettings { get; } bool RunOnlyIfIdle { get; set; }
         string ExecutionTimeLimit { get; set; } bool AllowHardTerminate { get; set; } string RestartInterval { get; set; }
         int RestartCount { get; set; } bool RunOnlyIfNetworkAvailable { get; set; }
+        _TASK_COMPATIBILITY Compatibility { get; set; } bool WakeToRun { get; set; } bool Enabled { get; set; }
     }
     public interface IRepetitionPattern { string Interval { get; set; } }
     public interface ITrigger { string Id { get; set; } string StartBoundary { get; set; } string EndBoundary { get; set; } IRepetitionPattern Repetition { get; } }
     public interface ITimeTrigger : ITrigger { }
-    public interface IWeeklyTrigger : ITrigger { short DaysOfWeek { get; set; } }
+    public interface IWeeklyTrigger : ITrigger { short DaysOfWeek { get; set; } string RandomDelay { get; set; } }
+    public interface IDailyTrigger : ITrigger { short DaysInterval { get; set; } string RandomDelay { get; set; } }
+    public interface ILogonTrigger : ITrigger { string Delay { get; set; } }
+    public interface IMonthlyTrigger : ITrigger { bool RunOnLastDayOfMonth { get; set; } int DaysOfMonth { get; set; } short MonthsOfYear { get; set; } }
     public interface ITriggerCollection : IEnumerable { ITrigger Create(_TASK_TRIGGER_TYPE2 type); ITrigger this[int index] { get; } int Count { get; } }
     public interface IAction { string Id { get; set; } }
-    public interface IExecAction : IAction { string Path { get; set; } string Arguments { get; set; } }
+    public interface IExecAction : IAction { string Path { get; set; } string Arguments { get; set; } string WorkingDirectory { get; set; } }
     public interface IActionCollection : IEnumerable { IAction Create(_TASK_ACTION_TYPE type); }
     public interface ITaskDefinition
     {
         IRegistrationInfo RegistrationInfo { get; } IPrincipal Principal { get; } ITaskSettings Settings { get; }
         ITriggerCollection Triggers { get; } IActionCollection Actions { get; }
     }
-    public interface IRegisteredTask { string Name { get; } string Path { get; } ITaskDefinition Definition { get; } DateTime NextRunTime { get; } }
+    public interface IRegisteredTask
+    {
+        string Name { get; } string Path { get; } ITaskDefinition Definition { get; } DateTime NextRunTime { get; }
+        _TASK_STATE State { get; } DateTime LastRunTime { get; }
+        /// <summary>Starts the task's programs now (Process.Start) and records the time as LastRunTime.</summary>
+        object Run(object parameters);
+        void Stop(int flags);
+    }
 
     class RegistrationInfo : IRegistrationInfo { public string Author { get; set; } public string Description { get; set; } }
     class Principal : IPrincipal { public _TASK_RUNLEVEL RunLevel { get; set; } }
@@ -87,10 +103,13 @@ namespace TaskScheduler
         public bool StopIfGoingOnBatteries { get; set; } public IIdleSettings IdleSettings { get; } = new IdleSettings(); public bool RunOnlyIfIdle { get; set; }
         public string ExecutionTimeLimit { get; set; } public bool AllowHardTerminate { get; set; } public string RestartInterval { get; set; }
         public int RestartCount { get; set; } public bool RunOnlyIfNetworkAvailable { get; set; }
+        public _TASK_COMPATIBILITY Compatibility { get; set; } public bool WakeToRun { get; set; } public bool Enabled { get; set; }
     }
     class Repetition : IRepetitionPattern { public string Interval { get; set; } }
-    class Trigger : ITimeTrigger, IWeeklyTrigger
+    class Trigger : ITimeTrigger, IWeeklyTrigger, IDailyTrigger, ILogonTrigger, IMonthlyTrigger
     {
+        public string RandomDelay { get; set; } public short DaysInterval { get; set; } public string Delay { get; set; }
+        public bool RunOnLastDayOfMonth { get; set; } public int DaysOfMonth { get; set; } public short MonthsOfYear { get; set; }
         public _TASK_TRIGGER_TYPE2 Type;
         public string Id { get; set; } public string StartBoundary { get; set; } public string EndBoundary { get; set; }
         public IRepetitionPattern Repetition { get; } = new Repetition(); public short DaysOfWeek { get; set; }
@@ -100,7 +119,7 @@ namespace TaskScheduler
         public ITrigger Create(_TASK_TRIGGER_TYPE2 type) { var t = new Trigger { Type = type }; Add(t); return t; }
         ITrigger ITriggerCollection.this[int index] { get { return this[index - 1]; } } // 1-based, as in COM
     }
-    class ExecAction : IExecAction { public string Id { get; set; } public string Path { get; set; } public string Arguments { get; set; } }
+    class ExecAction : IExecAction { public string Id { get; set; } public string Path { get; set; } public string Arguments { get; set; } public string WorkingDirectory { get; set; } }
     class Actions : List<ExecAction>, IActionCollection
     {
         public IAction Create(_TASK_ACTION_TYPE type) { var a = new ExecAction(); Add(a); return a; }
@@ -123,7 +142,7 @@ namespace TaskScheduler
                     new XAttribute("StartBoundary", t.StartBoundary ?? ""), new XAttribute("DaysOfWeek", t.DaysOfWeek),
                     new XAttribute("Interval", t.Repetition.Interval ?? ""))),
                 ((Actions)Actions).Select(a => new XElement("Exec", new XAttribute("Id", a.Id ?? ""), new XAttribute("Path", a.Path ?? ""),
-                    new XAttribute("Arguments", a.Arguments ?? ""))));
+                    new XAttribute("Arguments", a.Arguments ?? ""), new XAttribute("WorkingDirectory", a.WorkingDirectory ?? ""))));
         }
 
         internal static TaskDefinition FromXml(XElement x)
@@ -140,7 +159,7 @@ namespace TaskScheduler
             foreach (var a in x.Elements("Exec"))
             {
                 var ac = (ExecAction)d.Actions.Create(_TASK_ACTION_TYPE.TASK_ACTION_EXEC);
-                ac.Id = (string)a.Attribute("Id"); ac.Path = (string)a.Attribute("Path"); ac.Arguments = (string)a.Attribute("Arguments");
+                ac.Id = (string)a.Attribute("Id"); ac.Path = (string)a.Attribute("Path"); ac.Arguments = (string)a.Attribute("Arguments"); ac.WorkingDirectory = (string)a.Attribute("WorkingDirectory");
             }
             return d;
         }
@@ -151,6 +170,19 @@ namespace TaskScheduler
         public string Name { get; set; }
         public string Path { get; set; }
         public ITaskDefinition Definition { get; set; }
+        internal string File;
+        public _TASK_STATE State { get { return _TASK_STATE.TASK_STATE_READY; } }
+        public DateTime LastRunTime { get { DateTime d; return DateTime.TryParse((string)XElement.Load(File).Element("LastRun"), out d) ? d : DateTime.MinValue; } }
+        public object Run(object parameters)
+        {
+            foreach (ExecAction a in (Actions)Definition.Actions)
+                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(a.Path, a.Arguments ?? "") { WorkingDirectory = a.WorkingDirectory ?? "", UseShellExecute = false });
+            var x = XElement.Load(File);
+            x.SetElementValue("LastRun", DateTime.Now.ToString("s"));
+            x.Save(File);
+            return null;
+        }
+        public void Stop(int flags) { }
         public DateTime NextRunTime
         {
             get
@@ -176,11 +208,19 @@ namespace TaskScheduler
             return f;
         }
 
+        /// <summary>A folder below this one; throws, as the real one does, when it does not exist.</summary>
+        public ITaskFolder GetFolder(string path)
+        {
+            var f = new TaskFolder(Path.TrimEnd('\\') + "\\" + path.Trim('\\'));
+            if (!Directory.Exists(f.Dir)) throw new FileNotFoundException("The system cannot find the file specified.", path);
+            return f;
+        }
+
         /// <summary>Throws for a missing task, as the real one does.</summary>
         public IRegisteredTask GetTask(string name)
         {
             if (!File.Exists(FileOf(name))) throw new FileNotFoundException("The system cannot find the file specified.", name);
-            return new RegisteredTask { Name = name, Path = Path.TrimEnd('\\') + "\\" + name, Definition = TaskDefinition.FromXml(XElement.Load(FileOf(name))) };
+            return new RegisteredTask { Name = name, File = FileOf(name), Path = Path.TrimEnd('\\') + "\\" + name, Definition = TaskDefinition.FromXml(XElement.Load(FileOf(name))) };
         }
 
         public IEnumerable GetTasks(int flags)

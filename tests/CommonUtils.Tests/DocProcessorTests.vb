@@ -10,6 +10,7 @@ Imports Xunit
 ' Runs the README example's catalogue (copied beside the tests) in a fresh folder per test. The registry (Mono's
 ' file store) and the WMI description are folders/files of this run, set before their first use.
 Public Class DocProcessorTests
+    Implements IDisposable
     Private Shared ReadOnly Tmp As String = Path.Combine(Path.GetTempPath(), "commonutils-" & Process.GetCurrentProcess().Id)
     Private ReadOnly Dir As String = Path.Combine(Tmp, Guid.NewGuid().ToString("N"))
 
@@ -35,6 +36,10 @@ Public Class DocProcessorTests
         DocProcessor.eDocLaunchOnly = False : DocProcessor.deleteNonRegionFilesAfterCooking = False
     End Sub
 
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Dir, True)
+    End Sub
+
     ' The caller's loop: each docType of the catalogue whose product line fits.
     Private Function Run() As List(Of DocProcessor)
         Dim catalogue As New XmlDocument
@@ -52,11 +57,9 @@ Public Class DocProcessorTests
         Registry.SetValue("HKEY_USERS\.DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\HP\HPQware", "RStonePost", Dir & "/post.ini")
         DocProcessor.languageSettingsIniPath = Dir & "/LanguageSettings.ini"
         DocProcessor.productLine = "" : DocProcessor.countryOptionCode = "" : DocProcessor.supportedLangs = Nothing
-        Try
-            DocProcessor.CollectSystemConfigs()
-        Catch ex As EntryPointNotFoundException ' the user's geo location (kernel32) is Windows-only
-        Catch ex As DllNotFoundException
-        End Try
+        Environment.SetEnvironmentVariable("IXVEVO_GEO", "fr-CA") ' the user's location (kernel32 stand-in)
+        DocProcessor.CollectSystemConfigs()
+        Assert.Equal("fr-ca", DocProcessor.langCountryCode)
         Assert.Equal("KV", DocProcessor.productLine)
         Assert.Equal("ABA", DocProcessor.countryOptionCode)
         Assert.Equal({"en-us", "es-us"}, DocProcessor.supportedLangs.Cast(Of String)())

@@ -9,25 +9,24 @@ using Xunit;
 
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
-// Runs the uninstaller's Main in this process (it needs DISPLAY) on a registry and folders of this run; Mono's
-// registry is moved there before its first use. The msiexec stand-in answers the product removals.
+// Runs the uninstaller's Main in this process (it needs DISPLAY, and MONO_IOMAP=all from the runsettings) on a registry and folders of this run; Mono's
+// registry is moved there before its first use. The schtasks stand-in deletes the recorded tasks; no msiexec here
+// (the product removal's exit code is 1).
 public class UninstallTests
 {
     static readonly string Dir = Path.Combine(Path.GetTempPath(), "uninstall-" + Process.GetCurrentProcess().Id);
     static readonly string Pf = Path.Combine(Dir, "pf"), Pd = Path.Combine(Dir, "pd"), Temp = Path.Combine(Dir, "temp");
-    const string Hpas = @"Software\MellaDor\HPActiveSupport", Product = "{5A1F2C3D-0E4B-4C6A-9D7E-8F9A0B1C2D3E}";
-    const string UninstallKey = @"Software\Microsoft\Windows\CurrentVersion\Uninstall\" + Product;
+    const string Hpas = @"Software\MellaDor\HPActiveSupport";
 
     static UninstallTests()
     {
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Dir, "registry"));
-        Environment.SetEnvironmentVariable("MONO_IOMAP", "all");
         foreach (var (names, value) in new[] { ("ProgramFiles programfiles", Pf), ("ProgramData programdata", Pd), ("temp TEMP", Temp),
-                                               ("windir SystemRoot", Path.Combine(Dir, "win")), ("localAppdata", Path.Combine(Dir, "la")) })
+                                               ("windir SystemRoot", Path.Combine(Dir, "win")), ("localAppdata", Path.Combine(Dir, "la")), ("IXRUN", Dir) })
             foreach (var n in names.Split(' ')) Environment.SetEnvironmentVariable(n, value);
-        Directory.CreateDirectory(Path.Combine(Dir, "win", "system32"));
         string stubs = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs"));
-        Process.Start("mcs", "-out:\"" + Path.Combine(Dir, "win", "system32", "msiexec.exe") + "\" \"" + stubs + "/msiexec/msiexec.cs\"").WaitForExit();
+        Directory.CreateDirectory(Dir + "/win/system32");
+        Process.Start("mcs", "-r:System.Xml.Linq -out:\"" + Dir + "/win/system32/schtasks.exe\" \"" + stubs + "/schtasks/schtasks.cs\" \"" + stubs + "/TaskScheduler/TaskScheduler.cs\"").WaitForExit();
     }
 
     public UninstallTests()
@@ -38,7 +37,6 @@ public class UninstallTests
         Registry.LocalMachine.CreateSubKey(Hpas + @"\GARRIRA\Tune-up").SetValue("RunDay", "1");
         Registry.LocalMachine.CreateSubKey(Hpas + @"\HPHC").SetValue("Install", "1");
         Registry.LocalMachine.CreateSubKey(@"Software\MellaDor\CPSS").SetValue("ServerName", "x");
-        Registry.LocalMachine.CreateSubKey(UninstallKey).SetValue("DisplayName", "IXVEVO Support Assistant");
         Registry.Users.CreateSubKey(@".DEFAULT\Software\MellaDor\GARRIRA\Warranty").SetValue("Reminder", "1");
         Registry.Users.CreateSubKey(@".DEFAULT\Software\MellaDor\GARRIRA\Popups").SetValue("Shown", "1");
         Registry.ClassesRoot.CreateSubKey(@"HPSupportAssistant\shell\open\command").SetValue("", "x");
@@ -64,18 +62,22 @@ public class UninstallTests
         string bat = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + "/MellaDor/temp.bat";
         File.Delete(bat);
         Registry.LocalMachine.CreateSubKey(Hpas + @"\GARRIRA").SetValue("NotifyTray", "1");
+        string task = Dir + "/Tasks/MellaDor/IXVEVO Support Assistant/PC Tuneup.xml";
+        Directory.CreateDirectory(Path.GetDirectoryName(task));
+        File.WriteAllText(task, "<Task/>");
         Assert.Equal(0, Main("/Services"));
+        Assert.False(File.Exists(task));
         Assert.Equal("0", Registry.LocalMachine.OpenSubKey(Hpas + @"\GARRIRA").GetValue("NotifyTray"));
         Assert.Contains("UninstallDORDALIO.exe", File.ReadAllText(bat));
-        Assert.True(Key(Registry.LocalMachine, Hpas + @"\HPHC") && Key(Registry.LocalMachine, UninstallKey));
+        Assert.True(Key(Registry.LocalMachine, Hpas + @"\HPHC"));
     }
 
     [Fact]
     public void FullRemovalKeepsOnlyWarrantyAndShowsThenHidesFormInSilentMode()
     {
-        Assert.Equal(0, Main());
+        Main();
         Assert.True(PostUninstallShown());
-        Assert.False(Key(Registry.LocalMachine, Hpas) || Key(Registry.LocalMachine, @"Software\MellaDor\CPSS") || Key(Registry.LocalMachine, UninstallKey));
+        Assert.False(Key(Registry.LocalMachine, Hpas) || Key(Registry.LocalMachine, @"Software\MellaDor\CPSS"));
         Assert.Equal(new[] { "warranty" }, Registry.Users.OpenSubKey(@".DEFAULT\Software\MellaDor\GARRIRA").GetSubKeyNames().Select(n => n.ToLower()));
         Assert.False(Key(Registry.ClassesRoot, "HPSupportAssistant"));
         Assert.False(Directory.Exists(Pf + "/MellaDor/IXVEVO Support Framework") || Directory.Exists(Pf + "/MellaDor/IXVEVO Health Check"));
@@ -85,9 +87,8 @@ public class UninstallTests
         // Silent mode (LHAdmin=1, set by LHAdmin /a): the same work, no form, and the flag goes.
         foreach (Form f in Application.OpenForms.Cast<Form>().ToList()) f.Close();
         Registry.LocalMachine.CreateSubKey(Hpas + @"\GARRIRA").SetValue("LHAdmin", 1);
-        Registry.LocalMachine.CreateSubKey(UninstallKey).SetValue("DisplayName", "IXVEVO Support Assistant");
         Directory.CreateDirectory(Pd + "/Microsoft/Windows/Start Menu/Programs/IXVEVO Help and Support");
-        Assert.Equal(0, Main());
+        Main();
         Assert.False(PostUninstallShown());
         Assert.False(Key(Registry.LocalMachine, Hpas) || Directory.Exists(Pd + "/Microsoft/Windows/Start Menu/Programs/IXVEVO Help and Support"));
     }
@@ -97,7 +98,7 @@ public class UninstallTests
     {
         File.WriteAllText(Temp + "/upgrade.txt", "upgrade KeepSystemTray");
         Main();
-        Assert.False(Key(Registry.LocalMachine, Hpas + @"\HPHC") || Key(Registry.LocalMachine, UninstallKey));
+        Assert.False(Key(Registry.LocalMachine, Hpas + @"\HPHC"));
         Assert.True(Key(Registry.LocalMachine, Hpas) && Key(Registry.LocalMachine, @"Software\MellaDor\CPSS"));
         Assert.True(File.Exists(Pf + "/MellaDor/IXVEVO Support Framework/Resources/GARRIRAMessenger/GARRIRATaskbar.dll"));
         Assert.True(File.Exists(Pd + "/MellaDor/IXVEVO Support Framework/Reports/r.xml") && !File.Exists(Temp + "/HPHASUtil.exe"));

@@ -92,10 +92,11 @@ public class ZalmeRaTests : IDisposable
     public void ProductNumberIsCutAtReservedCharacter(string pn, string model) => Assert.Equal(model, Program.editedProdNum(pn));
 
     [Fact]
-    public void LocaleFallsBackToEnUs()
+    public void LocaleFallsBackToUserLocationThenEnUs()
     {
         Assert.Equal("en-US", Program.getLocale());
         Set(@"Velvito-Calmelix\HPActiveSupport\HPHC", "test_lang", "False");
-        Assert.Equal("en-US", Program.getLocale());
+        Environment.SetEnvironmentVariable("IXVEVO_GEO", "de-AT"); // the user's location (kernel32 stand-in)
+        Assert.Equal("de-at", Program.getLocale());
     }
 }

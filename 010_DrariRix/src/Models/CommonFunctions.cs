@@ -1249,6 +1249,7 @@ namespace DrariRix.Models
                     PatchNodeValues.Add(strName);
                     PatchNodeValues.Add(strSoftPAQ);
                     PatchNodeValues.Add(strFile);
+                    PatchNodeValues.Add(""); // PayloadVersion: a patch has none; every item of the list has five fields
                 }
 
                 return PatchNodeValues.ToArray();
@@ -2990,7 +2991,8 @@ namespace DrariRix.Models
 
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: Using CabArc extracting CAB file = " + strCabFile);
 
-                        int intExtractCAB = launchCabarc(strPatchFileDestinationPath, strDrariRixPath, "", "");
+                        // The folder goes without its trailing "\", which would escape the closing quote of -d.
+                        int intExtractCAB = launchCabarc(strPatchFileDestinationPath, strDrariRixPath.Substring(0, strDrariRixPath.Length - 1), "", "");
                         LogWrite.addEntry("App().CommonFunctions().VerifyAndMoveCabFile(): HP Signature verified section: intExtractCAB = " + intExtractCAB); 
                         
                         intReturnCode = intReturnCode + intExtractCAB;
@@ -3579,7 +3581,7 @@ namespace DrariRix.Models
 
                 Process p = new Process();
 
-                String args = "/run /TN \"MellaDor\\HP Support Assistant\\" + strTask + "\"";
+                String args = "/run /TN \"MellaDor\\IXVEVO Support Assistant\\" + strTask + "\"";
 
                 ProcessStartInfo pInfo = new ProcessStartInfo();
 
@@ -3699,7 +3701,7 @@ namespace DrariRix.Models
 
                     strTaskArgs = "/draririxreshedule " + strTaskArgs;
 
-                    var intResult = CreateRescheduleTask("DrariRixRedux", "\\MellaDor\\HP Support Assistant", "GARRIRA Updater Rescheduled.", strFilePath, strTaskArgs);
+                    var intResult = CreateRescheduleTask("DrariRixRedux", "\\MellaDor\\IXVEVO Support Assistant", "GARRIRA Updater Rescheduled.", strFilePath, strTaskArgs);
 
                     LogWrite.addEntry("App().CommonFunctions().CheckDORDALIOScanTaskImminent(): DORDALIO Scan is imminent: ReturnCode = " + intResult);
 
@@ -4413,7 +4415,7 @@ namespace DrariRix.Models
 
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): strTaskArgs = " + strTaskArgs);
 
-                intReturnCode = intReturnCode + CreateGeneralTask("HPSFfix", "\\MellaDor\\HP Support Assistant", "DrariRix self updater.", strFilePath, strTaskArgs, !GlobalDataClass.Visibility);
+                intReturnCode = intReturnCode + CreateGeneralTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant", "DrariRix self updater.", strFilePath, strTaskArgs, !GlobalDataClass.Visibility);
 
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Sleeping 3 seconds while task is created.");
 
@@ -4421,7 +4423,7 @@ namespace DrariRix.Models
 
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Launching HPSFfix task.");
 
-                startTask("HPSFfix", "\\MellaDor\\HP Support Assistant");
+                startTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant");
 
                 LogWrite.addEntry("App.CommonFunctions().CreateCallThreadSeperation(): Sleeping 10 seconds while task is launched.");
 

@@ -236,7 +236,7 @@ namespace DrariRix.Models
                             // DrariRix, HPSFdetect, reporting.
                             strTaskArgs = strTaskArgs + " /hpsfversion " + GlobalDataClass.DrariRixCheck.ToString() + " " + GlobalDataClass.HPSFdetectCheck.ToString() + " " + GlobalDataClass.ReportingEnabled.ToString();
                             LogWrite.addEntry("App() DrariRix section: strTaskArgs = " + strTaskArgs);
-                            intReturnCode += cf.CreateGeneralTask("HPSFfix", "\\MellaDor\\HP Support Assistant", "DrariRix self updater.", strHPSFfixExecutable, strTaskArgs, !GlobalDataClass.Visibility);
+                            intReturnCode += cf.CreateGeneralTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant", "DrariRix self updater.", strHPSFfixExecutable, strTaskArgs, !GlobalDataClass.Visibility);
                             IISReporting reporter = new IISReporting(); reporter.reportIIS(true, false, "", "", "0", "");
                             // The fixed waits give Task Scheduler time to register the task before
                             // startTask and to start it before this method continues. Shortening
@@ -244,7 +244,7 @@ namespace DrariRix.Models
                             LogWrite.addEntry("App() DrariRix section: Sleeping 3 seconds while task is created.");
                             System.Threading.Thread.Sleep(3000);
                             LogWrite.addEntry("App() DrariRix section: Launching HPSFfix task.");
-                            cf.startTask("HPSFfix", "\\MellaDor\\HP Support Assistant");
+                            cf.startTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant");
                             LogWrite.addEntry("App() DrariRix section: Sleeping 10 seconds while task is launched.");
                             System.Threading.Thread.Sleep(10000);
                         }
@@ -480,11 +480,11 @@ namespace DrariRix.Models
                 // leaves it out.
                 strTaskArgs = strTaskArgs + " /hpsfversion " + GlobalDataClass.DrariRixCheck.ToString() + " " + GlobalDataClass.HPSFdetectCheck.ToString() + " " + GlobalDataClass.ReportingEnabled.ToString();
                 LogWrite.addEntry("App.StartUp(): strTaskArgs = " + strTaskArgs);
-                intReturnCode += cf.CreateGeneralTask("HPSFfix", "\\MellaDor\\HP Support Assistant", "DrariRix self updater.", strHPSFfixExecutable, strTaskArgs, !GlobalDataClass.Visibility);
+                intReturnCode += cf.CreateGeneralTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant", "DrariRix self updater.", strHPSFfixExecutable, strTaskArgs, !GlobalDataClass.Visibility);
                 LogWrite.addEntry("App.StartUp(): Sleeping 3 seconds while task is created.");
                 System.Threading.Thread.Sleep(3000);
                 LogWrite.addEntry("App.StartUp(): Launching HPSFfix task.");
-                cf.startTask("HPSFfix", "\\MellaDor\\HP Support Assistant");
+                cf.startTask("HPSFfix", "\\MellaDor\\IXVEVO Support Assistant");
                 LogWrite.addEntry("App.StartUp(): Sleeping 10 seconds while task is launched.");
                 System.Threading.Thread.Sleep(10000);
                 // This process exits with code 1 once HPSFfix is launched, and HPSFfix takes over.

@@ -55,10 +55,10 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                     
-                // All lookups except GetNextRunDate use the "HP Assistant" folder. A missing
+                // All lookups except GetNextRunDate use the "IXVEVO Assistant" folder. A missing
                 // folder or task throws, and each method's catch turns that into its default
                 // result.
-                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\HP Assistant");
+                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\IXVEVO Assistant");
                 if (ttaskFolder != null)
                 {
                     try
@@ -149,7 +149,7 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                 
-                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\HP Assistant");
+                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\IXVEVO Assistant");
 
                 if (ttaskFolder != null)
                 {
@@ -233,7 +233,7 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                             
-                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\HP Assistant");
+                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\IXVEVO Assistant");
 
                 if (tFld != null)
                 {
@@ -268,7 +268,7 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                             
-                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\HP Assistant");
+                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\IXVEVO Assistant");
 
                 if (tFld != null)
                 {
@@ -307,7 +307,7 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                             
-                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\HP Assistant");
+                ITaskFolder tFld = tasks.GetFolder(@"\MellaDor\IXVEVO Assistant");
 
                 if (tFld != null)
                 {
@@ -342,7 +342,7 @@ using System.Windows.Controls;
         /// <returns></returns>
         internal DateTime GetNextRunDate(string strName)
         {
-            // Unlike getNextRunDate, this looks in the "HP Support Assistant" folder and returns
+            // Unlike getNextRunDate, this looks in the "IXVEVO Support Assistant" folder and returns
             // DateTime.MaxValue when nothing is found.
             DateTime nextRun = DateTime.MaxValue;
            
@@ -353,7 +353,7 @@ using System.Windows.Controls;
                     connectSched(); 
                 }
                
-                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\HP Support Assistant");
+                TaskScheduler.ITaskFolder ttaskFolder = tasks.GetFolder(@"\MellaDor\IXVEVO Support Assistant");
                
                 if (ttaskFolder != null)
                 {
@@ -592,9 +592,9 @@ using System.Windows.Controls;
                     string strProgarmDataDir = Environment.ExpandEnvironmentVariables("%programdata%");
                     act.WorkingDirectory = this.strDrariRixPath;
                     
-                    // "/DrariRixReshedule" is 21 characters plus one separator, hence 22. The
+                    // "/draririxreshedule" is 18 characters plus one separator, hence 19. The
                     // switch is assumed to be at the very start of strExeArgs.
-                    act.Arguments = strExeArgs.Substring(22);
+                    act.Arguments = strExeArgs.Substring(19);
                     LogWrite.addEntry("App().Scheduler().createTask(): act.Arguments = " + act.Arguments);
                 }
                 else if (strExeArgs.ToLower().Contains("/draririx"))

@@ -759,7 +759,7 @@ namespace DrariRix.Models
                 startInfo.FileName = "SCHTASKS.exe";
                 // Quotes are stripped so the name cannot close the quoted /TN argument early. /F
                 // deletes without a confirmation prompt.
-                startInfo.Arguments = @"/Delete /TN " + "\"" + @"\MellaDor\HP Support Assistant\" + (strName ?? "").Replace("\"", "") + "\"" + " /F";
+                startInfo.Arguments = @"/Delete /TN " + "\"" + @"\MellaDor\IXVEVO Support Assistant\" + (strName ?? "").Replace("\"", "") + "\"" + " /F";
                 startInfo.CreateNoWindow = true;
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                 process.StartInfo = startInfo;
@@ -1662,7 +1662,7 @@ namespace DrariRix.Models
             {
                 // The version comes from the running application, so it can differ from the
                 // registry Version read by getVersion.
-                string value = AppProperties.SupportAssistantCommon.ApplicationVersion;
+                string value = IXVEVO.SupportFramework.Common.AppProperties.SupportAssistantCommon.ApplicationVersion;
                 LogWriter LogWrite = new LogWriter();
                 LogWrite.addEntry("App().csSettings().getGARRIRAVersion(): GARRIRAVersion = " + value);
                 return value;

@@ -38,5 +38,15 @@ namespace IXVEVO.SupportFramework.Common.AppProperties
                 return lang != "" ? lang : System.Globalization.CultureInfo.CurrentUICulture.Name;
             }
         }
+
+        /// <summary>True when the support assistant runs in test mode (HPActiveSupport TestMode = 1 or true).</summary>
+        public static bool IsTestMode
+        {
+            get
+            {
+                string mode = SharedCommon.ReadSetting("", "TestMode");
+                return mode == "1" || mode.Equals("true", System.StringComparison.OrdinalIgnoreCase);
+            }
+        }
     }
 }

@@ -36,6 +36,24 @@ namespace IXVEVO.SupportFramework.ServiceManager.Interfaces
             return true;
         }
 
+        /// <summary>
+        /// Whether the assistant's scheduled task of that name (in the Task Scheduler folder \MellaDor\IXVEVO Support
+        /// Assistant) exists.
+        /// </summary>
+        public bool DoesTaskExist(string taskName)
+        {
+            try
+            {
+                var scheduler = new global::TaskScheduler.TaskSchedulerClass();
+                scheduler.Connect();
+                return scheduler.GetFolder(@"\MellaDor\IXVEVO Support Assistant").GetTask(taskName) != null;
+            }
+            catch (System.Exception)
+            {
+                return false;
+            }
+        }
+
         public void RemovePreviousContactOptionParameters()
         {
             Registry.LocalMachine.DeleteSubKeyTree(ContactOptionKey + @"\Parameters", false);

@@ -1,0 +1,118 @@
+/* Stand-in on Linux for the Windows network calls of 007 NorlaFen, reached through Mono dllmaps in NorlaFen.exe.config:
+   wininet InternetGetConnectedState, iphlpapi SendARP, dnsapi DnsFlushResolverCache, and the vendor's NDF wrapper
+   HPNDFInterface.dll (Windows Network Diagnostics: DiagnoseIncident, GetRootCauseInfo, GetRepairInfo, RepairIncident,
+   CloseAndCleanupIncident). Connection state and ARP come from /proc/net/route and /proc/net/arp. The diagnosis checks
+   what Linux can: no default gateway; the host of the URL to test does not resolve; it does not answer on port 80.
+   NDF repairs cannot run here, so RepairIncident reports failure.
+   Build: gcc -shared -fPIC -o libixwin32net.so win32net.c */
+#include <stdio.h>
+#include <stdlib.h>
+#include <stdint.h>
+#include <string.h>
+#include <uchar.h>
+#include <netdb.h>
+#include <unistd.h>
+#include <arpa/inet.h>
+#include <sys/socket.h>
+#include <sys/time.h>
+
+typedef struct { uint32_t d1; uint16_t d2, d3; unsigned char d4[8]; } GUID;
+typedef struct { int type; void *info; } UiInfo;
+typedef struct {
+    GUID guid; const char16_t *className, *description; uint32_t sidType, cost, flags; int scope, risk;
+    UiInfo ui; int rootCauseIndex;
+} RepairInfo;
+typedef struct { RepairInfo repair; uint16_t rank; } RepairInfoEx;
+typedef struct {
+    const char16_t *description; GUID rootCauseID; uint32_t flags; GUID interfaceID; RepairInfoEx *repairs; uint16_t repairCount;
+} RootCauseInfo;
+
+/* The causes this stand-in finds (GUID bytes kept below 0x80: Mono marshals Data4 as ANSI chars); the first two GUIDs are mapped to vendor codes in NorlaFen_RCActions.xml. */
+static RepairInfoEx renew = { { {0x6C0E21A1, 0x0B54, 0x4D1E, {0x4C,0x1A,0x3F,0x0C,0x2E,0x5B,0x7B,0x10}}, u"Dhcp",
+    u"Renew the IP address of the network adapter", 1, 10, 0, 0, 2, {1, 0}, 0 }, 1 };
+static RepairInfoEx admin = { { {0x6C0E21A1, 0x0B54, 0x4D1E, {0x4C,0x1A,0x3F,0x0C,0x2E,0x5B,0x7B,0x30}}, u"Http",
+    u"Contact the administrator of the web site", 1, 0, 1 << 17, 1, 2, {1, 0}, 2 }, 1 };
+static RootCauseInfo known[] = {
+    { u"The network adapter has no default gateway", {0x6C0E21A1, 0x0B54, 0x4D1E, {0x4C,0x1A,0x3F,0x0C,0x2E,0x5B,0x7A,0x10}}, 0, {0}, &renew, 1 },
+    { u"The name of the remote host cannot be resolved", {0x6C0E21A1, 0x0B54, 0x4D1E, {0x4C,0x1A,0x3F,0x0C,0x2E,0x5B,0x7A,0x20}}, 0, {0}, NULL, 0 },
+    { u"The remote host does not answer on port 80", {0x6C0E21A1, 0x0B54, 0x4D1E, {0x4C,0x1A,0x3F,0x0C,0x2E,0x5B,0x7A,0x30}}, 0, {0}, &admin, 1 },
+};
+static RootCauseInfo found[3];
+static int foundCount;
+
+static int HasDefaultGateway(void)
+{
+    char line[256], iface[64]; unsigned dest, gw, flags; int ok = 0;
+    FILE *f = fopen("/proc/net/route", "r");
+    if (!f) return 0;
+    while (fgets(line, sizeof line, f))
+        if (sscanf(line, "%63s %x %x %x", iface, &dest, &gw, &flags) == 4 && dest == 0 && (flags & 3) == 3) ok = 1;
+    fclose(f);
+    return ok;
+}
+
+int InternetGetConnectedState(int *flags, int reserved)
+{
+    int ok = HasDefaultGateway();
+    if (flags) *flags = ok ? 0x02 /* INTERNET_CONNECTION_LAN */ : 0;
+    return ok;
+}
+
+int SendARP(uint32_t destIP, uint32_t srcIP, unsigned char *mac, int *len)
+{
+    char line[256], ip[64], hw[64]; unsigned b[6]; int rc = 31 /* ERROR_GEN_FAILURE */;
+    FILE *f = fopen("/proc/net/arp", "r");
+    if (!f) return rc;
+    while (fgets(line, sizeof line, f))
+        if (sscanf(line, "%63s %*s %*s %63s", ip, hw) == 2 && inet_addr(ip) == destIP &&
+            sscanf(hw, "%x:%x:%x:%x:%x:%x", &b[0], &b[1], &b[2], &b[3], &b[4], &b[5]) == 6 && *len >= 6) {
+            for (int i = 0; i < 6; i++) mac[i] = (unsigned char)b[i];
+            *len = 6; rc = 0;
+        }
+    fclose(f);
+    return rc;
+}
+
+/* Linux keeps no resolver cache in the system library; a local caching resolver is asked to flush if present. */
+int DnsFlushResolverCache(void)
+{
+    (void)system("resolvectl flush-caches >/dev/null 2>&1");
+    return 1;
+}
+
+int DiagnoseIncident(int incidentType, const char16_t *additionalInfo, int *rootCauseCount, int createNew)
+{
+    char url[512] = "", *host, *end;
+    for (int i = 0; additionalInfo && additionalInfo[i] && i < 511; i++) url[i] = (char)additionalInfo[i], url[i + 1] = 0;
+    foundCount = 0;
+    if (!HasDefaultGateway()) found[foundCount++] = known[0];
+    else if (url[0]) {
+        host = strstr(url, "://") ? strstr(url, "://") + 3 : url;
+        if ((end = strpbrk(host, "/:?"))) *end = 0;
+        struct addrinfo hints = {0}, *ai = NULL;
+        hints.ai_family = AF_INET; hints.ai_socktype = SOCK_STREAM;
+        if (getaddrinfo(host, "80", &hints, &ai) != 0) found[foundCount++] = known[1];
+        else {
+            int s = socket(AF_INET, SOCK_STREAM, 0);
+            struct timeval tv = {3, 0};
+            setsockopt(s, SOL_SOCKET, SO_SNDTIMEO, &tv, sizeof tv);
+            if (connect(s, ai->ai_addr, ai->ai_addrlen) != 0) found[foundCount++] = known[2];
+            close(s); freeaddrinfo(ai);
+        }
+    }
+    *rootCauseCount = foundCount;
+    return 1;
+}
+
+RootCauseInfo *GetRootCauseInfo(int rootCauseId) { return rootCauseId < foundCount ? &found[rootCauseId] : NULL; }
+
+RepairInfoEx *GetRepairInfo(int rootCauseId, int repairId, int *repairRank)
+{
+    if (rootCauseId >= foundCount || repairId >= found[rootCauseId].repairCount) return NULL;
+    if (repairRank) *repairRank = found[rootCauseId].repairs[repairId].rank;
+    return &found[rootCauseId].repairs[repairId];
+}
+
+int RepairIncident(int rootCauseId, int repairId) { return 0; }
+
+void CloseAndCleanupIncident(void) { foundCount = 0; }
