@@ -48,3 +48,27 @@ Public Class ScheduleTests
         Assert.Equal(New Date(2024, 1, 1).AddDays(70), monitor.MFGDate)
     End Sub
 End Class
+
+Public Class SimulationTests
+    ''' <summary>J13: the registry's simulation values stand in for the PC's WMI identity.</summary>
+    <Fact>
+    Public Sub SimulatedPcIdentity()
+        TestEnv.Init()
+        Dim key = Common.WarrantyChecerRegKey
+        key.SetValue("SimulateSKU", "B2C55AA")
+        key.SetValue("SimulateSerial", "CZC9999999")
+        key.SetValue("SimulateProductLineCode", "KV")
+        Try
+            Dim pc As New ComputerProduct()
+            Assert.True(pc.IsSimulatedSKU)
+            Assert.Equal("B2C55AA", pc.ProductNumber)
+            Assert.Equal("CZC9999999", pc.SerialNumber)
+            Assert.Equal("NPC", pc.ProductLineGroup)
+            Assert.True(pc.IsEligbleForOffers())
+        Finally
+            For Each v In {"SimulateSKU", "SimulateSerial", "SimulateProductLineCode"}
+                key.DeleteValue(v)
+            Next
+        End Try
+    End Sub
+End Class

@@ -20,6 +20,7 @@ Public Module TestEnv
                 Directory.CreateDirectory(p)
                 Environment.SetEnvironmentVariable(v.Split("|"c)(0), p)
             Next
+            Environment.SetEnvironmentVariable("IXVEVO_GEO", "en-US")
             Registry.Users.CreateSubKey("S-1-5-18\Control Panel\International\Geo").SetValue("Nation", "244")
             Dim hpas = Registry.LocalMachine.CreateSubKey("Software\" & If(IntPtr.Size = 8, "Wow6432Node\", "") & "MellaDor\HPActiveSupport")
             hpas.SetValue("Path", Path.Combine(Root, "HPAS"))

@@ -76,10 +76,12 @@ public class ZalmeRaTests : IDisposable
     }
 
     [Fact]
-    public void ProductLineCode()
+    public void ProductLineCodeAndGbu()
     {
         Set(@"Velvito-Calmelix\HPActiveSupport", "ProductLine", "HP TouchSmart 300");
         Assert.Equal("6J", Program.ProductLine2LetterCode);
+        Program.launchURL("", "x");
+        Assert.Equal("CPC", Program.gbu);
         Set(@"Velvito-Calmelix\HPActiveSupport", "ProductLine", "103C_53");
         Assert.Equal("UN", Program.ProductLine2LetterCode);
     }

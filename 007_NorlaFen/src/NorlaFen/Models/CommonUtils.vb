@@ -22,7 +22,7 @@ Namespace NorlaFen.Models
         ''' AppPath has no trailing backslash, which is why every path built from it starts with
         ''' "\".
         ''' </summary>
-        Public Shared AppPath As String = System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf("\"))
+        Public Shared AppPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Private Shared m_MainWindowInstance As MainWindow
         Public Shared CurrentLocale As String = SupportAssistantCommon.UILanguage
         ''' <summary>

@@ -1555,6 +1555,7 @@ Class NetworkDiag
                 End If
 
                 RunRepair(_repairObjToTry)
+                _repairObjToTry = Nothing
 
             End If
 

@@ -51,6 +51,13 @@ Namespace NorlaFen.Models
         Public Property FenraNix As List(Of ActionResource)
         Public Property HPHelpTopics As List(Of HelpLink)
 
+        ''' <summary>The text the Actions page shows: the vendor description, else NDF's.</summary>
+        Public ReadOnly Property DisplayDescription As String
+            Get
+                Return If(IsHPRepair, HPActionDescription, NdfRepairInfoObj.repair.pwszDescription)
+            End Get
+        End Property
+
         Public Sub New(index As Integer, info As NDFInterface.RepairInfoEx, hpActionNode As XmlNode)
             NdfRepairIndex = index
             NdfRepairInfoObj = info

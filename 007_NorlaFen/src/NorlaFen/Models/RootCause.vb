@@ -21,6 +21,13 @@ Namespace NorlaFen.Models
         Public Property ndfRootCauseIndex As Integer
         Public Property Repairs As New ObservableCollectionKeys(Of Repair)
 
+        ''' <summary>The title the pages show: the vendor title, else NDF's description.</summary>
+        Public ReadOnly Property DisplayTitle As String
+            Get
+                Return If(HPTitle, ndfRootCauseInfoObj.pwszDescription)
+            End Get
+        End Property
+
         Public Sub New(ndfIndex As Integer, info As NDFInterface.RootCauseInfo, rcActionsDoc As XmlDocument, hpCode As String)
             ndfRootCauseIndex = ndfIndex
             ndfRootCauseInfoObj = info
