@@ -228,11 +228,15 @@ Public Module Common
             Return CBool(GetSetting("KillGetDevices", "False"))
         End Get
     End Property
-    Public ReadOnly Property IsSimulatedForSampleUI As Boolean
-        Get
-            Return CBool(GetSetting("IsSimulatedForSampleUI", "False"))
-        End Get
-    End Property
+    ''' <summary>
+    ''' True in the simulation build that the sample-UI simulator hosts (built with the SAMPLEUI constant); it is
+    ''' known before the registry is opened, as Application_Startup tests it first.
+    ''' </summary>
+#If SAMPLEUI Then
+    Public Const IsSimulatedForSampleUI As Boolean = True
+#Else
+    Public Const IsSimulatedForSampleUI As Boolean = False
+#End If
     Public ReadOnly Property SimulatePCUpgrade As Boolean
         Get
             Return CBool(GetSetting("SimulatePCUpgrade", "False"))

@@ -25,6 +25,18 @@ Public Class WarrantyTests
         Assert.Equal(1, dev.BaseWarrantyPeriod)
     End Sub
 
+    ''' <summary>J2: pre-install goes ahead only for an eligible product line in a country with offers.</summary>
+    <Fact>
+    Public Sub PreInstallGate()
+        Assert.True(IsProductLineEligible("KV"))
+        Assert.False(IsProductLineEligible("2B"))
+        Common.R6OptedIn = True
+        Assert.True(IsProductLineEligible("2B"))
+        Common.R6OptedIn = False
+        Assert.True(IsValidCountryForOffers("SG"))
+        Assert.False(IsValidCountryForOffers("ZA"))
+    End Sub
+
     <Fact>
     Public Sub SevereAndRecheckErrorsAreTold()
         Dim w As New warrantyInfo(TestEnv.PrinterWith("CNERRORS01", Today.AddYears(-1), Today.AddYears(1)), True)

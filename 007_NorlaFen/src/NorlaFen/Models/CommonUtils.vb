@@ -289,7 +289,7 @@ Namespace NorlaFen.Models
             ' Static keeps this value across calls for the life of the process, so the
             ' truncate-then-append behaviour holds only within one run.
             Static LogFileCleared As Boolean = False
-            Dim LogPath As String = "C:\ProgramData\Velvito-Calmelix\IXVEVO Support Framework\Logs\Application\NorlaFen"
+            Dim LogPath As String = Environment.GetEnvironmentVariable("ProgramData") & "\Velvito-Calmelix\IXVEVO Support Framework\Logs\Application\NorlaFen"
             Try
                 If Not Directory.Exists(LogPath) Then
                     Directory.CreateDirectory(LogPath)
