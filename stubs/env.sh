@@ -30,6 +30,11 @@ mkdir -p "$windir/system32"
 [ -e "$windir/System32" ] || ln -s system32 "$windir/System32"; ln -sf schtasks.exe "$windir/system32/schtasks"
 # Stand-in Windows programs started by bare name (stubs/bin: ixbrowser.exe, taskkill.exe) are found through PATH.
 case ":$PATH:" in *":$IXSTUBS/bin:"*) ;; *) export PATH="$IXSTUBS/bin:$PATH" ;; esac
+# The shell's link object behind ole32 (stubs/ShellLink, for the CShellLink classes): built once into $IXRUN/tools,
+# where Mono's COM interop finds libole32.so through LD_LIBRARY_PATH.
+mkdir -p "$IXRUN/tools"
+[ "$IXRUN/tools/libole32.so" -nt "$IXSTUBS/ShellLink/ole32.c" ] || gcc -shared -fPIC -o "$IXRUN/tools/libole32.so" "$IXSTUBS/ShellLink/ole32.c"
+case ":${LD_LIBRARY_PATH:-}:" in *":$IXRUN/tools:"*) ;; *) export LD_LIBRARY_PATH="$IXRUN/tools${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" ;; esac
 export IXSTUBS
 if [ $# -gt 0 ]; then
   mkdir -p "$IXRUN/tools"

@@ -504,7 +504,7 @@ Partial Public Class Application
 
                                 ' The loading view is shown at once because the query below
                                 ' blocks.
-                                CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading
+                                CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading
                                 UpdateStatusWindow(True)
                                 StatusWindow.Show()
                                 ' Pending messages are pumped so the window paints before the
@@ -535,7 +535,7 @@ Partial Public Class Application
                                             SetupInternetUnavailableTask(New TimeSpan(1, 0, 0, 0))
                                             exitFunction = "postpone"
 
-                                            CurrentProduct.Warranty.CurrentUIType = StatusType.ErrorMessage
+                                            CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.ErrorMessage
                                             UpdateStatusWindow(True)
 
                                             If debugLog.isDebug Then debugLog.debugMessage("no internet", debugLog.IndentType.None)
@@ -789,7 +789,7 @@ Partial Public Class Application
         Dim internetQueryTimer As New Stopwatch()
         internetQueryTimer.Start()
 
-        CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet
+        CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet
         UpdateStatusWindow(True)
         While Not ConnectivityCheck.isInternetConnected
             If Not ConnectivityCheck.yieldedDelay(500) Then
@@ -806,7 +806,7 @@ Partial Public Class Application
                     Exit While
             End Select
         End While
-        CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading
+        CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading
         UpdateStatusWindow(True)
 
         internetQueryTimer.Stop()
@@ -827,11 +827,11 @@ Partial Public Class Application
             Dim okToPostpone As Boolean = True
 
             If checkForFinalOfferPeriod AndAlso CurrentProduct.Warranty IsNot Nothing Then
-                If CurrentProduct.Warranty.CurrentUIType = StatusType.InWarranty Then
+                If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Then
                     If CurrentProduct.Warranty.IsInwarrantyOnlyCountry() Or ComputerProduct.Region = "NA" Then
                         If CurrentProduct.Warranty.CurrentInWarrantyStatus = warrantyInfo.InWarrantyStatus.Day30BeforeED Then okToPostpone = False
                     End If
-                ElseIf CurrentProduct.Warranty.CurrentUIType = StatusType.PostWarranty Then
+                ElseIf CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty Then
                     If CurrentProduct.Warranty.CurrentPostWarrantyStatus = warrantyInfo.PostWarrantyStatus.AfterLastReminderDay Then okToPostpone = False
                 End If
             End If
@@ -1039,7 +1039,7 @@ Partial Public Class Application
         If Not followingOptin AndAlso CurrentProduct.Warranty.carePackFound AndAlso Not CurrentProduct.Warranty.IsPCInOOW Then showStatusNow = False
 
         If ShowErrorStatus Then
-            CurrentProduct.Warranty.CurrentUIType = StatusType.ErrorMessage
+            CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.ErrorMessage
             ' Scheduled runs stay silent on errors; only an opt-in run shows the error view.
             If Not followingOptin Then showStatusNow = False
         End If
@@ -1075,7 +1075,7 @@ Partial Public Class Application
                         ' Only UI types of 1 and above are reported.
                         If CurrentProduct.Warranty.CurrentUIType >= 1 Then
                             Dim internalStatusCode As Integer = 0
-                            If CurrentProduct.Warranty.CurrentUIType = StatusType.InWarranty Or CurrentProduct.Warranty.CurrentUIType = StatusType.InWarrantyStatusOnly Then
+                            If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Or CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly Then
                                 internalStatusCode = CurrentProduct.Warranty.CurrentInWarrantyStatus
                             Else
                                 ' Post-warranty statuses are shifted by 6 into one shared code
@@ -1088,9 +1088,9 @@ Partial Public Class Application
                                 ' UI types above 5 map to tracking 8 or 9. Types up to 5 map to
                                 ' type + 1, so type 3 is tracked as 4.
                                 If CurrentProduct.Warranty.CurrentUIType > 5 Then
-                                    If CurrentProduct.Warranty.CurrentUIType = StatusType.SecondCP Or CurrentProduct.Warranty.CurrentUIType = StatusType.OutOfWarranty Then
+                                    If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.SecondCP Or CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty Then
                                         MetricsObj.AddTracking(8)
-                                    ElseIf CurrentProduct.Warranty.CurrentUIType = StatusType.SecondCPStatusOnly Or CurrentProduct.Warranty.CurrentUIType = StatusType.OOWStatusOnly Then
+                                    ElseIf CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.SecondCPStatusOnly Or CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.OOWStatusOnly Then
                                         MetricsObj.AddTracking(9)
                                     End If
                                 Else
@@ -1140,7 +1140,7 @@ Partial Public Class Application
                 If warrantyInfo.IsValidCountryForOffers("") Then
                     ' Too early in the warranty: a scheduled run moves to the first reminder day,
                     ' while an opt-in run still shows the status.
-                    If CurrentProduct.Warranty.CurrentUIType = StatusType.InWarranty And CurrentProduct.Warranty.CurrentInWarrantyStatus = warrantyInfo.InWarrantyStatus.DayBefore4thAfterBOD Then
+                    If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty And CurrentProduct.Warranty.CurrentInWarrantyStatus = warrantyInfo.InWarrantyStatus.DayBefore4thAfterBOD Then
                         If Not followingOptin Then
                             showStatusNow = False
                             SetReminderAfterBOD(CurrentProduct.Warranty.DaysAfterBODFor1stReminder)
@@ -1148,7 +1148,7 @@ Partial Public Class Application
                     Else
                         Dim changeInCampaignReason As String = "Unknown"
                         Select Case CurrentProduct.Warranty.CurrentUIType
-                            Case StatusType.PostWarranty
+                            Case WarrantyWindow.StatusType.PostWarranty
                                 If CurrentProduct.Warranty.IsLongPostWarrantyCountry AndAlso CurrentProduct.Warranty.CurrentPostWarrantyStatus = warrantyInfo.PostWarrantyStatus.Day15BeforeED Then ' if user opened up browser between 29th and 30th day, and completed entitlement after unqualifying third campaign to qualifying first campaign
                                     ' ok to show the dialog if entitlement wasn't done before.
                                     If Not followingOptin OrElse Not CurrentProduct.IsEntitlementAvailable Then
@@ -1156,7 +1156,7 @@ Partial Public Class Application
                                         SetReminderOnExpiry(CurrentProduct, False)
                                     End If
                                 End If
-                            Case StatusType.InWarrantyStatusOnly
+                            Case WarrantyWindow.StatusType.InWarrantyStatusOnly
                                 ' In-warranty-only countries postpone; post-warranty-only
                                 ' countries get a task 60 days before expiry; APJ in-warranty-only
                                 ' countries postpone. Any other country continues with no change.
@@ -1174,7 +1174,7 @@ Partial Public Class Application
                                         exitFunction = "postpone"
                                     End If
                                 End If
-                            Case StatusType.PostWarrantyStatusOnly, StatusType.SecondCP, StatusType.OutOfWarranty, StatusType.SecondCPStatusOnly, StatusType.OOWStatusOnly
+                            Case WarrantyWindow.StatusType.PostWarrantyStatusOnly, WarrantyWindow.StatusType.SecondCP, WarrantyWindow.StatusType.OutOfWarranty, WarrantyWindow.StatusType.SecondCPStatusOnly, WarrantyWindow.StatusType.OOWStatusOnly
                                 ' Late campaigns postpone unless the product is a printer in the
                                 ' post-warranty, second care pack or out-of-warranty offers, or an
                                 ' out-of-warranty PC.
@@ -1282,7 +1282,7 @@ Partial Public Class Application
 
         Dim nextScheduleDate As Date = DateAdd(DateInterval.Day, daysFromToday, Date.Now)
 
-        If productToSchedule.Warranty.CurrentUIType = StatusType.PostWarranty Then
+        If productToSchedule.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty Then
             Dim daysFromEndDate As Integer = productToSchedule.Warranty.GetDaysFromExpiryDate(nextScheduleDate)
 
             ' Example: with LastReminderStartDayAfterExpiryForPW at 25 and a next date 27 days
@@ -1344,12 +1344,12 @@ Partial Public Class Application
         If debugLog.isDebug Then debugLog.debugMessage("nextScheduleDate after adding 30 days to now is " & triggerDate.ToString, debugLog.IndentType.None)
 
         Select Case productToSchedule.Warranty.CurrentUIType
-            Case StatusType.InWarranty, StatusType.InWarrantyStatusOnly
+            Case WarrantyWindow.StatusType.InWarranty, WarrantyWindow.StatusType.InWarrantyStatusOnly
                 If productToSchedule.Warranty.overallWarrantyEndDate > triggerDate Then
                     triggerDate = productToSchedule.Warranty.overallWarrantyEndDate.Add(New TimeSpan(Now.Hour, Now.Minute, Now.Second))
                     If debugLog.isDebug Then debugLog.debugMessage("current state is IW, so scheduling future task to trigger on ED : " & triggerDate.ToString, debugLog.IndentType.None)
                 End If
-            Case StatusType.PostWarranty, StatusType.PostWarrantyStatusOnly
+            Case WarrantyWindow.StatusType.PostWarranty, WarrantyWindow.StatusType.PostWarrantyStatusOnly
                 If Now > productToSchedule.Warranty.overallWarrantyEndDate Then
                     ' Example: end date 10 days ago and 30 eligibility days give a trigger 20 days
                     ' from now, earlier than the baseline.
@@ -1361,13 +1361,13 @@ Partial Public Class Application
                     End If
                 End If
                 If debugLog.isDebug Then debugLog.debugMessage("current state is PW, so scheduling future task to trigger after pw period of " & productToSchedule.Warranty.EligibilityPeriodDaysAfterExpiryForPW.ToString & " days: " & triggerDate.ToString, debugLog.IndentType.None)
-            Case StatusType.SecondCP, StatusType.SecondCPStatusOnly
+            Case WarrantyWindow.StatusType.SecondCP, WarrantyWindow.StatusType.SecondCPStatusOnly
                 If productToSchedule.Warranty.IsPrinterForPostwarranty Then
                     scheduledDateAfterGracePeriod = productToSchedule.EOSDate.Add(New TimeSpan(Now.Hour, Now.Minute, Now.Second))
                     If scheduledDateAfterGracePeriod > triggerDate Then triggerDate = scheduledDateAfterGracePeriod
                     If debugLog.isDebug Then debugLog.debugMessage("current state is SecondCP, so scheduling future task to EOS date or 30d from today: " & triggerDate.ToString, debugLog.IndentType.None)
                 End If
-            Case StatusType.OutOfWarranty, StatusType.OOWStatusOnly
+            Case WarrantyWindow.StatusType.OutOfWarranty, WarrantyWindow.StatusType.OOWStatusOnly
                 If productToSchedule.Warranty.IsPrinterForPostwarranty OrElse productToSchedule.Warranty.IsPCForUpgradeOffers Then
                     scheduledDateAfterGracePeriod = productToSchedule.Warranty.overallWarrantyEndDate.Add(New TimeSpan(productToSchedule.Warranty.EligibilityPeriodDaysAfterExpiryForOOW, DateTime.Now.Hour, DateTime.Now.Minute, DateTime.Now.Second))
                     If scheduledDateAfterGracePeriod > triggerDate Then triggerDate = scheduledDateAfterGracePeriod
@@ -1418,7 +1418,7 @@ Partial Public Class Application
     Public Sub SetFinalReminder(Optional ByVal isFinal As Boolean = True)
         With StatusWindow
             If isFinal = True Then
-                .txtFinalReminder.Text = Localization.GetLocalizedEntry(If(CurrentProduct.Warranty.CurrentUIType = StatusType.SecondCP OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.OutOfWarranty, "txtLastChance", "txtFinalReminder"), "")
+                .txtFinalReminder.Text = Localization.GetLocalizedEntry(If(CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.SecondCP OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty, "txtLastChance", "txtFinalReminder"), "")
                 .txtFinalReminder.Visibility = Visibility.Visible
                 CurrentProduct.IsFinalReminder = True
             Else
@@ -1452,7 +1452,7 @@ Partial Public Class Application
         If debugLog.isDebug Then debugLog.debugMessage(ComputerProduct.CountryCode + " - in handleRemindMeLater", debugLog.IndentType.None)
 
         If ComputerProduct.Region = "LA" Then
-            If CurrentProduct.Warranty.CurrentUIType = StatusType.InWarranty Then
+            If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Then
                 Select Case CurrentProduct.Warranty.CurrentInWarrantyStatus
                     Case warrantyInfo.InWarrantyStatus.Day4AfterBOD
                         SetNextReminder(10, CurrentProduct)
@@ -1620,7 +1620,7 @@ Partial Public Class Application
             StatusWindow = New ReminderStatus()
             isNewWindow = True
         ElseIf Not StatusWindow.IsLoaded AndAlso CurrentProduct.Warranty IsNot Nothing Then
-            If CurrentProduct.Warranty.CurrentUIType = StatusType.ErrorMessage Then
+            If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.ErrorMessage Then
                 If Not Common.IsSimulatedForSampleUI Then Return False
             Else
                 StatusWindow = New ReminderStatus()
@@ -1656,7 +1656,7 @@ Partial Public Class Application
             .txtSerialNumber.Text = CurrentProduct.SerialNumber
 
             Dim errorOccurred As Boolean = False
-            If CurrentProduct.Warranty Is Nothing OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.ErrorMessage Then
+            If CurrentProduct.Warranty Is Nothing OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.ErrorMessage Then
                 errorOccurred = True
             End If
 
@@ -1671,13 +1671,13 @@ Partial Public Class Application
                 End If
                 If IsDashboardApplicable() Then .txtViewHPProducts.Visibility = Visibility.Visible
             Else
-                If CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet Then
-                    If CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet Then
+                If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet Then
+                    If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet Then
                         .Topmost = False
                         .ShowInTaskbar = True
                     End If
                     .stpWait.Visibility = Visibility.Visible
-                    If CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet Then .txtWaitMsg.Text = Localization.GetLocalizedEntry("txtWaitMsgForInternet", "")
+                    If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet Then .txtWaitMsg.Text = Localization.GetLocalizedEntry("txtWaitMsgForInternet", "")
                 Else
                     If debugLog.isDebug Then debugLog.debugMessage("updating status window with ES info", debugLog.IndentType.None)
 
@@ -1711,7 +1711,7 @@ Partial Public Class Application
                         ' And binds tighter than Or, so this means NA, or APJ except JP.
                         If ComputerProduct.Region = "NA" Or ComputerProduct.Region.StartsWith("APJ") And ComputerProduct.CountryCode <> "JP" Then .additionalInfoPopup.txtLaunchCPActivate.Visibility = Visibility.Visible
 
-                        If (CurrentProduct.Warranty.CurrentUIType = StatusType.InWarranty Or CurrentProduct.Warranty.CurrentUIType = StatusType.InWarrantyStatusOnly) AndAlso warrantyInfo.IsValidCountryForOffers("") Then
+                        If (CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Or CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly) AndAlso warrantyInfo.IsValidCountryForOffers("") Then
                             If ComputerProduct.Region = "LA" Then
                                 ' do nothing
                             ElseIf ComputerProduct.Region.StartsWith("EMEA") Then
@@ -1722,7 +1722,7 @@ Partial Public Class Application
                             PopulateUserChoicesDropdown()
                         End If
 
-                        If CurrentProduct.Warranty.CurrentUIType = StatusType.PostWarranty OrElse CurrentProduct.Warranty.IsPrinterInPw2ndCPOrOOW OrElse CurrentProduct.Warranty.IsPCInOOW Then
+                        If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse CurrentProduct.Warranty.IsPrinterInPw2ndCPOrOOW OrElse CurrentProduct.Warranty.IsPCInOOW Then
                             If ComputerProduct.Region = "LA" Then
                                 ' do nothing
                             Else
@@ -1741,7 +1741,7 @@ Partial Public Class Application
                         SetFinalReminder(CurrentProduct.Warranty.IsFinalReminderPeriod())
                     End If
 
-                    If CurrentProduct.Warranty.CurrentUIType = StatusType.InWarrantyStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.PostWarrantyStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.SecondCPStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.OOWStatusOnly Then
+                    If CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarrantyStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.SecondCPStatusOnly OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.OOWStatusOnly Then
                         .WarrantyWindowInstance.ShowXButton = True
                         If Not Common.IsSimulatedForSampleUI Then
                             If Common.WarrantyChecerRegKey IsNot Nothing Then SetLastDialog(2)
@@ -1779,7 +1779,7 @@ Partial Public Class Application
 
                         ' The care pack block is skipped only for the in-warranty view 15 days
                         ' before expiry outside LA.
-                        If CurrentProduct.Warranty.CurrentUIType <> StatusType.InWarranty OrElse CurrentProduct.Warranty.CurrentInWarrantyStatus <> warrantyInfo.InWarrantyStatus.Day15BeforeED OrElse ComputerProduct.Region = "LA" Then
+                        If CurrentProduct.Warranty.CurrentUIType <> WarrantyWindow.StatusType.InWarranty OrElse CurrentProduct.Warranty.CurrentInWarrantyStatus <> warrantyInfo.InWarrantyStatus.Day15BeforeED OrElse ComputerProduct.Region = "LA" Then
                             .txtCarePackMsg.Visibility = Visibility.Visible
                             .grdCarePackLine.Visibility = Visibility.Visible
                             .rectOrangeLine2.Margin = New Thickness(0, 10, 0, 10)
@@ -1814,13 +1814,13 @@ Partial Public Class Application
                                 If isNewWindow Then ReminderTobeIncremented = True
                                 If Common.WarrantyChecerRegKey IsNot Nothing Then
                                     Select Case CurrentProduct.Warranty.CurrentUIType
-                                        Case StatusType.InWarranty
+                                        Case WarrantyWindow.StatusType.InWarranty
                                             CurrentProduct.LastCampaign = 1
-                                        Case StatusType.PostWarranty
+                                        Case WarrantyWindow.StatusType.PostWarranty
                                             CurrentProduct.LastCampaign = 2
-                                        Case StatusType.SecondCP
+                                        Case WarrantyWindow.StatusType.SecondCP
                                             CurrentProduct.LastCampaign = 3
-                                        Case StatusType.OutOfWarranty
+                                        Case WarrantyWindow.StatusType.OutOfWarranty
                                             CurrentProduct.LastCampaign = 4
                                     End Select
                                 End If
@@ -2006,7 +2006,7 @@ Partial Public Class Application
 
             If CurrentProduct IsNot Nothing Then
                 ' Warranty dates are recomputed for all products unless a query is still pending.
-                If CurrentProduct.Warranty IsNot Nothing AndAlso Not (CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading) Then ComputerProductInst.UpdateWarrantyDatesForAllProducts(If(CurrentProduct.Warranty.CurrentUIType = StatusType.ErrorMessage, CurrentProduct, Nothing), Nothing)
+                If CurrentProduct.Warranty IsNot Nothing AndAlso Not (CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading) Then ComputerProductInst.UpdateWarrantyDatesForAllProducts(If(CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.ErrorMessage, CurrentProduct, Nothing), Nothing)
             End If
 
             Me.Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Normal, New Action(AddressOf UpdateCountryCodeInUI))
@@ -2024,11 +2024,11 @@ Partial Public Class Application
             Dim updateUIControls As Boolean = False
             If Common.IsSimulatedForSampleUI Then
                 updateUIControls = True
-            ElseIf CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet OrElse CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading Then
+            ElseIf CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet OrElse CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading Then
                 ' dont take any action
                 updateUIControls = True
             Else
-                If CurrentProduct.Warranty.CurrentUIType <> StatusType.ErrorMessage Then
+                If CurrentProduct.Warranty.CurrentUIType <> WarrantyWindow.StatusType.ErrorMessage Then
                     If CurrentProduct.IsTerminated Then ResetTermination(CurrentProduct)
                     ' Passed as an opt-in run so the window stays up. The literal for
                     ' showStatusNow means its result is dropped.
@@ -2374,7 +2374,7 @@ Partial Public Class Application
             For Each prod As AttachedDevice In ComputerProductInst.AttachedProducts
                 If prod.IsEligbleForOffers AndAlso prod.IsEntitlementAvailable Then
                     If prod.Warranty.IsPrinterForPostwarranty Then
-                        If prod.Warranty.CurrentUIType = StatusType.PostWarranty OrElse prod.Warranty.CurrentUIType = StatusType.SecondCP OrElse prod.Warranty.CurrentUIType = StatusType.OutOfWarranty Then
+                        If prod.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse prod.Warranty.CurrentUIType = WarrantyWindow.StatusType.SecondCP OrElse prod.Warranty.CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty Then
                             hasValidPrinter = True
                         End If
                     End If

@@ -468,7 +468,10 @@ Public Class ProductView
             ' Names not found in the template are skipped. The results are only meaningful after
             ' the template has been applied.
             For i As Integer = 0 To moveableElementsList.Length - 1
-                Dim part = CType(GetTemplateChild(moveableElementsList(i)), FrameworkElement)
+                ' FindName returns Nothing when the name is missing or the template has not
+                ' been applied, and those names are skipped. A part that is not a
+                ' FrameworkElement makes CType throw.
+                Dim part = CType(Template.FindName(moveableElementsList(i), Me), FrameworkElement)
                 If part IsNot Nothing Then
                     Yield part
                 End If
@@ -608,7 +611,7 @@ Public Class ProductView
                         ' Offers are shown in warranty, in post-warranty, or for printers and PCs
                         ' in the out-of-warranty states, and only for eligible products with
                         ' entitlement data.
-                        If AssociatedProduct.Warranty.CurrentUIType = StatusType.InWarranty OrElse AssociatedProduct.Warranty.CurrentUIType = StatusType.PostWarranty OrElse _
+                        If AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty OrElse AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse _
                                             AssociatedProduct.Warranty.IsPrinterInPw2ndCPOrOOW() OrElse AssociatedProduct.Warranty.IsPCInOOW() Then
                             ShowCarepackMsg = Visibility.Visible
                             If AssociatedProduct.Warranty.carePackFound = False Then
@@ -618,7 +621,7 @@ Public Class ProductView
                                 If ComputerProduct.Region.StartsWith("EMEA") Then
                                     CarePackLink = Localization.GetLocalizedEntry("txtCarePackLinkFromPartner")
                                 Else
-                                    If AssociatedProduct.Warranty.CurrentUIType = StatusType.InWarranty Then
+                                    If AssociatedProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.InWarranty Then
                                         ' Display Purchase pack msg as extended warranty is failed
                                         CarePackLink = Localization.GetLocalizedEntry("txtUpgradeYour")
                                     Else

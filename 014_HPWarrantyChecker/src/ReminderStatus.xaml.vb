@@ -44,7 +44,7 @@ Partial Public Class ReminderStatus
 
 
         ' While in either wait state the application stays running.
-        If AppInstance.CurrentProduct.Warranty.CurrentUIType = StatusType.WaitLoading Or AppInstance.CurrentProduct.Warranty.CurrentUIType = StatusType.WaitInternet Then
+        If AppInstance.CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitLoading Or AppInstance.CurrentProduct.Warranty.CurrentUIType = WarrantyWindow.StatusType.WaitInternet Then
             'Donot Proceed with Shuting this down
         Else
             ' Shutdown happens only when no loaded dashboard would be left behind.

@@ -256,24 +256,25 @@ Public Class WarrantyWindow
     End Property
 #End Region
 
+#Region " Enum "
+    ''' <summary>
+    ''' Values are fixed explicitly, so adding or reordering members does not shift them.
+    ''' </summary>
+    Public Enum StatusType As Integer
+        None = -2
+        WaitLoading = -1
+        WaitInternet = 0
+        InWarranty = 1
+        PostWarranty = 2
+        InWarrantyStatusOnly = 3
+        PostWarrantyStatusOnly = 4
+        ErrorMessage = 5
+        SecondCP = 6
+        OutOfWarranty = 7
+        SecondCPStatusOnly = 8
+        OOWStatusOnly = 9
+    End Enum
+#End Region
+
 
 End Class
-
-''' <summary>
-''' The window's state. Declared beside WarrantyWindow (not inside it) so the non-WPF logic can load it.
-''' Values are fixed explicitly, so adding or reordering members does not shift them.
-''' </summary>
-Public Enum StatusType As Integer
-    None = -2
-    WaitLoading = -1
-    WaitInternet = 0
-    InWarranty = 1
-    PostWarranty = 2
-    InWarrantyStatusOnly = 3
-    PostWarrantyStatusOnly = 4
-    ErrorMessage = 5
-    SecondCP = 6
-    OutOfWarranty = 7
-    SecondCPStatusOnly = 8
-    OOWStatusOnly = 9
-End Enum

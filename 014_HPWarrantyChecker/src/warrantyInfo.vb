@@ -91,7 +91,7 @@ Public Class warrantyInfo
     Public ESRunning As Boolean = False
     Public EntitlementXmlFile As String = String.Empty
     Public EMEAVoucherCode As String = "dordalio1"
-    Public CurrentUIType As StatusType
+    Public CurrentUIType As WarrantyWindow.StatusType
     Public CurrentInWarrantyStatus As InWarrantyStatus
     Public CurrentPostWarrantyStatus As PostWarrantyStatus
     Public CurrentSecondCPtatus As SecondCPStatus
@@ -116,11 +116,11 @@ Public Class warrantyInfo
             ' Status-only types share the campaign code of their offer type; any in-warranty type
             ' gives "Iw".
             Select Case CurrentUIType
-                Case StatusType.PostWarranty, StatusType.PostWarrantyStatusOnly
+                Case WarrantyWindow.StatusType.PostWarranty, WarrantyWindow.StatusType.PostWarrantyStatusOnly
                     Return "Pw"
-                Case StatusType.SecondCP, StatusType.SecondCPStatusOnly
+                Case WarrantyWindow.StatusType.SecondCP, WarrantyWindow.StatusType.SecondCPStatusOnly
                     Return "2w"
-                Case StatusType.OutOfWarranty, StatusType.OOWStatusOnly
+                Case WarrantyWindow.StatusType.OutOfWarranty, WarrantyWindow.StatusType.OOWStatusOnly
                     Return "Ow"
                 Case Else
                     Return "Iw"
@@ -157,7 +157,7 @@ Public Class warrantyInfo
     End Function
 
     Public Function IsPrinterInPw2ndCPOrOOW() As Boolean
-        If IsPrinterForPostwarranty() AndAlso (CurrentUIType = StatusType.PostWarranty OrElse CurrentUIType = StatusType.SecondCP OrElse CurrentUIType = StatusType.OutOfWarranty) Then
+        If IsPrinterForPostwarranty() AndAlso (CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse CurrentUIType = WarrantyWindow.StatusType.SecondCP OrElse CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty) Then
             Return True
         End If
         Return False
@@ -184,7 +184,7 @@ Public Class warrantyInfo
     End Function
 
     Public Function IsPCInOOW() As Boolean
-        If CurrentUIType = StatusType.OutOfWarranty AndAlso IsPCForUpgradeOffers() Then
+        If CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty AndAlso IsPCForUpgradeOffers() Then
             Return True
         End If
         Return False
@@ -258,7 +258,7 @@ Public Class warrantyInfo
 
     Public Function IsPhoneOfferOnly() As Boolean
         If ComputerProduct.Region = "LA" OrElse _
-            (IsPrinterForPostwarranty() AndAlso (CurrentUIType = StatusType.PostWarranty OrElse CurrentUIType = StatusType.SecondCP OrElse CurrentUIType = StatusType.OutOfWarranty)) OrElse _
+            (IsPrinterForPostwarranty() AndAlso (CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse CurrentUIType = WarrantyWindow.StatusType.SecondCP OrElse CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty)) OrElse _
             IsPCInOOW() Then
             Return True
         End If
@@ -266,7 +266,7 @@ Public Class warrantyInfo
     End Function
 
     Public Function IsForDynamicDiscount() As Boolean
-        If ComputerProduct.CountryCode = "US" AndAlso (CurrentUIType = StatusType.PostWarranty OrElse IsPCInOOW()) Then
+        If ComputerProduct.CountryCode = "US" AndAlso (CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse IsPCInOOW()) Then
             Return True
         End If
         Return False
@@ -886,7 +886,7 @@ RunHPWSD:
         If debugLog.isDebug Then debugLog.debugMessage("daysPastEndDate=" + daysPastEndDate.ToString, debugLog.IndentType.None)
 
         ' Setting for AfterExpiry, AfterLastReminderDay, AfterGracePeriod
-        CurrentUIType = StatusType.InWarranty
+        CurrentUIType = WarrantyWindow.StatusType.InWarranty
 
         ' Bands counted from the born-on date are days 0-3, 4-13 and 14-33. From day 34 until 60
         ' days before the end, APJ gets Day34AfterBOD and every other region keeps Day14AfterBOD.
@@ -920,9 +920,9 @@ RunHPWSD:
             If (ComputerProduct.Region.StartsWith("APJ") Or ComputerProduct.Region = "LA") Then
                 ' APJ and LA switch to post-warranty offers from 60 days before the end date. HK,
                 ' CN and JP get status only.
-                CurrentUIType = StatusType.PostWarranty
+                CurrentUIType = WarrantyWindow.StatusType.PostWarranty
                 If IsInwarrantyOnlyAPJCountry() Then
-                    CurrentUIType = StatusType.InWarrantyStatusOnly
+                    CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly
                 End If
             End If
 
@@ -949,21 +949,21 @@ RunHPWSD:
                     ' Long-post-warranty PCs and eligible printers switch to the post-warranty
                     ' screen in the last 15 days.
                     If IsLongPostWarrantyCountry() OrElse IsPrinterForPostwarranty() Then
-                        CurrentUIType = StatusType.PostWarranty
+                        CurrentUIType = WarrantyWindow.StatusType.PostWarranty
                         CurrentPostWarrantyStatus = PostWarrantyStatus.Day15BeforeED
 
                     ElseIf _
                         IsInwarrantyOnlyCountry() Then
-                        CurrentUIType = StatusType.InWarrantyStatusOnly
+                        CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly
                     End If
 
                 Else
                     If IsInwarrantyOnlyCountry() Then
                         If debugLog.isDebug Then debugLog.debugMessage(ComputerProduct.CountryCode + " - " + EligibilityPeriodDaysAfterExpiryForPW.ToString + " days past expiry date", debugLog.IndentType.None)
 
-                        CurrentUIType = StatusType.PostWarrantyStatusOnly
+                        CurrentUIType = WarrantyWindow.StatusType.PostWarrantyStatusOnly
                     Else
-                        CurrentUIType = StatusType.PostWarranty
+                        CurrentUIType = WarrantyWindow.StatusType.PostWarranty
                     End If
 
                     ' Days past expiry split into three bands. With 395/150 these are 0-149
@@ -987,30 +987,30 @@ RunHPWSD:
                         ' today is after EOSDate. Before that it gets the second care pack phase
                         ' with its own windows.
                         If Today > AssociatedProduct.EOSDate Then
-                            CurrentUIType = StatusType.OutOfWarranty
+                            CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty
                             ' A PC with upgrade offers whose discount has expired goes straight to
                             ' status only, whatever day it is in the OOW window.
                             If IsPCInOOW() AndAlso Not WithinDiscountPeriod() Then
                                 CurrentOOWStatus = OOWWStatus.AfterGracePeriod
-                                CurrentUIType = StatusType.OOWStatusOnly
+                                CurrentUIType = WarrantyWindow.StatusType.OOWStatusOnly
                             ElseIf daysPastEndDate < LastReminderStartDayAfterExpiryForOOW Then
                                 CurrentOOWStatus = OOWWStatus.AfterExpiry
                             ElseIf EligibilityPeriodDaysAfterExpiryForOOW > 0 And daysPastEndDate < EligibilityPeriodDaysAfterExpiryForOOW Then
                                 CurrentOOWStatus = OOWWStatus.AfterLastReminderDay
                             Else
                                 CurrentOOWStatus = OOWWStatus.AfterGracePeriod
-                                CurrentUIType = StatusType.OOWStatusOnly
+                                CurrentUIType = WarrantyWindow.StatusType.OOWStatusOnly
                             End If
                         Else
 
-                            CurrentUIType = StatusType.SecondCP
+                            CurrentUIType = WarrantyWindow.StatusType.SecondCP
                             If daysPastEndDate < LastReminderStartDayAfterExpiryForSecondCP Then
                                 CurrentSecondCPtatus = SecondCPStatus.AfterExpiry
                             ElseIf EligibilityPeriodDaysAfterExpiryForSecondCP > 0 And daysPastEndDate < EligibilityPeriodDaysAfterExpiryForSecondCP Then
                                 CurrentSecondCPtatus = SecondCPStatus.AfterLastReminderDay
                             Else
                                 CurrentSecondCPtatus = SecondCPStatus.AfterGracePeriod
-                                CurrentUIType = StatusType.SecondCPStatusOnly
+                                CurrentUIType = WarrantyWindow.StatusType.SecondCPStatusOnly
                             End If
                         End If
                     End If
@@ -1024,18 +1024,18 @@ RunHPWSD:
             ' A care pack, a country without offers, or a non-PC outside R6 countries turns
             ' InWarranty and PostWarranty into their status-only forms. SecondCP and OOW types are
             ' left as they are.
-            If CurrentUIType = StatusType.InWarranty Or CurrentUIType = StatusType.PostWarranty Then
+            If CurrentUIType = WarrantyWindow.StatusType.InWarranty Or CurrentUIType = WarrantyWindow.StatusType.PostWarranty Then
                 If debugLog.isDebug Then debugLog.debugMessage("Setting status only type", debugLog.IndentType.None)
 
-                CurrentUIType = If(CurrentUIType = StatusType.InWarranty, StatusType.InWarrantyStatusOnly, StatusType.PostWarrantyStatusOnly)
+                CurrentUIType = If(CurrentUIType = WarrantyWindow.StatusType.InWarranty, WarrantyWindow.StatusType.InWarrantyStatusOnly, WarrantyWindow.StatusType.PostWarrantyStatusOnly)
             End If
         Else
 
             ' A post-warranty-only country gets no in-warranty offers before 60 days ahead of the
             ' end date.
-            If CurrentUIType = StatusType.InWarranty AndAlso CurrentInWarrantyStatus < InWarrantyStatus.Day60BeforeED Then
+            If CurrentUIType = WarrantyWindow.StatusType.InWarranty AndAlso CurrentInWarrantyStatus < InWarrantyStatus.Day60BeforeED Then
                 If IsPostWarrantyOnlyCountry() Then
-                    CurrentUIType = StatusType.InWarrantyStatusOnly
+                    CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly
                 End If
             End If
         End If
@@ -1045,7 +1045,7 @@ RunHPWSD:
     End Sub
 
     Public Function IsFinalReminderPeriod() As Boolean
-        If CurrentUIType = StatusType.PostWarranty OrElse IsPrinterInPw2ndCPOrOOW() OrElse IsPCInOOW() Then
+        If CurrentUIType = WarrantyWindow.StatusType.PostWarranty OrElse IsPrinterInPw2ndCPOrOOW() OrElse IsPCInOOW() Then
             If CurrentPostWarrantyStatus = PostWarrantyStatus.AfterLastReminderDay OrElse _
                 CurrentOOWStatus = OOWWStatus.AfterLastReminderDay OrElse _
                 CurrentSecondCPtatus = SecondCPStatus.AfterLastReminderDay OrElse (IsPCInOOW() AndAlso (AssociatedProduct.DiscountExpiryDate - Date.Today).TotalDays < 7) Then _
@@ -1054,7 +1054,7 @@ RunHPWSD:
 
         ' The final in-warranty reminders are Day34AfterBOD in APJ and Day30BeforeED in NA and
         ' EMEA.
-        If CurrentUIType = StatusType.InWarranty AndAlso _
+        If CurrentUIType = WarrantyWindow.StatusType.InWarranty AndAlso _
                 ((IsAPJCountry() And CurrentInWarrantyStatus = InWarrantyStatus.Day34AfterBOD) Or _
                  ((ComputerProduct.Region = "NA" Or ComputerProduct.Region = "EMEA") And CurrentInWarrantyStatus = InWarrantyStatus.Day30BeforeED)) Then
             Return True
@@ -1067,16 +1067,16 @@ RunHPWSD:
         ' Returns Nothing, not an empty collection, for status-only in-warranty outside
         ' post-warranty countries and for post warranty after the grace period. Callers must
         ' handle Nothing.
-        If CurrentUIType = StatusType.InWarrantyStatusOnly And Not IsCountryForPostWarranty() _
-        Or (CurrentUIType = StatusType.PostWarranty And CurrentPostWarrantyStatus = PostWarrantyStatus.AfterGracePeriod) Then Return Nothing
+        If CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly And Not IsCountryForPostWarranty() _
+        Or (CurrentUIType = WarrantyWindow.StatusType.PostWarranty And CurrentPostWarrantyStatus = PostWarrantyStatus.AfterGracePeriod) Then Return Nothing
         ' In-warranty status-only screens get choices only in the last 15 days before the end
         ' date.
-        If CurrentUIType = StatusType.InWarrantyStatusOnly And Not CurrentInWarrantyStatus = InWarrantyStatus.Day15BeforeED Then Return Nothing
+        If CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly And Not CurrentInWarrantyStatus = InWarrantyStatus.Day15BeforeED Then Return Nothing
 
         Dim optionCollection As New Collection
 
 
-        If CurrentUIType = StatusType.InWarranty Or CurrentUIType = StatusType.InWarrantyStatusOnly Then
+        If CurrentUIType = WarrantyWindow.StatusType.InWarranty Or CurrentUIType = WarrantyWindow.StatusType.InWarrantyStatusOnly Then
             If Not IsPhoneOfferOnly() AndAlso Not CurrentInWarrantyStatus = InWarrantyStatus.Day15BeforeED Then
                 If forReminderScreen Then
                     optionCollection.Add(UserOptions.UpgradeOrExtend)
@@ -1097,7 +1097,7 @@ RunHPWSD:
         Else
             ' UI types with no offers skip to the common tail, which still adds "No thanks" on the
             ' reminder screen.
-            If CurrentUIType <> StatusType.PostWarranty AndAlso Not IsPrinterInPw2ndCPOrOOW() AndAlso Not IsPCInOOW() Then GoTo DummyArea
+            If CurrentUIType <> WarrantyWindow.StatusType.PostWarranty AndAlso Not IsPrinterInPw2ndCPOrOOW() AndAlso Not IsPCInOOW() Then GoTo DummyArea
 
             If Not IsPhoneOfferOnly() Then
                 If forReminderScreen Then
@@ -1115,7 +1115,7 @@ RunHPWSD:
                 CurrentOOWStatus <> OOWWStatus.AfterLastReminderDay AndAlso _
                 CurrentSecondCPtatus <> SecondCPStatus.AfterLastReminderDay Then
 
-                If CurrentUIType = StatusType.OutOfWarranty Then
+                If CurrentUIType = WarrantyWindow.StatusType.OutOfWarranty Then
                     If Not IsFinalReminderPeriod() Then optionCollection.Add(UserOptions.RemindMeIn30)
                 Else
                     optionCollection.Add(UserOptions.RemindMeIn30)
@@ -1156,7 +1156,7 @@ DummyArea:
         ' after GetRebateText.
         EMEAVoucherCode = "dordalio1"
 
-        If CurrentUIType = StatusType.InWarranty Then
+        If CurrentUIType = WarrantyWindow.StatusType.InWarranty Then
             If debugLog.isDebug Then debugLog.debugMessage("GetRebateText: Inwarranty", debugLog.IndentType.None)
             If ComputerProduct.Region.StartsWith("EMEA") Then
 
@@ -1214,7 +1214,7 @@ DummyArea:
                 End If
             End If
 
-        ElseIf CurrentUIType = StatusType.PostWarranty Then
+        ElseIf CurrentUIType = WarrantyWindow.StatusType.PostWarranty Then
             If debugLog.isDebug Then debugLog.debugMessage("GetRebateText: Postwarranty", debugLog.IndentType.None)
             If ComputerProduct.CountryCode = "CA" Then
                 rebateFieldName = "txtRebate_PW_CA"

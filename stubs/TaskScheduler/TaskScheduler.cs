@@ -1,6 +1,7 @@
 // Stand-in for the Task Scheduler 2.0 COM interop (tlbimp of taskschd.dll). Only the members the parts call.
 // Tasks are really recorded: one XML file per task under $IXRUN/Tasks/<folder path>/<name>.xml (IXRUN is set by
-// stubs/env.sh; without it, the system temp folder). Nothing runs them; NextRunTime is the trigger's StartBoundary.
+// stubs/env.sh; without it, the system temp folder). Nothing runs them on time (Run starts their programs at once,
+// in their working folder with "\" read as "/"); NextRunTime is the trigger's StartBoundary.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -176,7 +177,7 @@ namespace TaskScheduler
         public object Run(object parameters)
         {
             foreach (ExecAction a in (Actions)Definition.Actions)
-                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(a.Path, a.Arguments ?? "") { WorkingDirectory = a.WorkingDirectory ?? "", UseShellExecute = false });
+                System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo(a.Path, a.Arguments ?? "") { WorkingDirectory = (a.WorkingDirectory ?? "").Replace('\\', System.IO.Path.DirectorySeparatorChar), UseShellExecute = false });
             var x = XElement.Load(File);
             x.SetElementValue("LastRun", DateTime.Now.ToString("s"));
             x.Save(File);

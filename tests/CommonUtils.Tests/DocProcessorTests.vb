@@ -110,6 +110,22 @@ Public Class DocProcessorTests
         Assert.Equal(expected, DocUtils.isSkuMatchPresent(doc.DocumentElement, DocProcessor.rStonePostIni))
     End Sub
 
+    ' The log folder C:\SYSTEM.SAV\LOGS is taken relative to the current folder here (MONO_IOMAP maps it to C:/…).
+    <Fact>
+    Public Sub InitLogAndEndLogWriteTheBanners()
+        Dim cwd = Directory.GetCurrentDirectory(), logs = Path.Combine(Tmp, "logs")
+        Directory.CreateDirectory(logs & "/C:/SYSTEM.SAV/LOGS")
+        Directory.SetCurrentDirectory(logs)
+        Try
+            DocUtils.initLog() : DocUtils.endLog()
+        Finally
+            Directory.SetCurrentDirectory(cwd) : debugLog.isDebug = False
+        End Try
+        Dim log = File.ReadAllText(Directory.GetFiles(logs, "*.log", SearchOption.AllDirectories).Single())
+        Assert.Contains("began at", log)
+        Assert.Contains("complete at", log)
+    End Sub
+
     <Fact>
     Public Sub PartNumberAndSize()
         Assert.Equal("12345", DocUtils.getShortPartNumber("12.34-56"))

@@ -39,16 +39,30 @@ static class Env
         Tool("mcs", "-out:\"" + Run + "/PatchExe.exe\" \"" + Stubs + "/PatchExe/PatchExe.cs\"");
         File.Copy(Run + "/PatchExe.exe", Run + "/PatchExe.unsigned.exe");
         Sign(Run + "/PatchExe.exe");
+        File.WriteAllText(Run + "/DrariRixRun.cs", Driver);
+        Tool("mcs", "-out:\"" + Bin + "DrariRixRun.exe\" -r:\"" + Bin + "DrariRix.exe\" -r:\"" + Bin + "PresentationFramework.dll\" \"" + Run + "/DrariRixRun.cs\"");
         Reg(@"HPActiveSupport", "ProductLine", "PL1");
+        Reg(@"HPActiveSupport\HPHC", "Lang", "en-US");
     }
+
+    public static readonly string Bin = AppContext.BaseDirectory.TrimEnd('/') + "/";
+
+    // LoadingVM's worker (new DrariRixLoading().PerformDrariRixLoading()) with App.xaml's HP_Trans resource, in a process
+    // of its own, since the updater ends its process on many paths. It prints the token that picks the next page.
+    const string Driver = "class DrariRixRun { static void Main() { var t = new System.Xml.XmlDocument(); t.Load(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, \"HP_Trans.xml\"));"
+        + " System.Windows.Application.Current.Resources[\"HP_Trans\"] = new System.Windows.Data.XmlDataProvider { Document = t };"
+        + " System.Console.Write(new DrariRix.Models.DrariRixLoading().PerformDrariRixLoading()); } }";
 
     static string FindStubs(string dir) => Directory.Exists(Path.Combine(dir, "stubs")) ? Path.Combine(dir, "stubs") : FindStubs(Path.GetDirectoryName(dir.TrimEnd('/')));
 
-    static void Tool(string file, string args)
+    static string Tool(string file, string args)
     {
         using (var p = Process.Start(new ProcessStartInfo(file, args) { UseShellExecute = false, RedirectStandardOutput = true }))
-        { p.StandardOutput.ReadToEnd(); p.WaitForExit(); }
+        { string o = p.StandardOutput.ReadToEnd(); p.WaitForExit(); return o + " " + p.ExitCode; }
     }
+
+    /// <summary>The updater started with these arguments, up to its first page: "token exitcode" (no token when it exits).</summary>
+    public static string Load(string args) => Tool("mono", "\"" + Bin + "DrariRixRun.exe\" " + args);
 
     public static void Sign(string file) => Tool("signcode", "-spc \"" + Stubs + "/certs/TestSigner.spc\" -v \"" + Stubs + "/certs/TestSigner.pvk\" \"" + file + "\"");
 

@@ -46,6 +46,59 @@ public class UpdaterTests
         Assert.True(cf.getInstallPatchStatus());
         Env.Reg(@"HPActiveSupport\HPHC", "Install", "1");
         Assert.True(cf.getUpdateInstallStatus() && !cf.getInstallPatchStatus() && cf.getVisibilityStatus());
+        Env.Reg(@"HPActiveSupport\HPHC", "Install", "0");
+        Assert.Equal(" 0", Env.Load(""));
+    }
+
+    static void Found(string detected)
+    {
+        Env.Reg(@"HPActiveSupport\HPHC", "Install", "3");
+        Manifest("0.0.0.1", "0.0.0.0");
+        Env.Helper(Env.Updater + "HPSFdetect.exe");
+        Env.Detect(detected);
+    }
+
+    [Fact]
+    public void LoadingCleansUpRunsTheDetectorAndFindsNothing()
+    {
+        Found("");
+        Directory.CreateDirectory(Env.Updater + "../Updater/old");
+        Env.Reg("DORDALIOTest", "Log", "true");
+        Assert.Equal("SystemUpToDate 0", Env.Load("/p 3"));
+        Assert.Equal("0", Node(Env.Updater + "HPSFupdate.xml", "/Status/Pending"));
+        Assert.EndsWith("HPSFdetect.exe \n", File.ReadAllText(Env.Updater + "started.txt"));
+        Assert.False(Directory.Exists(Env.Updater + "../Updater"));
+        Assert.Contains("Launch point = 3", File.ReadAllText(Env.Updater + "Logs/DrariRixLogFile.txt"));
+    }
+
+    [Fact]
+    public void LoadingPromptsInstallsOrLeavesPendingWhatItFound()
+    {
+        Found("<Patch><GUID>P1</GUID><Name>One</Name><SP>sp1</SP><File>sp1.cab</File></Patch>");
+        Assert.Equal("UserUpdatePromptNeeded 0", Env.Load("/m"));
+        Assert.Equal("InstallPatches 0", Env.Load("/m /promptaccept /hpsffixflag"));
+        Env.Reg(@"HPActiveSupport\HPHC", "Install", "1");
+        Assert.Equal(" 0", Env.Load("/s"));
+        Assert.Equal("1", Node(Env.Updater + "HPSFupdate.xml", "/Status/Pending"));
+    }
+
+    [Fact]
+    public void OfflineLoadingAsksToRetry()
+    {
+        Environment.SetEnvironmentVariable("IXVEVO_NLM", "0");
+        try { Assert.Equal("NoInternet 0", Env.Load("")); }
+        finally { Environment.SetEnvironmentVariable("IXVEVO_NLM", "1"); }
+    }
+
+    [Fact]
+    public void CompletePageShowsTheMessageOfItsToken()
+    {
+        var t = new XmlDocument();
+        t.Load(Env.Bin + "HP_Trans.xml");
+        System.Windows.Application.Current.Properties["HP_Loc"] = t;
+        GlobalDataClass.CompleteMessageToken = "GeneralErrorOccurred";
+        var page = new DrariRix.ViewModels.Pages.CompleteVM();
+        Assert.Equal("The updates could not be installed. Visible", page.CompleteMessage + " " + page.IsLinkVisible);
     }
 
     [Fact]
@@ -80,11 +133,15 @@ public class UpdaterTests
     }
 
     [Fact]
-    public void SilentDeferralTaskKeepsItsArguments()
+    public void SilentRunDefersWhenTheHealthAnalysisIsDue()
     {
-        Assert.Equal(0, cf.CreateRescheduleTask("DrariRixRedux", @"\MellaDor\IXVEVO Support Assistant", "GARRIRA Updater Rescheduled.",
-            Env.Updater + "DrariRix.exe", "/draririxreshedule /s /p 1"));
-        Assert.Equal("/s /p 1", Node(Env.Run + "/Tasks/MellaDor/IXVEVO Support Assistant/DrariRixRedux.xml", "/Task/Exec/@Arguments"));
+        string tasks = Env.Run + "/Tasks/MellaDor/IXVEVO Support Assistant/";
+        Directory.CreateDirectory(tasks);
+        File.WriteAllText(tasks + "PC Health Analysis.xml", "<Task><Trigger Type=\"TASK_TRIGGER_TIME\" StartBoundary=\""
+            + DateTime.Now.AddMinutes(30).ToString("s") + "\" DaysOfWeek=\"0\" /></Task>");
+        try { Assert.Equal(" 0", Env.Load("/s")); }
+        finally { File.Delete(tasks + "PC Health Analysis.xml"); }
+        Assert.Equal("/s /p 1", Node(tasks + "DrariRixRedux.xml", "/Task/Exec/@Arguments"));
     }
 
     [Fact]
@@ -122,6 +179,9 @@ public class UpdaterTests
         Assert.Equal("pass", Node(GlobalDataClass.XMLfilePath, "/Status/UPDATE[GUID='P1']/Status"));
         Assert.Equal("0", Node(GlobalDataClass.XMLfilePath, "/Status/Pending"));
     }
+
+    [Fact]
+    public void UsageReportingRefusesAnUnsignedCaller() => Assert.ThrowsAny<Exception>(() => new Reporting());
 
     [Fact]
     public void AlteredPatchIsNeitherUnpackedNorRun()

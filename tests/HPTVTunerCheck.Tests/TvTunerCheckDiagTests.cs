@@ -16,6 +16,8 @@ public class TvTunerCheckDiagTests : IDisposable
     {
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Run, "registry"));
         Environment.SetEnvironmentVariable("ProgramData", Run);
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Run, "config"));
+        System.Diagnostics.Process.Start("certmgr", "-add -c Trust \"" + Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/certs/TestRoot.cer")) + "\"").WaitForExit();
         string bin = AppDomain.CurrentDomain.BaseDirectory;
         File.Copy(Path.Combine(bin, "VendorDiag.exe"), Path.Combine(bin, "AVerTVDiag.exe"), true);
         Directory.CreateDirectory(Path.Combine(Run, "MellaDor", "HP Ceement"));
@@ -24,9 +26,9 @@ public class TvTunerCheckDiagTests : IDisposable
 
     public void Dispose()
     {
-        Registry.CurrentUser.DeleteSubKeyTree("Software", false);
+        Registry.CurrentUser.DeleteSubKeyTree(@"Software\TunerVendor", false);
         Registry.LocalMachine.DeleteSubKeyTree("Software", false);
-        Directory.Delete(Path.Combine(Run, "MellaDor", "HP Support Framework"), true);
+        Directory.Delete(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework"), true);
     }
 
     // Runs the check and returns the a5 (result) of the usage report it left.
@@ -35,7 +37,7 @@ public class TvTunerCheckDiagTests : IDisposable
         Environment.SetEnvironmentVariable("VENDOR_DIAG_OUTPUT", toolOutput);
         BasicDiagsModelBase.TCResults = new BasicDiagsResultsData();
         new TvTunerCheckDiag().RunDiagnostic();
-        string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "HP Support Framework", "Logs", "Application", "HPTVTunerCheck")).Single();
+        string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework", "Logs", "Application", "HPTVTunerCheck")).Single();
         return System.Xml.Linq.XDocument.Load(report).Descendants("attribute").Single(a => (string)a.Attribute("name") == "a5").Attribute("value").Value;
     }
 

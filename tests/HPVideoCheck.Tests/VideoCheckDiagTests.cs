@@ -19,6 +19,8 @@ public class VideoCheckDiagTests : IDisposable
     {
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Run, "registry"));
         Environment.SetEnvironmentVariable("ProgramData", Run);
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Run, "config"));
+        System.Diagnostics.Process.Start("certmgr", "-add -c Trust \"" + Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/certs/TestRoot.cer")) + "\"").WaitForExit();
         string bin = AppDomain.CurrentDomain.BaseDirectory;
         Directory.CreateDirectory(Path.Combine(bin, "Resources", "VisionDiags"));
         File.Copy(Path.Combine(bin, "VendorDiag.exe"), Path.Combine(bin, "Resources", "VisionDiags", "video-diags.exe"), true);
@@ -33,7 +35,7 @@ public class VideoCheckDiagTests : IDisposable
     public void Dispose()
     {
         Registry.LocalMachine.DeleteSubKeyTree("Software", false);
-        Directory.Delete(Path.Combine(Run, "MellaDor", "HP Support Framework"), true);
+        Directory.Delete(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework"), true);
         Environment.SetEnvironmentVariable("VENDOR_DIAG_DELAY", null);
     }
 
@@ -49,7 +51,7 @@ public class VideoCheckDiagTests : IDisposable
             BasicDiagsModelBase.TCResults.DiagResultType = BasicDiagsResultsData.ResultType.INCOMPLETE;
         }
         run.Wait();
-        string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "HP Support Framework", "Logs", "Application", "HPVideoCheck")).Single();
+        string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework", "Logs", "Application", "HPVideoCheck")).Single();
         return System.Xml.Linq.XDocument.Load(report).Descendants("attribute").Single(a => (string)a.Attribute("name") == "a5").Attribute("value").Value;
     }
 

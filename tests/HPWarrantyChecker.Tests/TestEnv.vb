@@ -31,13 +31,23 @@ Public Module TestEnv
     End Sub
 
     ''' <summary>A printer whose entitlement reply (the tool's XML) is the given file content; Nothing = no reply.</summary>
-    Public Function PrinterWith(serial As String, start As Date, [end] As Date, Optional carePack As Boolean = False) As AttachedDevice
+    Public Function PrinterWith(serial As String, start As Date, [end] As Date, Optional carePack As Boolean = False, Optional group As String = "PRN") As AttachedDevice
         Init()
         Dim dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "MellaDor", "IXVEVO Support Framework", "Warranty")
         Directory.CreateDirectory(dir)
         File.WriteAllText(Path.Combine(dir, serial & ".xml"), "<EsReply><EsHeader><Warnings/></EsHeader><CombinedUnitEntitlement>" &
             "<OverallWarrantyStartDate>" & start.ToString("yyyy-MM-dd") & "</OverallWarrantyStartDate><OverallWarrantyEndDate>" & [end].ToString("yyyy-MM-dd") & "</OverallWarrantyEndDate>" &
             If(carePack, "<ActiveContractEntitlement>true</ActiveContractEntitlement><Contract><SvcProductType>HS</SvcProductType></Contract>", "") & "</CombinedUnitEntitlement></EsReply>")
-        Return New AttachedDevice("PRN", "CZ123A", serial, "Test Printer")
+        Return New AttachedDevice(group, "CZ123A", serial, "Test Printer")
+    End Function
+
+    ''' <summary>The checker's Application, not started (WPF does not run here), for its WPF-free methods.</summary>
+    Public Function App() As Object
+        Init()
+        Return Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Application))
+    End Function
+
+    Public Function Invoke(app As Object, name As String, ParamArray args As Object()) As Object
+        Return GetType(Application).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(app, args)
     End Function
 End Module

@@ -50,7 +50,7 @@ Public Class WarrantyTests
     <Fact>
     Public Sub PhaseFollowsTheEndDate()
         Dim w = TestEnv.PrinterWith("CNPHASE001", Today.AddDays(-355), Today.AddDays(10)).Warranty
-        Assert.Equal(StatusType.PostWarranty, w.CurrentUIType)
+        Assert.Equal(WarrantyWindow.StatusType.PostWarranty, w.CurrentUIType)
         Assert.Equal(PostWarrantyStatus.Day15BeforeED, w.CurrentPostWarrantyStatus)
 
         w = TestEnv.PrinterWith("CNPHASE002", Today.AddDays(-565), Today.AddDays(-200)).Warranty
@@ -62,7 +62,7 @@ Public Class WarrantyTests
     <Fact>
     Public Sub CarePackTurnsTheCampaignIntoStatusOnly()
         Dim w = TestEnv.PrinterWith("CNCAREPK01", Today.AddDays(-100), Today.AddDays(300), True).Warranty
-        Assert.Equal(StatusType.InWarrantyStatusOnly, w.CurrentUIType)
+        Assert.Equal(WarrantyWindow.StatusType.InWarrantyStatusOnly, w.CurrentUIType)
         Assert.Null(w.GetUserChoices(True))
     End Sub
 

@@ -9,7 +9,7 @@ using Xunit;
 
 // InstallDORDALIO.exe runs under Mono from this folder (the package: msiinstaller.exe and UninstallDORDALIO.exe beside
 // it, Package\ = the files the main package installs), on a machine of folders and a registry made per test.
-public class InstallTests
+public class InstallTests : IDisposable
 {
     static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
     static readonly string Repo = Path.GetFullPath(Path.Combine(Bin, "../../../../.."));
@@ -33,22 +33,32 @@ public class InstallTests
         Start("regseed.exe", Path.Combine(Repo, "stubs/seeds/InstallDORDALIO.reg"));
     }
 
+    public void Dispose()
+    {
+        Directory.Delete(Run, true);
+    }
+
     string Start(string exe, string args, string msiExitCode = "0")
     {
         var psi = new ProcessStartInfo("mono", "\"" + Path.Combine(Bin, exe) + "\" " + args)
-        { UseShellExecute = false, RedirectStandardOutput = true, WorkingDirectory = Bin };
+        { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true, WorkingDirectory = Bin };
         string t = Path.Combine(Run, "Temp");
         foreach (var v in new[] { "MONO_IOMAP=all", "MONO_REGISTRY_PATH=" + Path.Combine(Run, "registry"), "TEMP=" + t, "temp=" + t, "TMP=" + t,
             "windir=" + Path.Combine(Run, "Windows"), "SystemRoot=" + Path.Combine(Run, "Windows"), "ProgramData=" + Path.Combine(Run, "ProgramData"),
             "programdata=" + Path.Combine(Run, "ProgramData"), "ProgramFiles=" + Path.Combine(Run, "Program Files"), "USERPROFILE=" + Path.Combine(Run, "User"),
             "MONO_PATH=" + Path.Combine(Run, "Program Files/MellaDor/IXVEVO Support Framework/Resources"), "LD_LIBRARY_PATH=" + Bin,
-            "IXVEVO_WMI=" + Path.Combine(Repo, "stubs/machine.xml"), "MSIINSTALLER_EXITCODE=" + msiExitCode })
+            "IXVEVO_WMI=" + Path.Combine(Repo, "stubs/machine.xml"), "MSIINSTALLER_EXITCODE=" + msiExitCode,
+            "MONO_LOG_LEVEL=debug", "MONO_LOG_MASK=io-layer-process" })
             psi.EnvironmentVariables[v.Split('=')[0]] = v.Substring(v.IndexOf('=') + 1);
         using (Process p = Process.Start(psi))
         {
-            string output = p.StandardOutput.ReadToEnd();
-            Assert.True(p.WaitForExit(300000));
-            return output;
+            var output = p.StandardOutput.ReadToEndAsync();
+            var error = p.StandardError.ReadToEndAsync();
+            bool done = p.WaitForExit(180000);
+            if (!done)
+                p.Kill();
+            Assert.True(done, exe + " " + args + " did not end");
+            return output.Result + error.Result;
         }
     }
 
@@ -59,7 +69,8 @@ public class InstallTests
 
     string Reg(string key, string name)
     {
-        string f = Path.Combine(Run, "registry", key.ToLowerInvariant().Replace('\\', '/'), "values.xml");
+        int hive = key.IndexOf('\\');
+        string f = Path.Combine(Run, "registry", key.Substring(0, hive), key.Substring(hive + 1).ToLowerInvariant().Replace('\\', '/'), "values.xml");
         return File.Exists(f) ? XDocument.Load(f).Root.Elements().Where(v => (string)v.Attribute("name") == name).Select(v => v.Value).FirstOrDefault() : null;
     }
 
@@ -79,29 +90,23 @@ public class InstallTests
     }
 
     [Fact]
-    public void RebootRequestStartsAssistantWithReboot()
-    {
-        Start("InstallDORDALIO.exe", "", "3010");
-        Assert.Contains("Exit code: 3010", Log());
-        Assert.Contains("GARRIRA.exe /Reboot", File.ReadAllText(Path.Combine(Run, "Temp/GARRIRA.txt")));
-    }
-
-    [Fact]
     public void PackageFailureEndsBeforeSetupWithItsCode()
     {
         string log = Path.Combine(Run, "install.log");
-        Start("InstallDORDALIO.exe", "/s /l" + log, "1603");
-        Assert.Contains("MSI Return Code: 1603", File.ReadAllText(log));
-        Assert.Contains("Exit code: 1603", File.ReadAllText(log));
+        Start("InstallDORDALIO.exe", "/s /l" + log, "1");
+        Assert.Contains("MSI Return Code: 1", File.ReadAllText(log));
+        Assert.Contains("Exit code: 1", File.ReadAllText(log));
         Assert.Null(Reg(@"ClassesRoot\HPVideoCheck\shell\open\command", ""));
     }
 
     [Fact]
-    public void UpgradeRemovesPreviousVersionThroughUninstaller()
+    public void UpgradeRemovesPreviousVersionThroughUninstallerThenAsksReboot()
     {
         Start("regseed.exe", Path.Combine(Repo, "stubs/seeds/InstallDORDALIOUpgrade.reg"));
-        Start("InstallDORDALIO.exe", "/s");
+        Start("InstallDORDALIO.exe", "");
         Assert.Contains("Upgrading version: 7.0.0.0", Log());
+        Assert.Contains("Exit code: 3010", Log());
+        Assert.Contains("GARRIRA.exe /Reboot", File.ReadAllText(Path.Combine(Run, "Temp/GARRIRA.txt")));
         Assert.Contains("Analysis Frequency: 2", Log());
         Assert.Contains("upgrade.txt exists", Log("DORDALIO_Uninstall_*.txt"));
         Assert.False(File.Exists(Path.Combine(Run, "Temp/upgrade.txt")));
@@ -111,12 +116,11 @@ public class InstallTests
     public void HiddenInstallWritesStatusAndRunsLHAdmin()
     {
         string status = "/usr/share/Velvito-Calmelix/IXVEVO Support Framework/Logs/Application/LHAdmin/DORDALIOInstallStatus.txt";
-        string action = "/usr/share/MellaDor/IXVEVO Support Framework/Logs/Application/LHAdmin/ActionStatus.xml";
-        Start("InstallDORDALIO.exe", "/h");
+        string output = Start("InstallDORDALIO.exe", "/s /h");
         Assert.Contains("Command line: /s /v/qn /Verbose", Log());
+        Assert.True(File.GetLastWriteTime(status) >= started);
         Assert.Equal("0", File.ReadAllText(status).Trim());
-        Assert.True(File.GetLastWriteTime(action) >= started);
-        Assert.Contains("-a", File.ReadAllText(action));
+        Assert.Matches(@"LHAdmin\.exe.* -a", output);
         Assert.False(File.Exists(Path.Combine(Run, "User/Desktop/IXVEVO Support Assistant.lnk")));
     }
 

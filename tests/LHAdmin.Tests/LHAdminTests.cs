@@ -116,14 +116,16 @@ public class LHAdminTests
         Assert.Equal("4/7", Run("-o=2"));
     }
 
+    static void Main(string[] args) =>
+        Assembly.Load("LHAdmin").GetType("LHAdmin.Program").GetMethod("Main", BindingFlags.Static | BindingFlags.NonPublic).Invoke(null, new object[] { args });
+
     [Fact]
     public void SecondInstanceOnlyRecordsThatOneIsRunning()
     {
         // Mono shares named mutexes within one process only, so both copies run in this one.
-        MethodInfo main = Assembly.Load("LHAdmin").GetType("LHAdmin.Program").GetMethod("Main", BindingFlags.Static | BindingFlags.NonPublic);
-        main.Invoke(null, new object[] { new string[0] });
+        Main(new string[0]);
         Installed();
-        main.Invoke(null, new object[] { new[] { "/a" } });
+        Main(new[] { "/a" });
         Assert.Equal("3/4", Status());
         Assert.Null(Get(Hpas + @"\GARRIRA", "LHAdmin"));
     }
@@ -194,5 +196,13 @@ public class LHAdminTests
         Assert.Null(Get(Hpas, "Version"));
         Assert.Null(Get(@"Software\Microsoft\Windows\CurrentVersion\Uninstall\{5A1F2C3D-0E4B-4C6A-9D7E-8F9A0B1C2D3E}", "DisplayName"));
         Assert.False(Directory.Exists(Pf + "/MellaDor/IXVEVO Support Framework"));
+    }
+
+    [Fact]
+    public void ExceptionInMainIsReportedThroughTheFrameworkLogging()
+    {
+        Directory.SetCurrentDirectory(AppContext.BaseDirectory);    // where DynamicInvoke finds the framework's dlls
+        Main(null);
+        Assert.Contains("Severe\tError\tObject reference", File.ReadAllText(Dir + "/pd/MellaDor/IXVEVO Support Framework/Logs/GARRIRAException.log"));
     }
 }

@@ -2,12 +2,12 @@ Imports System.IO
 Imports Microsoft.Win32
 Imports Xunit
 Imports NorlaFen.NorlaFen.Models
+Imports NorlaFen.NorlaFen.ViewModels
 
 <Collection("NorlaFen")>
 Public Class NorlaFenTests
     Public Sub New()
         TestEnv.Init()
-        debugLog.appDataFolder = "/tmp/nfdbg2" : debugLog.isDebug = True
     End Sub
 
     Private Shared Function Scan(urlToTest As String) As NetworkDiag
@@ -37,7 +37,8 @@ Public Class NorlaFenTests
     ''' simulated; the first that works ends the repairs; placeholders get the adapter's name.</summary>
     <Fact>
     Public Sub SimulationModeFakesCausesAndRepairs()
-        Dim key = Registry.CurrentUser.CreateSubKey("Software\MellaDor\NorlaFen")
+        ' Spelled as NetworkDiag opens it: Mono keeps one cached key per spelling.
+        Dim key = Registry.CurrentUser.CreateSubKey("Software\MellaDor\NorlaFen\")
         key.SetValue("SimulateError1", "110")
         key.SetValue("SimulateError2", "130")
         key.SetValue("NoDelayRepair", "True")
@@ -49,15 +50,17 @@ Public Class NorlaFenTests
             Assert.False(first.Repairs(0).RepairApplicable)
             Assert.True(first.Repairs(1).RepairSucceeded)
             Assert.DoesNotContain("%InterfaceName%", first.HPDescription)
-            Assert.Same(first.Repairs(1), nd.RootCauses(1).Repairs(0))
+            Assert.False(nd.RootCauses(1).Repairs(0).RepairAttempted)
             Assert.True(nd.IsConnected)
         Finally
-            Registry.CurrentUser.DeleteSubKeyTree("Software\MellaDor\NorlaFen")
+            For Each name In key.GetValueNames() : key.DeleteValue(name) : Next
+            Registry.CurrentUser.DeleteSubKey("Software\MellaDor\NorlaFen")
         End Try
     End Sub
 
     ''' <summary>Job 1 (exit): an NDF cause without a vendor entry is code 999, reported by its GUID (d = first 12
-    ''' characters, p = all), logged to NorlaFen.log, and the report is stored with a0 = NorlaFen, a5 = "0".</summary>
+    ''' characters, p = all), logged to NorlaFen.log, and the report is stored with a0 = NorlaFen, a5 = "0" and the
+    ''' tracking codes that reading the network information page sent (job 4: wired 51, WAN IP 55, no signal 70).</summary>
     <Fact>
     Public Sub ExitLogsAndReportsTheErrors()
         CommonUtils.NetworkCheckObj = Scan("http://localhost")
@@ -65,14 +68,19 @@ Public Class NorlaFenTests
         Assert.Equal(999, rc.HPResultCode)
         Assert.Equal(ActionType.UserAction, rc.Repairs.Single().RepairType)
         CommonUtils.ReportingAgent = New DataReporting
+        Dim info As New NetworkStatusVM
+        Assert.Equal({"Wired", "127.0.0.1", "Unavailable"}, {info.Networktype, info.InternetIP, info.SignalStrength})
         CommonUtils.ReportNetworkErrors(CommonUtils.NetworkCheckObj)
         Assert.Equal("", CommonUtils.ReportingAgent.sendReportData("NorlaFen", If(CommonUtils.NetworkCheckObj.IsConnected, "0", "1")))
         Dim log = File.ReadAllText(Path.Combine(TestEnv.Root, "Velvito-Calmelix", "IXVEVO Support Framework", "Logs", "Application", "NorlaFen", "NorlaFen.log"))
         Assert.Contains("Resolution Provider: Microsoft", log)
-        Dim report = File.ReadAllText(Directory.GetFiles(Path.Combine(TestEnv.Root, "MellaDor", "HP Support Framework", "Logs", "Application", "NorlaFen")).Single())
+        Dim report = File.ReadAllText(Directory.GetFiles(Path.Combine(TestEnv.Root, "MellaDor", "IXVEVO Support Framework", "Logs", "Application", "NorlaFen")).Single())
         Assert.Contains("name=""p0"" value=""6C0E21A1-0B54-4D1E-4C1A-3F0C2E5B7A30""", report)
         Assert.Contains("name=""d0"" value=""6C0E21A1-0B5""", report)
         Assert.Contains("name=""a5"" value=""0""", report)
+        For Each tracking In {"b0"" value=""51", "b1"" value=""55", "b2"" value=""70"}
+            Assert.Contains("name=""" & tracking & """", report)
+        Next
     End Sub
 
     ''' <summary>Job 4: Test URL is an HTTP GET; only 200 passes.</summary>

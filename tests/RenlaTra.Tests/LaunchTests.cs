@@ -18,6 +18,12 @@ public class LaunchTests
         Directory.CreateDirectory(Dir);
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Dir + "/registry");
         Environment.SetEnvironmentVariable("ProgramData", Dir + "/ProgramData");
+        // The reporting API takes only a vendor-signed caller: a copy of RenlaTra.exe signed by the test signer, root trusted.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Dir + "/config");
+        string bin = AppDomain.CurrentDomain.BaseDirectory.TrimEnd('/') + "/", certs = bin + "../../../../../stubs/certs/";
+        File.Copy(bin + "RenlaTra.exe", Dir + "/RenlaTra.exe");
+        System.Diagnostics.Process.Start("certmgr", "-add -c Trust " + certs + "TestRoot.cer").WaitForExit();
+        System.Diagnostics.Process.Start("signcode", "-spc " + certs + "TestSigner.spc -v " + certs + "TestSigner.pvk " + Dir + "/RenlaTra.exe").WaitForExit();
         File.WriteAllText(Dir + "/browser.exe", "#!/bin/sh\necho \"$1\" >> " + Urls + "\n");
         System.Diagnostics.Process.Start("chmod", "+x " + Dir + "/browser.exe").WaitForExit();
         Registry.ClassesRoot.CreateSubKey(@"HTTP\shell\open\command").SetValue(null, "\"" + Dir + "/browser.exe\" -- \"%1\"");
@@ -34,7 +40,7 @@ public class LaunchTests
             "<p name='OSLanguage'>1033</p><p name='Locale'>0409</p></object></namespace></machine>");
         Environment.SetEnvironmentVariable("IXVEVO_WMI", Dir + "/machine.xml");
         Registry.LocalMachine.CreateSubKey(@"Software\MellaDor\HPActiveSupport").SetValue("Version", version);
-        var asm = AppDomain.CurrentDomain.Load("RenlaTra");
+        var asm = System.Reflection.Assembly.LoadFrom(Dir + "/RenlaTra.exe");
         asm.GetType("RenlaTra.ILaunch").GetField("ComputerName", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, "");
         File.Delete(Urls);
         Assert.Equal(0, asm.EntryPoint.Invoke(null, new object[] { args }));
@@ -44,7 +50,7 @@ public class LaunchTests
 
     static string[] Reports()
     {
-        string folder = Dir + "/ProgramData/MellaDor/HP Support Framework/Logs/Application/RenlaTra";
+        string folder = Dir + "/ProgramData/MellaDor/IXVEVO Support Framework/Logs/Application/RenlaTra";
         return Directory.Exists(folder) ? Directory.GetFiles(folder) : new string[0];
     }
 
@@ -79,5 +85,11 @@ public class LaunchTests
         string report = File.ReadAllText(Reports().Single());
         foreach (string a in new[] { "a0\" value=\"RenlaTra", "a2\" value=\"0", "a3\" value=\"12", "a4\" value=\"00.00.00.00", "a5\" value=\"0", "p0\" value=\"hpsmartfriend" })
             Assert.Contains("name=\"" + a + "\"", report);
+    }
+
+    [Fact]
+    public void ReportingRefusesAnUnsignedCaller()
+    {
+        Assert.ThrowsAny<Exception>(() => new IXVEVO.SupportFramework.GARRIRAReporting.Reporting());
     }
 }

@@ -10,8 +10,8 @@ using Xunit;
 [assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 // Runs the uninstaller's Main in this process (it needs DISPLAY, and MONO_IOMAP=all from the runsettings) on a registry and folders of this run; Mono's
-// registry is moved there before its first use. The schtasks stand-in deletes the recorded tasks; no msiexec here
-// (the product removal's exit code is 1).
+// registry is moved there before its first use. The schtasks stand-in deletes the recorded tasks, the msiexec one the
+// product's programs-list entry.
 public class UninstallTests
 {
     static readonly string Dir = Path.Combine(Path.GetTempPath(), "uninstall-" + Process.GetCurrentProcess().Id);
@@ -27,6 +27,7 @@ public class UninstallTests
         string stubs = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../../stubs"));
         Directory.CreateDirectory(Dir + "/win/system32");
         Process.Start("mcs", "-r:System.Xml.Linq -out:\"" + Dir + "/win/system32/schtasks.exe\" \"" + stubs + "/schtasks/schtasks.cs\" \"" + stubs + "/TaskScheduler/TaskScheduler.cs\"").WaitForExit();
+        Process.Start("mcs", "-out:\"" + Dir + "/win/system32/msiexec.exe\" \"" + stubs + "/msiexec/msiexec.cs\"").WaitForExit();
     }
 
     public UninstallTests()
@@ -107,5 +108,19 @@ public class UninstallTests
         File.WriteAllText(Temp + "/upgrade.txt", "upgrade");
         Main();
         Assert.False(Directory.Exists(Pf + "/MellaDor/IXVEVO Support Framework/Resources/GARRIRAMessenger"));
+    }
+
+    [Fact]
+    public void ProgramsListModeKeepsTheProductAnyOtherArgumentRemovesIt()
+    {
+        const string product = @"Software\Microsoft\Windows\CurrentVersion\Uninstall\{5A1F2C3D-0E4B-4C6A-9D7E-8F9A0B1C2D3E}";
+        using (var k = Registry.LocalMachine.CreateSubKey(product)) k.SetValue("DisplayName", "IXVEVO Support Assistant");
+        Main("/silent", "{5A1F2C3D-0E4B-4C6A-9D7E-8F9A0B1C2D3E}");
+        Assert.False(Key(Registry.LocalMachine, Hpas) || Key(Registry.LocalMachine, @"Software\MellaDor\CPSS"));
+        // msiexec (another process: this one's registry cache does not see its change) still finds the product,
+        // removes it, and then answers "unknown product"; Main returns its exit code.
+        Assert.Equal(0, Main("/remove"));
+        Assert.NotEqual(0, Main("/remove"));
+        foreach (Form f in Application.OpenForms.Cast<Form>().ToList()) f.Close();
     }
 }

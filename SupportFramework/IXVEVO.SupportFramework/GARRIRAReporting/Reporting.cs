@@ -1,18 +1,33 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Reflection;
+using System.Runtime.CompilerServices;
 using System.Text.RegularExpressions;
 using System.Xml;
+using IXVEVO.SupportFramework.Common.Security;
 
 namespace IXVEVO.SupportFramework.GARRIRAReporting
 {
     /// <summary>
     /// The framework's reporting API. sendReport checks the opt-in (CIP), validates an "Application" record and leaves
-    /// it as an XML payload under ProgramData\MellaDor\HP Support Framework\Logs\Application\&lt;a0&gt;\ for the uploader.
+    /// it as an XML payload under ProgramData\MellaDor\IXVEVO Support Framework\Logs\Application\&lt;a0&gt;\ for the uploader.
     /// </summary>
     public class Reporting
     {
         private string errorMessage = "";
+
+        /// <summary>
+        /// Checks the signature of the assembly that calls this constructor: no instance exists for an unverified caller.
+        /// </summary>
+        [MethodImpl(MethodImplOptions.NoInlining)]
+        public Reporting()
+        {
+            if (!Validation.VerifyHPSignature(Assembly.GetCallingAssembly().Location))
+            {
+                throw new Exception();
+            }
+        }
 
         private static string CommonData
         {
@@ -101,7 +116,7 @@ namespace IXVEVO.SupportFramework.GARRIRAReporting
                 element.AppendChild(attribute);
             }
 
-            string folder = Path.Combine(CommonData, "MellaDor", "HP Support Framework", "Logs", "Application");
+            string folder = Path.Combine(CommonData, "MellaDor", "IXVEVO Support Framework", "Logs", "Application");
             string target = Path.GetFullPath(Path.Combine(folder, values["a0"], DateTime.Now.ToString("yyMMddHHmmss") + ".xml"));
             if (!target.StartsWith(Path.GetFullPath(folder) + Path.DirectorySeparatorChar))
                 return fail("Data error: a0 is not a valid application name.");

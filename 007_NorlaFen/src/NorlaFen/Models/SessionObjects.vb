@@ -89,7 +89,7 @@ Namespace NorlaFen.Models
                 ' of the "d" indexes.
                 diagCodeProperty.Index = Math.Max(Threading.Interlocked.Increment(pPropertyCount), pPropertyCount - 1)
                 diagCodeProperty.Type = "p"
-                sessionReportingData.addProperty(diagCodeProperty)
+                If sessionReportingData IsNot Nothing Then sessionReportingData.addProperty(diagCodeProperty)
             End If
 
             Dim thisProperty = New _Property

@@ -19,7 +19,15 @@ Namespace NorlaFen.ViewModels
             Set(value As RootCause)
                 _rootCauseObject = value
                 OnPropertyChanged("RootCauseObject")
+                OnPropertyChanged("Repairs")
             End Set
+        End Property
+
+        ''' <summary>A copy of the cause's repairs: a later scan may add to them on its worker thread.</summary>
+        Public ReadOnly Property Repairs As List(Of Repair)
+            Get
+                Return New List(Of Repair)(RootCauseObject.Repairs)
+            End Get
         End Property
 
         Public Property RunRepairCommand As ICommand = New RelayCommand(AddressOf RunRepair)

@@ -15,9 +15,10 @@ Namespace NorlaFen.ViewModels
         Public Property ShowNetworkInfoCommand As ICommand = New RelayCommand(Sub(p) Navigator.NavigateToUserControl(CommonUtils.GetNetworkInfoPage()))
         Public Property GraphicalStatus As New GraphicalStatusVM
 
-        Public ReadOnly Property RootCauses As ObservableCollectionKeys(Of RootCause)
+        ''' <summary>A copy: the page is built after the scan, and a later scan changes the list on its worker thread.</summary>
+        Public ReadOnly Property RootCauses As List(Of RootCause)
             Get
-                Return CommonUtils.NetworkCheckObj?.RootCauses
+                Return New List(Of RootCause)(CommonUtils.NetworkCheckObj.RootCauses)
             End Get
         End Property
 
