@@ -41,7 +41,7 @@ namespace InstallDORDALIO
         /// <summary>Updates are installed without asking (HPHC "Install"="1").</summary>
         internal void SetUpdatesInstallOptin()
         {
-            Registry.LocalMachine.CreateSubKey("Software\\" + Program.InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC").SetValue("Install", "1");
+            Registry.LocalMachine.CreateSubKey("Software\\" + Program.InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC").SetValue("Install", "1");
         }
 
         /// <summary>Unregisters the network check's Internet Explorer plug-in (007's NorlaFenPlugin).</summary>

@@ -237,7 +237,7 @@ namespace InstallDORDALIO
                     LogMessage("Removing previous installation");
 
                     // patch for the case: install newer DORDALIO when current is silent DORDALIO installation
-                    int LhAdmin = (int)Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\GARRIRA").GetValue("LHAdmin", 0);
+                    int LhAdmin = (int)Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA").GetValue("LHAdmin", 0);
                     if (LhAdmin == 1)
                     {
                         Microsoft.Win32.RegistryKey regKeyInstallerProducts = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Installer\\Products", true);
@@ -1024,13 +1024,13 @@ namespace InstallDORDALIO
                 InstallSettings._ProductID = ProductID;
                 if (installSetting != null && installSetting != "")
                 {
-                    Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC", true).SetValue("Install", installSetting);
+                    Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC", true).SetValue("Install", installSetting);
                 }
                 // Send is only ever set to "Yes" here. A previous "No" leaves whatever the new
                 // package wrote.
                 if (isSendEnabled)
                 {
-                    Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC", true).SetValue("Send", "Yes");
+                    Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC", true).SetValue("Send", "Yes");
                 }
 
                 // Schedules are stored in different keys in DORDALIO 6.
@@ -1038,28 +1038,28 @@ namespace InstallDORDALIO
                 {
                     if (sSchedulerTime != null && sSchedulerTime != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC", true).SetValue("RunTime", sSchedulerTime);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC", true).SetValue("RunTime", sSchedulerTime);
                     }
                     if (sSchedulerFrequency != null && sSchedulerFrequency != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC", true).SetValue("Frequency", sSchedulerFrequency);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC", true).SetValue("Frequency", sSchedulerFrequency);
                     }
                     if (installSetting != null && installSetting != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\HPHC", true).SetValue("Install", installSetting);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\HPHC", true).SetValue("Install", installSetting);
                     }
 
                     if (tuneUpRunDay != null && tuneUpRunDay != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunDay", tuneUpRunDay);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunDay", tuneUpRunDay);
                     }
                     if (tuneUpFrequencey != null && tuneUpFrequencey != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("Frequency", tuneUpFrequencey);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("Frequency", tuneUpFrequencey);
                     }
                     if (tuenUpRunTime != null && tuenUpRunTime != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunTime", tuenUpRunTime);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunTime", tuenUpRunTime);
                     }
                 }
             }
@@ -1188,7 +1188,7 @@ namespace InstallDORDALIO
         {
             try
             {
-                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport");
+                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
                 object CM_PCGuard = CM_PCGuardKey.GetValue("Version", "0.0.0.0");
                 return (string)CM_PCGuard;
             }
@@ -1208,7 +1208,7 @@ namespace InstallDORDALIO
                 ObjectQuery productTypeQuery = new ObjectQuery("Select ChassisTypes from Win32_SystemEnclosure");
                 ManagementObjectSearcher productTypeSearcher = new ManagementObjectSearcher(productTypeQuery);
                 ManagementObjectCollection productTypeCollection = productTypeSearcher.Get();
-                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport", true);
+                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport", true);
 
                 // When there are several enclosures the last one read wins. Only the first entry
                 // of each ChassisTypes array is used.

@@ -9,7 +9,7 @@ namespace InstallDORDALIO
 {
     /// <summary>
     /// The installer's settings: the gates, the assistant's folders and registry (HKLM\Software\[Wow6432Node\]
-    /// Velvito-Calmelix\HPActiveSupport, as Program reads it), the settings kept over an upgrade, and the URL protocols.
+    /// MellaDor\HPActiveSupport, where the other parts read it), the settings kept over an upgrade, and the URL protocols.
     /// </summary>
     class csSettings
     {
@@ -30,18 +30,19 @@ namespace InstallDORDALIO
 
         private string keyPath(string subKey)
         {
-            return "Software\\" + str64RegPath + Vendor + "\\HPActiveSupport" + (subKey == "" ? "" : "\\" + subKey);
+            return "Software\\" + str64RegPath + "MellaDor\\HPActiveSupport" + (subKey == "" ? "" : "\\" + subKey);
         }
 
         private string getValue(string subKey, string name)
         {
-            RegistryKey rk = Registry.LocalMachine.OpenSubKey(keyPath(subKey));
-            return rk == null ? "" : Convert.ToString(rk.GetValue(name, ""));
+            using (RegistryKey rk = Registry.LocalMachine.OpenSubKey(keyPath(subKey)))
+                return rk == null ? "" : Convert.ToString(rk.GetValue(name, ""));
         }
 
         private void setValue(string subKey, string name, string value)
         {
-            Registry.LocalMachine.CreateSubKey(keyPath(subKey)).SetValue(name, value);
+            using (RegistryKey rk = Registry.LocalMachine.CreateSubKey(keyPath(subKey)))
+                rk.SetValue(name, value);
         }
 
         private string folder(string subKey, string name, string defaultPath)
@@ -80,12 +81,10 @@ namespace InstallDORDALIO
             return getSystemInformation("SystemManufacturer").IndexOf(Vendor, StringComparison.OrdinalIgnoreCase) < 0;
         }
 
-        /// <summary>The product line (last two characters of the product family) is listed in ExcludedPL.txt beside the installer.</summary>
+        /// <summary>The assistant is only for PCs whose SystemFamily carries a product line (the 11-character "103C_5335KV" form).</summary>
         internal bool IsPLFilteredOut()
         {
-            string filter = System.Windows.Forms.Application.StartupPath + "\\ExcludedPL.txt";
-            string line = new DTOCustom(getProductLineFirst11FromWMI()).ProductLine;
-            return File.Exists(filter) && line != "" && Array.IndexOf(File.ReadAllLines(filter), line) >= 0;
+            return getProductLineFirst11FromWMI().Length < 11;
         }
 
         /// <summary>The assistant (GARRIRA.exe) is running.</summary>
@@ -128,10 +127,11 @@ namespace InstallDORDALIO
             return folder("HPHC", "Path", progFilesPath + "\\MellaDor\\IXVEVO Health Check\\");
         }
 
-        /// <summary>The assistant's program folder (HPActiveSupport "HPTCA"), ending in "\".</summary>
+        /// <summary>The folder of the assistant's program (HPActiveSupport "HPTCA", the GARRIRA.exe that 015 looks for), ending in "\".</summary>
         internal string getHPTCAPath()
         {
-            return folder("", "HPTCA", getMainAppPath());
+            string exe = getValue("", "HPTCA");
+            return exe == "" ? getMainAppPath() : exe.Substring(0, exe.LastIndexOf('\\') + 1);
         }
 
         private RegistryKey productKey()

@@ -1,8 +1,8 @@
 // Stand-in for msiinstaller.exe, the assistant's main package that InstallDORDALIO.exe (002) starts from its own folder
 // with the msi arguments and /Verbose"<log>". It exits with MSIINSTALLER_EXITCODE (default 0) and writes that log.
-// On 0 or 3010 it installs what the installer builds on: HKLM\Software\[Wow6432Node\]Velvito-Calmelix\HPActiveSupport
-// (Version = MSIINSTALLER_VERSION or 7.6.0.0, Path, HPTCA) with HPHC and GARRIRA(\Tune-up), the programs-list entry
-// "IXVEVO Support Assistant" (found by product code), and the framework folder, into which it copies the Package
+// On 0 or 3010 it installs what the installer builds on: HKLM\Software\[Wow6432Node\]MellaDor\HPActiveSupport
+// (Version = MSIINSTALLER_VERSION or 7.6.0.0, Path, HPTCA = its GARRIRA.exe) with HPHC and GARRIRA(\Tune-up), the
+// programs-list entry "IXVEVO Support Assistant" (found by product code), and the framework folder, into which it copies the Package
 // folder beside it when there is one (the package's files).
 using System;
 using System.IO;
@@ -27,11 +27,11 @@ static class MsiInstaller
 
         if (exitCode == 0 || exitCode == 3010)
         {
-            string asKey = "Software\\" + wow + "Velvito-Calmelix\\HPActiveSupport";
+            string asKey = "Software\\" + wow + "MellaDor\\HPActiveSupport";
             RegistryKey hpas = Registry.LocalMachine.CreateSubKey(asKey);
             hpas.SetValue("Version", version);
             hpas.SetValue("Path", mainApp);
-            hpas.SetValue("HPTCA", mainApp);
+            hpas.SetValue("HPTCA", mainApp + "GARRIRA.exe");
             Registry.LocalMachine.CreateSubKey(asKey + "\\HPHC").SetValue("Path", programFiles + "\\MellaDor\\IXVEVO Health Check\\");
             Registry.LocalMachine.CreateSubKey(asKey + "\\GARRIRA\\Tune-up");
             RegistryKey product = Registry.LocalMachine.CreateSubKey("Software\\" + wow + "Microsoft\\Windows\\CurrentVersion\\Uninstall\\" + ProductCode);

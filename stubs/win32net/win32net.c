@@ -1,7 +1,8 @@
 /* Stand-in on Linux for the Windows network calls of 007 NorlaFen, reached through Mono dllmaps in NorlaFen.exe.config:
    wininet InternetGetConnectedState, iphlpapi SendARP, dnsapi DnsFlushResolverCache, and the vendor's NDF wrapper
    HPNDFInterface.dll (Windows Network Diagnostics: DiagnoseIncident, GetRootCauseInfo, GetRepairInfo, RepairIncident,
-   CloseAndCleanupIncident). Connection state and ARP come from /proc/net/route and /proc/net/arp. The diagnosis checks
+   CloseAndCleanupIncident). Connection state comes from the route table (/proc/net/route, or the file in that layout
+   that the run names in IXVEVO_ROUTES) and ARP from /proc/net/arp. The diagnosis checks
    what Linux can: no default gateway; the host of the URL to test does not resolve; it does not answer on port 80.
    NDF repairs cannot run here, so RepairIncident reports failure.
    Build: gcc -shared -fPIC -o libixwin32net.so win32net.c */
@@ -43,7 +44,8 @@ static int foundCount;
 static int HasDefaultGateway(void)
 {
     char line[256], iface[64]; unsigned dest, gw, flags; int ok = 0;
-    FILE *f = fopen("/proc/net/route", "r");
+    const char *routes = getenv("IXVEVO_ROUTES");
+    FILE *f = fopen(routes && *routes ? routes : "/proc/net/route", "r");
     if (!f) return 0;
     while (fgets(line, sizeof line, f))
         if (sscanf(line, "%63s %x %x %x", iface, &dest, &gw, &flags) == 4 && dest == 0 && (flags & 3) == 3) ok = 1;

@@ -84,7 +84,7 @@ public class InstallTests : IDisposable
         Assert.Contains("Exit code: 0", log);
         Assert.EndsWith(@"\Resources\HPVideoCheck\HPVideoCheck.exe"" ""%1""", Reg(@"ClassesRoot\HPVideoCheck\shell\open\command", ""));
         Assert.Equal("0", Reg(@"LocalMachine\Software\Microsoft\Internet Explorer\ProtocolExecute\NorlaFen", "WarnOnOpen"));
-        Assert.Equal("103C_5335KV", Reg(@"LocalMachine\Software\Velvito-Calmelix\HPActiveSupport", "ProductLine"));
+        Assert.Equal("103C_5335KV", Reg(@"LocalMachine\Software\MellaDor\HPActiveSupport", "ProductLine"));
         Assert.True(File.Exists(Path.Combine(Run, "ProgramData/MellaDor/IXVEVO Support Framework/Resources/GARRIRAMessenger/GARRIRAMsgrStatus.xml")));
         Assert.True(File.Exists(Path.Combine(Run, "User/Desktop/IXVEVO Support Assistant.lnk")));
     }
@@ -108,6 +108,7 @@ public class InstallTests : IDisposable
         Assert.Contains("Exit code: 3010", Log());
         Assert.Contains("GARRIRA.exe /Reboot", File.ReadAllText(Path.Combine(Run, "Temp/GARRIRA.txt")));
         Assert.Contains("Analysis Frequency: 2", Log());
+        Assert.Equal("2", Reg(@"LocalMachine\Software\MellaDor\HPActiveSupport\HPHC", "Frequency"));
         Assert.Contains("upgrade.txt exists", Log("DORDALIO_Uninstall_*.txt"));
         Assert.False(File.Exists(Path.Combine(Run, "Temp/upgrade.txt")));
     }
@@ -121,6 +122,7 @@ public class InstallTests : IDisposable
         Assert.True(File.GetLastWriteTime(status) >= started);
         Assert.Equal("0", File.ReadAllText(status).Trim());
         Assert.Matches(@"LHAdmin\.exe.* -a", output);
+        Assert.Equal("1", Reg(@"LocalMachine\Software\MellaDor\HPActiveSupport\GARRIRA", "LHAdmin"));
         Assert.False(File.Exists(Path.Combine(Run, "User/Desktop/IXVEVO Support Assistant.lnk")));
     }
 

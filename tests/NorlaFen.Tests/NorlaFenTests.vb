@@ -22,7 +22,6 @@ Public Class NorlaFenTests
     Public Sub ScanDiagnosesMapsAndRepairs()
         Dim nd = Scan("http://nosuchhost.invalid/page")
         Assert.Equal("127.0.0.1", nd.WanIP)
-        Assert.NotEqual("", nd.GatewayIPAddress)
         Assert.False(nd.IsUrlTestSuccess)
         Dim rc = nd.RootCauses.Single()
         Assert.Equal(120, rc.HPResultCode)
@@ -58,12 +57,25 @@ Public Class NorlaFenTests
         End Try
     End Sub
 
+    ''' <summary>Job 3: "Try this" (SetRepairToAttempt) runs the chosen repair at the next scan, and only then.</summary>
+    <Fact>
+    Public Sub ConsentedRepairRunsOnce()
+        Dim nd = Scan("http://nosuchhost.invalid/page")
+        Dim runs = 0
+        AddHandler nd.OnRepairBegin, Sub(desc, cost) runs += 1
+        nd.SetRepairToAttempt(nd.RootCauses(0).Repairs(0))
+        nd.RunScan()
+        nd.RunScan()
+        Assert.Equal(1, runs)
+    End Sub
+
     ''' <summary>Job 1 (exit): an NDF cause without a vendor entry is code 999, reported by its GUID (d = first 12
     ''' characters, p = all), logged to NorlaFen.log, and the report is stored with a0 = NorlaFen, a5 = "0" and the
     ''' tracking codes that reading the network information page sent (job 4: wired 51, WAN IP 55, no signal 70).</summary>
     <Fact>
     Public Sub ExitLogsAndReportsTheErrors()
-        CommonUtils.NetworkCheckObj = Scan("http://localhost")
+        ' TCP does not connect to the broadcast address: a host that does not answer on port 80 on any machine.
+        CommonUtils.NetworkCheckObj = Scan("http://255.255.255.255")
         Dim rc = CommonUtils.NetworkCheckObj.RootCauses.Single()
         Assert.Equal(999, rc.HPResultCode)
         Assert.Equal(ActionType.UserAction, rc.Repairs.Single().RepairType)

@@ -4,7 +4,8 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' One isolated machine per test run, set before the first registry use: Mono's registry and ProgramData under a
 ''' temp folder, UI language en-US, reporting opted in (CIP.ini = 1), the test root trusted (for the signed
-''' NorlaFen.exe), and the stand-in web server as http_proxy.
+''' NorlaFen.exe), a route table with a default route for the network stand-in (the machine's may have none), and
+''' the stand-in web server on a free port as http_proxy.
 ''' </summary>
 Public Module TestEnv
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "nf-tests-" & Guid.NewGuid().ToString("N"))
@@ -15,11 +16,16 @@ Public Module TestEnv
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Root, "registry"))
         Environment.SetEnvironmentVariable("ProgramData", Root)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"))
+        File.WriteAllText(Path.Combine(Root, "route"), "Iface Destination Gateway Flags" & vbLf & "eth0 00000000 0100000A 0003" & vbLf)
+        Environment.SetEnvironmentVariable("IXVEVO_ROUTES", Path.Combine(Root, "route"))
         Dim certmgr = Process.Start(New ProcessStartInfo("certmgr", "-add -c Trust """ & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "certs", "TestRoot.cer") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         certmgr.StandardOutput.ReadToEnd()
         Registry.LocalMachine.CreateSubKey("Software\MellaDor\HPActiveSupport\HPHC").SetValue("Lang", "en-US")
         Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "web")
-        Dim port = New Random().Next(20000, 40000)
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
         IxStubs.StubWebServer.Start(port, web)
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
     End Sub
