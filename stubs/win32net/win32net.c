@@ -3,7 +3,7 @@
    HPNDFInterface.dll (Windows Network Diagnostics: DiagnoseIncident, GetRootCauseInfo, GetRepairInfo, RepairIncident,
    CloseAndCleanupIncident). Connection state comes from the route table (/proc/net/route, or the file in that layout
    that the run names in IXVEVO_ROUTES) and ARP from /proc/net/arp. The diagnosis checks
-   what Linux can: no default gateway; the host of the URL to test does not resolve; it does not answer on port 80.
+   what Linux can: no default gateway; the host of the URL to test does not resolve; it does not answer on its port (80 unless the URL names one).
    NDF repairs cannot run here, so RepairIncident reports failure.
    Build: gcc -shared -fPIC -o libixwin32net.so win32net.c */
 #include <stdio.h>
@@ -84,16 +84,16 @@ int DnsFlushResolverCache(void)
 
 int DiagnoseIncident(int incidentType, const char16_t *additionalInfo, int *rootCauseCount, int createNew)
 {
-    char url[512] = "", *host, *end;
+    char url[512] = "", port[8] = "80", *host, *end;
     for (int i = 0; additionalInfo && additionalInfo[i] && i < 511; i++) url[i] = (char)additionalInfo[i], url[i + 1] = 0;
     foundCount = 0;
     if (!HasDefaultGateway()) found[foundCount++] = known[0];
     else if (url[0]) {
         host = strstr(url, "://") ? strstr(url, "://") + 3 : url;
-        if ((end = strpbrk(host, "/:?"))) *end = 0;
+        if ((end = strpbrk(host, "/:?"))) { if (*end == ':') snprintf(port, sizeof port, "%d", atoi(end + 1)); *end = 0; }
         struct addrinfo hints = {0}, *ai = NULL;
         hints.ai_family = AF_INET; hints.ai_socktype = SOCK_STREAM;
-        if (getaddrinfo(host, "80", &hints, &ai) != 0) found[foundCount++] = known[1];
+        if (getaddrinfo(host, port, &hints, &ai) != 0) found[foundCount++] = known[1];
         else {
             int s = socket(AF_INET, SOCK_STREAM, 0);
             struct timeval tv = {3, 0};

@@ -74,8 +74,12 @@ Public Class NorlaFenTests
     ''' tracking codes that reading the network information page sent (job 4: wired 51, WAN IP 55, no signal 70).</summary>
     <Fact>
     Public Sub ExitLogsAndReportsTheErrors()
-        ' TCP does not connect to the broadcast address: a host that does not answer on port 80 on any machine.
-        CommonUtils.NetworkCheckObj = Scan("http://255.255.255.255")
+        ' A port of this machine that nothing listens on: the host does not answer.
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        CommonUtils.NetworkCheckObj = Scan("http://localhost:" & port)
         Dim rc = CommonUtils.NetworkCheckObj.RootCauses.Single()
         Assert.Equal(999, rc.HPResultCode)
         Assert.Equal(ActionType.UserAction, rc.Repairs.Single().RepairType)
