@@ -1,34 +1,15 @@
 using System;
-using System.Windows.Input;
 
 namespace IXVEVO.SupportFramework.UI.ViewModel
 {
     /// <summary>
-    /// A command that hands its parameter to an action; always enabled.
+    /// A command that hands its parameter to an action; always enabled (the untyped DelegateCommand).
     /// </summary>
-    public class RelayCommand : ICommand
+    public class RelayCommand : DelegateCommand<object>
     {
-        private readonly Action<object> _execute;
-
         public RelayCommand(Action<object> execute)
+            : base(execute)
         {
-            _execute = execute;
-        }
-
-        public event EventHandler CanExecuteChanged
-        {
-            add { CommandManager.RequerySuggested += value; }
-            remove { CommandManager.RequerySuggested -= value; }
-        }
-
-        public bool CanExecute(object parameter)
-        {
-            return true;
-        }
-
-        public void Execute(object parameter)
-        {
-            _execute(parameter);
         }
     }
 }
