@@ -1,45 +1,20 @@
 using System;
-using System.IO;
-using System.Linq;
 using IXVEVO.BasicDiags.Models;
 using Microsoft.Win32;
 using Xunit;
 
-[assembly: CollectionBehavior(DisableTestParallelization = true)]
-
-// The model runs against the AVerTVDiag.exe stand-in; registry and ProgramData are folders of this run.
+// The model runs against the AVerTVDiag.exe stand-in (BasicDiagsRun).
 public class TvTunerCheckDiagTests : IDisposable
 {
-    static readonly string Run = Path.Combine(Path.GetTempPath(), "tvtuner-" + Guid.NewGuid().ToString("N"));
-
-    static TvTunerCheckDiagTests()
-    {
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Run, "registry"));
-        Environment.SetEnvironmentVariable("ProgramData", Run);
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Run, "config"));
-        System.Diagnostics.Process.Start("certmgr", "-add -c Trust \"" + Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/certs/TestRoot.cer")) + "\"").WaitForExit();
-        string bin = AppDomain.CurrentDomain.BaseDirectory;
-        File.Copy(Path.Combine(bin, "VendorDiag.exe"), Path.Combine(bin, "AVerTVDiag.exe"), true);
-        Directory.CreateDirectory(Path.Combine(Run, "MellaDor", "HP Ceement"));
-        File.WriteAllText(Path.Combine(Run, "MellaDor", "HP Ceement", "CIP.ini"), "1");
-    }
+    static TvTunerCheckDiagTests() => BasicDiagsRun.Init("AVerTVDiag.exe");
 
     public void Dispose()
     {
         Registry.CurrentUser.DeleteSubKeyTree(@"Software\TunerVendor", false);
-        Registry.LocalMachine.DeleteSubKeyTree("Software", false);
-        Directory.Delete(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework"), true);
+        BasicDiagsRun.Clean();
     }
 
-    // Runs the check and returns the a5 (result) of the usage report it left.
-    static string RunCheck(string toolOutput)
-    {
-        Environment.SetEnvironmentVariable("VENDOR_DIAG_OUTPUT", toolOutput);
-        BasicDiagsModelBase.TCResults = new BasicDiagsResultsData();
-        new TvTunerCheckDiag().RunDiagnostic();
-        string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework", "Logs", "Application", "HPTVTunerCheck")).Single();
-        return System.Xml.Linq.XDocument.Load(report).Descendants("attribute").Single(a => (string)a.Attribute("name") == "a5").Attribute("value").Value;
-    }
+    static string RunCheck(string toolOutput) => BasicDiagsRun.RunCheck("HPTVTunerCheck", new TvTunerCheckDiag(), toolOutput);
 
     [Fact]
     public void PassReportsZero()
