@@ -11,7 +11,7 @@ namespace InstallDORDALIO
     /// </summary>
     class HelpAndSupport
     {
-        private static string KeyPath
+        internal static string KeyPath
         {
             get { return "Software\\" + Program.InstallSettings.str64RegPath + "Velvito-Calmelix\\HelpAndSupport"; }
         }

@@ -76,7 +76,7 @@ namespace InstallDORDALIO
         /// <summary>Help and Support opens in its simple mode.</summary>
         internal void SetSimpleModeHelpandSupport()
         {
-            Registry.LocalMachine.CreateSubKey("Software\\" + Program.InstallSettings.str64RegPath + "Velvito-Calmelix\\HelpAndSupport").SetValue("SimpleMode", "1");
+            Registry.LocalMachine.CreateSubKey(HelpAndSupport.KeyPath).SetValue("SimpleMode", "1");
         }
     }
 }
