@@ -79,6 +79,12 @@ namespace IxStubs
                 context.Response.StatusCode = 404;
                 return;
             }
+            ReplyFile(context, file);
+        }
+
+        /// <summary>Writes a file as the answer, its body only for GET (for handlers).</summary>
+        public static void ReplyFile(HttpListenerContext context, string file)
+        {
             byte[] body = File.ReadAllBytes(file);
             context.Response.ContentType = "application/octet-stream";
             context.Response.ContentLength64 = body.Length;

@@ -32,10 +32,7 @@ namespace IxStubs.Hosts
                 if (file == null) return false;
             }
             if (!File.Exists(file)) return false;
-            byte[] body = File.ReadAllBytes(file);
-            context.Response.ContentType = "application/octet-stream";
-            context.Response.ContentLength64 = body.Length;
-            if (context.Request.HttpMethod == "GET") context.Response.OutputStream.Write(body, 0, body.Length);
+            StubWebServer.ReplyFile(context, file);
             return true;
         }
     }
