@@ -75,11 +75,7 @@ Public Class NorlaFenTests
     <Fact>
     Public Sub ExitLogsAndReportsTheErrors()
         ' A port of this machine that nothing listens on: the host does not answer.
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        CommonUtils.NetworkCheckObj = Scan("http://localhost:" & port)
+        CommonUtils.NetworkCheckObj = Scan("http://localhost:" & TestEnv.FreePort())
         Dim rc = CommonUtils.NetworkCheckObj.RootCauses.Single()
         Assert.Equal(999, rc.HPResultCode)
         Assert.Equal(ActionType.UserAction, rc.Repairs.Single().RepairType)

@@ -22,14 +22,19 @@ Public Module TestEnv
         certmgr.StandardOutput.ReadToEnd()
         Registry.LocalMachine.CreateSubKey("Software\MellaDor\HPActiveSupport\HPHC").SetValue("Lang", "en-US")
         Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "web")
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort()
         IxStubs.StubWebServer.Start(port, web)
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
     End Sub
 
     Public Sub Init()
     End Sub
+
+    ''' <summary>A port of this machine that nothing listens on.</summary>
+    Public Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
 End Module
