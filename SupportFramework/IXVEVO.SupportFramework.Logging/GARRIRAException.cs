@@ -39,10 +39,8 @@ namespace IXVEVO.SupportFramework.Logging
         /// </summary>
         public void ReportExceptionData()
         {
-            string folder = (Environment.GetEnvironmentVariable("ProgramData") ?? Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData))
-                            + "\\MellaDor\\IXVEVO Support Framework\\Logs";
-            Directory.CreateDirectory(folder);
-            File.AppendAllText(folder + "\\GARRIRAException.log",
+            Directory.CreateDirectory(DebugLogger.LogFolder);
+            File.AppendAllText(Path.Combine(DebugLogger.LogFolder, "GARRIRAException.log"),
                 string.Format("{0:s}\t{1}\t{2}\t{3}\t{4}\r\n{5}\r\n", DateTime.Now, AppDomain.CurrentDomain.FriendlyName, Severity, Type,
                               Message, InnerException == null ? string.Empty : InnerException.ToString()));
         }
