@@ -38,12 +38,7 @@ namespace TaskScheduler
         public void Connect(object serverName = null, object user = null, object domain = null, object password = null) { Directory.CreateDirectory(Root); Connected = true; }
 
         /// <summary>Throws, as the real one does, when the folder does not exist.</summary>
-        public ITaskFolder GetFolder(string path)
-        {
-            var f = new TaskFolder(path);
-            if (!Directory.Exists(f.Dir)) throw new FileNotFoundException("The system cannot find the file specified.", path);
-            return f;
-        }
+        public ITaskFolder GetFolder(string path) { return new TaskFolder("\\").GetFolder(path); }
 
         public ITaskDefinition NewTask(uint flags) { return new TaskDefinition(); }
     }
