@@ -25,7 +25,7 @@ export IXVEVO_WMI="${IXVEVO_WMI:-$IXSTUBS/machine.xml}"
 # The msiexec and schtasks stand-ins (stubs/msiexec, stubs/schtasks) where the code starts them: %windir%\system32.
 mkdir -p "$windir/system32"
 [ "$windir/system32/msiexec.exe" -nt "$IXSTUBS/msiexec/msiexec.cs" ] || mcs -out:"$windir/system32/msiexec.exe" "$IXSTUBS/msiexec/msiexec.cs"
-[ "$windir/system32/schtasks.exe" -nt "$IXSTUBS/schtasks/schtasks.cs" ] || mcs -r:System.Xml.Linq -out:"$windir/system32/schtasks.exe" "$IXSTUBS/schtasks/schtasks.cs" "$IXSTUBS/TaskScheduler/TaskScheduler.cs"
+[ "$windir/system32/schtasks.exe" -nt "$IXSTUBS/schtasks/schtasks.cs" ] && [ "$windir/system32/schtasks.exe" -nt "$IXSTUBS/TaskScheduler/TaskScheduler.cs" ] || mcs -r:System.Xml.Linq -out:"$windir/system32/schtasks.exe" "$IXSTUBS/schtasks/schtasks.cs" "$IXSTUBS/TaskScheduler/TaskScheduler.cs"
 # 010 starts it as %windir%\System32\schtasks (the case and the missing .exe matter here) and as SCHTASKS.exe (stubs/bin).
 [ -e "$windir/System32" ] || ln -s system32 "$windir/System32"; ln -sf schtasks.exe "$windir/system32/schtasks"
 # Stand-in Windows programs started by bare name (stubs/bin: ixbrowser.exe, taskkill.exe) are found through PATH.
@@ -37,7 +37,6 @@ mkdir -p "$IXRUN/tools"
 case ":${LD_LIBRARY_PATH:-}:" in *":$IXRUN/tools:"*) ;; *) export LD_LIBRARY_PATH="$IXRUN/tools${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" ;; esac
 export IXSTUBS
 if [ $# -gt 0 ]; then
-  mkdir -p "$IXRUN/tools"
   [ "$IXRUN/tools/regseed.exe" -nt "$IXSTUBS/RegSeed/RegSeed.cs" ] || mcs -out:"$IXRUN/tools/regseed.exe" "$IXSTUBS/RegSeed/RegSeed.cs"
   for ixseed in "$@"; do mono "$IXRUN/tools/regseed.exe" "$IXSTUBS/seeds/$ixseed.reg" || echo "env.sh: seed $ixseed not applied" >&2; done
 fi
