@@ -15,7 +15,7 @@ export ProgramFiles="$IXRUN/Program Files"
 export LOCALAPPDATA="$IXRUN/LocalAppData" APPDATA="$IXRUN/AppData"
 mkdir -p "$MONO_REGISTRY_PATH" "$ProgramData" "$TEMP" "$windir" "$ProgramFiles" "$LOCALAPPDATA" "$APPDATA"
 # Windows names are case-blind; the code also asks for these spellings.
-export temp="$TEMP" programdata="$ProgramData" programfiles="$ProgramFiles" localAppdata="$LOCALAPPDATA" systemroot="$SystemRoot"
+export temp="$TEMP" programdata="$ProgramData" programfiles="$ProgramFiles" PROGRAMFILES="$ProgramFiles" localAppdata="$LOCALAPPDATA" systemroot="$SystemRoot"
 # Mono takes LocalApplicationData from XDG_DATA_HOME.
 export XDG_DATA_HOME="$LOCALAPPDATA"
 # Stand-ins: the WMI machine description (stubs/System.Management reads IXVEVO_WMI) and registry seeds: with

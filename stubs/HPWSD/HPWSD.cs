@@ -5,7 +5,7 @@
 //                          [description="…"] [shipTo="US"] [error="416"] /></Entitlements>
 // and writes the entitlement XML the checker reads into %LOCALAPPDATA%\MellaDor\IXVEVO Support Framework\Warranty:
 // Entitlement.xml for the product marked pc="true" when no /f is given, else <serial>.xml for each listed serial.
-// A serial missing from the data gets a reply with warning 416 (serial not found). File version 5 (so: "/u HPWC").
+// Serials match without regard to case; a serial missing from the data gets a reply with warning 416 (serial not found). File version 5 (so: "/u HPWC").
 using System;
 using System.IO;
 using System.Linq;
@@ -32,7 +32,7 @@ static class Hpwsd
         {
             string serial = line.Trim().Split(' ')[0];
             if (serial == "") continue;
-            Reply(data.FirstOrDefault(p => (string)p.Attribute("serial") == serial), serial).Save(Path.Combine(outDir, serial + ".xml"));
+            Reply(data.FirstOrDefault(p => string.Equals((string)p.Attribute("serial"), serial, StringComparison.OrdinalIgnoreCase)), serial).Save(Path.Combine(outDir, serial + ".xml"));
         }
         return 0;
     }

@@ -27,6 +27,8 @@ public class UpdateTests
             Environment.SetEnvironmentVariable(v.Split('=')[0], v.Substring(v.IndexOf('=') + 1));
         Run("certmgr", "-add -c Trust " + Stubs + "/certs/TestRoot.cer");
         Run("bash", Stubs + "/updates/make-update-folder.sh " + Dir + "/updates " + Dir + "/HPAS");
+        Directory.CreateDirectory(Res + "ToolA");
+        File.WriteAllText(Res + "ToolA/ToolA.txt", "ToolA 1.0");   // the installed ToolA, replaced by the update
         RegSeed.Apply(Stubs + "/seeds/FenraNix.reg");
         Registry.LocalMachine.OpenSubKey(Key + @"DORDALIOTest\FenraNix", true).SetValue("debug", "False");
         typeof(HelperMethods).Assembly.EntryPoint.Invoke(null, new object[] { new string[0] });
@@ -39,7 +41,7 @@ public class UpdateTests
     [Fact]
     public void ResourceUpdateUnpacksOnlyNewerSignedResourcesThenTranslationsAndConfig()
     {
-        Assert.True(File.Exists(Res + "ToolA/ToolA.txt"));
+        Assert.Equal("ToolA 2.0", File.ReadAllText(Res + "ToolA/ToolA.txt").Trim());
         Assert.False(Directory.Exists(Res + "ToolB"));   // same version as installed: not fetched
         Assert.False(Directory.Exists(Res + "ToolC"));   // altered after signing: not unpacked
         Assert.True(File.Exists(Res + "Translations/de-de/strings_de-DE.txt"));

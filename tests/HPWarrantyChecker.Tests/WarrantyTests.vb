@@ -8,7 +8,7 @@ Public Class WarrantyTests
         TestEnv.Init()
     End Sub
 
-    ''' <summary>J3/J4: the query runs HPWSD.exe for the device, and its XML reply gives the dates and care pack.</summary>
+    ''' <summary>J3/J4: the query runs HPWSD.exe for the cached device, and its XML reply gives the dates and care pack.</summary>
     <Fact>
     Public Sub EntitlementQueryRunsTheToolAndParsesItsReply()
         Dim tool = Path.Combine(Common.DORDALIOPath, "Warranty")
@@ -17,6 +17,8 @@ Public Class WarrantyTests
         File.WriteAllText(Path.Combine(tool, "HPWSD.xml"), "<Entitlements><Product serial=""CNQUERY001"" start=""2025-03-01"" end=""2026-03-01"" carePack=""true""/></Entitlements>")
         Dim dev As New AttachedDevice("PRN", "CZ123A", "CNQUERY001", "Test Printer")
         Assert.False(dev.IsEntitlementAvailable)
+        ' As a /fordevice run takes it from the cache (Mono's registry gives the serial in lower case).
+        dev = CType(DeviceEnumerator.GetAttachedProductsListFromCache()("CNQUERY001"), AttachedDevice)
 
         Assert.True(dev.Warranty.RunESQuery(""))
         Assert.True(dev.Warranty.parseEntitlement(""))
