@@ -42,6 +42,13 @@ Public Class ResourceFileFormatTests
         Assert.Equal("pt-PT", ResourceFileFormat.convertToFiveLetterCode("pt"))
         Assert.Equal("xx-XX", ResourceFileFormat.convertToFiveLetterCode("qq"))
         Assert.Equal("zh-tw", ResourceFileFormat.convertToTwoOrFiveLetterCode("zh-TW"))
+        ' A locale of the suite outside the two-letter set: French (Canada), as a folder name.
+        IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "scLocales", "fr-ca"))
+        IO.File.Copy(IO.Path.Combine(AppContext.BaseDirectory, "example", "de-de", "resources.xml"), IO.Path.Combine(IO.Path.GetTempPath(), "scLocales", "fr-ca", "resources.xml"), True)
+        Dim fr = New ResourceFileFormat(IO.Path.GetTempPath() & "scLocales\fr-ca\resources.xml")
+        Assert.Equal("French (Canada)", fr.localeDesc)
+        Assert.Equal(3084, fr.resources(0).LCID)
+        Assert.Equal("fr-ca", ResourceFileFormat.convertToTwoOrFiveLetterCode("fr-CA"))
         Assert.True(ResourceFileFormat.isValidLocale("pt_BR"))
         Assert.False(ResourceFileFormat.isValidLocale("p1-BR"))
     End Sub
