@@ -14,6 +14,7 @@ static class BasicDiagsRun
 {
     public static readonly string Run = Path.Combine(Path.GetTempPath(), "basicdiags-" + Guid.NewGuid().ToString("N"));
     static readonly string Bin = AppDomain.CurrentDomain.BaseDirectory;
+    static string Tool;
 
     // tool: where the check looks for its tool, under the test's bin folder.
     public static void Init(string tool)
@@ -23,7 +24,8 @@ static class BasicDiagsRun
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Run, "config"));
         System.Diagnostics.Process.Start("certmgr", "-add -c Trust \"" + Path.GetFullPath(Path.Combine(Bin, "../../../../../stubs/certs/TestRoot.cer")) + "\"").WaitForExit();
         Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(Bin, tool)));
-        File.Copy(Path.Combine(Bin, "VendorDiag.exe"), Path.Combine(Bin, tool), true);
+        Tool = Path.Combine(Bin, tool);
+        File.Copy(Path.Combine(Bin, "VendorDiag.exe"), Tool, true);
         Directory.CreateDirectory(Path.Combine(Run, "MellaDor", "HP Ceement"));
         File.WriteAllText(Path.Combine(Run, "MellaDor", "HP Ceement", "CIP.ini"), "1");
     }
@@ -40,7 +42,7 @@ static class BasicDiagsRun
     {
         Environment.SetEnvironmentVariable("VENDOR_DIAG_OUTPUT", toolOutput);
         BasicDiagsModelBase.TCResults = new BasicDiagsResultsData();
-        Task run = Task.Run(() => diag.RunDiagnostic());
+        Task run = Task.Run(() => diag.Run());
         if (cancelAfterMs >= 0)
         {
             Thread.Sleep(cancelAfterMs);
@@ -49,5 +51,19 @@ static class BasicDiagsRun
         run.Wait();
         string report = Directory.GetFiles(Path.Combine(Run, "MellaDor", "IXVEVO Support Framework", "Logs", "Application", app)).Single();
         return System.Xml.Linq.XDocument.Load(report).Descendants("attribute").Single(a => (string)a.Attribute("name") == "a5").Attribute("value").Value;
+    }
+
+    // RunCheck with the check's tool missing, so that it cannot start.
+    public static string RunCheckWithoutTool(string app, BasicDiagsModelBase diag)
+    {
+        File.Move(Tool, Tool + ".off");
+        try
+        {
+            return RunCheck(app, diag, "");
+        }
+        finally
+        {
+            File.Move(Tool + ".off", Tool);
+        }
     }
 }

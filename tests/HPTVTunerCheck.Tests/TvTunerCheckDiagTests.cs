@@ -34,6 +34,13 @@ public class TvTunerCheckDiagTests : IDisposable
     }
 
     [Fact]
+    public void ToolThatCannotStartFails()
+    {
+        Assert.Equal("1", BasicDiagsRun.RunCheckWithoutTool("HPTVTunerCheck", new TvTunerCheckDiag()));
+        Assert.Equal(BasicDiagsResultsData.ResultType.FAIL, BasicDiagsModelBase.TCResults.DiagResultType);
+    }
+
+    [Fact]
     public void TestModeFailsWithSimulatedCodeWithoutTool()
     {
         RegistryKey key = Registry.LocalMachine.CreateSubKey(@"Software\Velvito-Calmelix\CPSS\ActiveCheck");

@@ -58,6 +58,13 @@ public class VideoCheckDiagTests : IDisposable
     }
 
     [Fact]
+    public void ToolThatCannotStartFails()
+    {
+        Assert.Equal("1", BasicDiagsRun.RunCheckWithoutTool("HPVideoCheck", new VideoCheckDiag()));
+        Assert.Equal(BasicDiagsResultsData.ResultType.FAILED, BasicDiagsModelBase.TCResults.DiagResultType);
+    }
+
+    [Fact]
     public void TestModeFailsWithSimulatedCode()
     {
         RegistryKey key = Registry.LocalMachine.CreateSubKey(@"Software\Velvito-Calmelix\CPSS\ActiveCheck");

@@ -42,7 +42,7 @@ namespace IXVEVO.SupportFramework.UI.UserControls.BasicDiags
             _timer = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(250) };
             _timer.Tick += (s, e) => Progress.Value = Math.Min(99, (DateTime.Now - _started).TotalMilliseconds * 100 / _diag.GetDiagDuration());
             _timer.Start();
-            Task.Run(() => _diag.RunDiagnostic()).ContinueWith(t =>
+            Task.Run(() => _diag.Run()).ContinueWith(t =>
             {
                 _timer.Stop();
                 _done = true;

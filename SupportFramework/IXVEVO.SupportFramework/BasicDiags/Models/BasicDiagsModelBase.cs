@@ -24,6 +24,27 @@ namespace IXVEVO.BasicDiags.Models
         public abstract void IssueGarriraException(Exception exMsg);
         public abstract void WriteLoggerMsg(string exMsg);
 
+        /// <summary>
+        /// Runs the diagnostic for the processing screen. An exception that leaves it (its tool cannot start) ends the
+        /// run as the models end a failure: logged and issued, result FAIL handed to the screen, usage report "1".
+        /// </summary>
+        public void Run()
+        {
+            try
+            {
+                RunDiagnostic();
+            }
+            catch (Exception e)
+            {
+                WriteLoggerMsg("Error the Process Start call: " + e.Message);
+                IssueGarriraException(e);
+                TCResults.DiagResultType = BasicDiagsResultsData.ResultType.FAIL;
+                ProcessErrorCode(string.Empty);
+                errorCode = "1";
+                BasicDiagsTestLog.WriteLogMessage("Object Reporting: " + BasicDiagsReporting.sendReportData(resourceName, errorCode));
+            }
+        }
+
         /// <summary>Hands the result in TCResults to the screen.</summary>
         public void UpdateDiagStatus()
         {
