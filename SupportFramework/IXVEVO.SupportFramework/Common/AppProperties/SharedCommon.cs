@@ -43,6 +43,9 @@ namespace IXVEVO.SupportFramework.Common.AppProperties
         }
 
         /// <summary>The product line name, e.g. "Pavilion dv" (HPActiveSupport ProductLine).</summary>
-        public static string ProductLine => ReadSetting("", "ProductLine");
+        public static string ProductLine
+        {
+            get { return ReadSetting("", "ProductLine"); }
+        }
     }
 }

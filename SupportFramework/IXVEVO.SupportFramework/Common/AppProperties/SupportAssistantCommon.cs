@@ -21,13 +21,22 @@ namespace IXVEVO.SupportFramework.Common.AppProperties
         }
 
         /// <summary>The installed version (HPActiveSupport Version).</summary>
-        public static string ApplicationVersion => SharedCommon.ReadSetting("", "Version");
+        public static string ApplicationVersion
+        {
+            get { return SharedCommon.ReadSetting("", "Version"); }
+        }
 
         /// <summary>The configuration version of the GARRIRA content (GARRIRA ConfigVersion).</summary>
-        public static string ConfigVersion => SharedCommon.ReadSetting(@"\GARRIRA", "ConfigVersion");
+        public static string ConfigVersion
+        {
+            get { return SharedCommon.ReadSetting(@"\GARRIRA", "ConfigVersion"); }
+        }
 
         /// <summary>The automatic install option chosen at install time (HPHC Install).</summary>
-        public static string AnalysisAutoInstall => SharedCommon.ReadSetting(@"\HPHC", "Install");
+        public static string AnalysisAutoInstall
+        {
+            get { return SharedCommon.ReadSetting(@"\HPHC", "Install"); }
+        }
 
         /// <summary>The UI language, e.g. "en-US" (HPHC Lang; the current UI culture when unset).</summary>
         public static string UILanguage

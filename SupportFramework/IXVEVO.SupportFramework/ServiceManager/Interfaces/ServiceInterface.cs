@@ -11,7 +11,10 @@ namespace IXVEVO.SupportFramework.ServiceManager.Interfaces
     /// </summary>
     public class ServiceInterface
     {
-        static string ContactOptionKey => @"Software\" + SharedCommon.Set64BitPath() + @"MellaDor\HPActiveSupport\GARRIRA\ContactOption";
+        static string ContactOptionKey
+        {
+            get { return @"Software\" + SharedCommon.Set64BitPath() + @"MellaDor\HPActiveSupport\GARRIRA\ContactOption"; }
+        }
 
         public bool IsServiceStarted()
         {

@@ -67,7 +67,15 @@ namespace IXVEVO.SupportFramework.Utilities.DORDALIORuntime
 
             public Resource GetResource(string name)
             {
-                return ResourceList == null ? null : Array.Find(ResourceList, r => string.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase));
+                if (ResourceList != null)
+                {
+                    foreach (Resource r in ResourceList)
+                    {
+                        if (string.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase))
+                            return r;
+                    }
+                }
+                return null;
             }
 
             public class Resource
