@@ -1,5 +1,5 @@
 using System;
-using System.Threading.Tasks;
+using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Threading;
@@ -22,7 +22,7 @@ namespace IXVEVO.SupportFramework.UI.UserControls.BasicDiags
         public BasicDiagsProcessing()
         {
             InitializeComponent();
-            Loaded += (s, e) => Start();
+            Loaded += new RoutedEventHandler(Start);
         }
 
         private static string T(string key)
@@ -30,27 +30,47 @@ namespace IXVEVO.SupportFramework.UI.UserControls.BasicDiags
             return Translations.Instance.GetTranslationFromKey(key);
         }
 
-        private void Start()
+        private void Start(object sender, RoutedEventArgs e)
         {
             if (_diag != null)
                 return;
             _diag = (BasicDiagsModelBase)Application.Current.Properties["diagObj"];
-            _diag.DiagStatusUpdated += (s, e) => Dispatcher.BeginInvoke(new Action(ShowResult));
+            _diag.DiagStatusUpdated += new EventHandler(Diag_DiagStatusUpdated);
             StatusText.Text = T("BasicDiags_Running");
             ActionButton.Content = T("GLB_CancelButtonText");
             _started = DateTime.Now;
             _timer = new DispatcherTimer { Interval = TimeSpan.FromMilliseconds(250) };
-            _timer.Tick += (s, e) => Progress.Value = Math.Min(99, (DateTime.Now - _started).TotalMilliseconds * 100 / _diag.GetDiagDuration());
+            _timer.Tick += new EventHandler(Timer_Tick);
             _timer.Start();
-            Task.Run(() => _diag.Run()).ContinueWith(t =>
-            {
-                _timer.Stop();
-                _done = true;
-                Progress.Value = 100;
-                ShowResult();
-                ActionButton.IsEnabled = true;
-                ActionButton.Content = T("GLB_Close");
-            }, TaskScheduler.FromCurrentSynchronizationContext());
+            BackgroundWorker bw = new BackgroundWorker();
+            bw.DoWork += new DoWorkEventHandler(bw_DoWork);
+            bw.RunWorkerCompleted += new RunWorkerCompletedEventHandler(bw_RunWorkerCompleted);
+            bw.RunWorkerAsync();
+        }
+
+        private void Diag_DiagStatusUpdated(object sender, EventArgs e)
+        {
+            Dispatcher.BeginInvoke(new Action(ShowResult));
+        }
+
+        private void Timer_Tick(object sender, EventArgs e)
+        {
+            Progress.Value = Math.Min(99, (DateTime.Now - _started).TotalMilliseconds * 100 / _diag.GetDiagDuration());
+        }
+
+        private void bw_DoWork(object sender, DoWorkEventArgs e)
+        {
+            _diag.Run();
+        }
+
+        private void bw_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
+        {
+            _timer.Stop();
+            _done = true;
+            Progress.Value = 100;
+            ShowResult();
+            ActionButton.IsEnabled = true;
+            ActionButton.Content = T("GLB_Close");
         }
 
         private void ShowResult()

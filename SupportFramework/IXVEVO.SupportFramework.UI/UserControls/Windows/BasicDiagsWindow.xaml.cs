@@ -1,3 +1,4 @@
+using System;
 using System.Reflection;
 using System.Windows;
 using System.Windows.Controls;
@@ -16,8 +17,13 @@ namespace IXVEVO.SupportFramework.UI.UserControls.Windows
         {
             InitializeComponent();
             Title = Assembly.GetEntryAssembly().GetName().Name;
-            Navigator.NavigationUpdated += (s, e) => PageHost.Content = Navigator.CurrentUserControl;
+            Navigator.NavigationUpdated += new EventHandler(HandleNavigationEvent);
             Navigator.NavigateToUserControl(Application.Current.Properties["StartupScreen"] as UserControl ?? new BasicDiagsProcessing());
+        }
+
+        private void HandleNavigationEvent(object sender, EventArgs e)
+        {
+            PageHost.Content = Navigator.CurrentUserControl;
         }
     }
 }
