@@ -32,15 +32,15 @@ Namespace NorlaFen.ViewModels
         Private Sub Scan()
             _diag.RunScan()
             _diag = Nothing
-            _dispatcher.BeginInvoke(Sub() Navigator.NavigateToUserControl(CommonUtils.GetResultsPage()))
+            _dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(Sub() Navigator.NavigateToUserControl(CommonUtils.GetResultsPage())))
         End Sub
 
         Private Sub AddStep(textKey As String, Optional isRepair As Boolean = False, Optional duration As Integer = 0)
-            _dispatcher.BeginInvoke(Sub() Steps.Add(New DiagStep(Translations.Instance.GetTranslationFromKey(textKey), DiagStatus.Running, isRepair, duration)))
+            _dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(Sub() Steps.Add(New DiagStep(Translations.Instance.GetTranslationFromKey(textKey), DiagStatus.Running, isRepair, duration))))
         End Sub
 
         Private Sub EndStep(succeeded As Boolean)
-            _dispatcher.BeginInvoke(Sub() If Steps.Count > 0 Then Steps(Steps.Count - 1).Status = If(succeeded, DiagStatus.Passed, DiagStatus.Failed))
+            _dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(Sub() If Steps.Count > 0 Then Steps(Steps.Count - 1).Status = If(succeeded, DiagStatus.Passed, DiagStatus.Failed)))
         End Sub
 
         Private Sub OnUpdateStatusBegin() Handles _diag.OnUpdateStatusBegin
