@@ -103,11 +103,14 @@ Public Class NorlaFenTests
         Assert.Equal(NetworkDiag.testUrlStatus.Failure, nd.TestUrl("http://www.vendor.example/missing"))
     End Sub
 
-    ''' <summary>Job 1 (start): "norlafen:launch?url=" gives the URL to test and launch point 62; /P overrides it.</summary>
+    ''' <summary>Job 1 (start): "norlafen:launch?url=" gives the URL to test and launch point 62; /P overrides it.
+    ''' Job 3: the test page, and the new one after Recheck, test that URL (cause 120, then FlushDNS) and end every
+    ''' step (status, diagnosis, repair, status).</summary>
     <Theory>
     <InlineData("NorlaFen:Launch?URL=http://a.example/b?c=d", "http://a.example/b?c=d|62")>
     <InlineData("norlafen:launch?url=x /P 12", "x|12")>
     <InlineData("/P notanumber", "|0")>
+    <InlineData("norlafen:launch?url=http://nosuchhost.invalid/page recheck", "120 Passed,Passed,Passed,Passed|120 Passed,Passed,Passed,Passed")>
     Public Sub CommandLineGivesUrlAndLaunchPoint(args As String, expected As String)
         Dim p = Process.Start(New ProcessStartInfo("mono", """" & GetType(Harness).Assembly.Location & """ " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Assert.Equal(expected, p.StandardOutput.ReadToEnd())

@@ -8,9 +8,10 @@ Imports NorlaFen.NorlaFen.Models
 
 Namespace NorlaFen.ViewModels
     ''' <summary>
-    ''' View model of the test page. The first page creates CommonUtils.NetworkCheckObj with the URL of a
-    ''' "norlafen:launch?url=" start; every page runs NetworkDiag.RunScan on a worker thread, lists the scan's
-    ''' steps from its events, and then shows the Results page.
+    ''' View model of the test page. The first page creates CommonUtils.NetworkCheckObj; every page hands it the URL
+    ''' of a "norlafen:launch?url=" start (Recheck's ResetCauses clears it), runs NetworkDiag.RunScan on a worker
+    ''' thread, lists the scan's steps from its events, marks those still running as passed when the scan ends, and
+    ''' then shows the Results page.
     ''' </summary>
     Public Class TestRunningVM
         Inherits ViewModelBase
@@ -22,8 +23,8 @@ Namespace NorlaFen.ViewModels
         Public Sub New()
             If CommonUtils.NetworkCheckObj Is Nothing Then
                 CommonUtils.NetworkCheckObj = New NetworkDiag
-                CommonUtils.NetworkCheckObj.hostOrURLToTest = CommonUtils.GetUrlFromProtocolLaunch()
             End If
+            CommonUtils.NetworkCheckObj.hostOrURLToTest = CommonUtils.GetUrlFromProtocolLaunch()
             _diag = CommonUtils.NetworkCheckObj
             Dim scanThread As New Threading.Thread(AddressOf Scan) With {.IsBackground = True}
             scanThread.Start()
@@ -32,7 +33,14 @@ Namespace NorlaFen.ViewModels
         Private Sub Scan()
             _diag.RunScan()
             _diag = Nothing
-            _dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(Sub() Navigator.NavigateToUserControl(CommonUtils.GetResultsPage())))
+            _dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(
+                Sub()
+                    ' A diagnosis that finds nothing, or whose repairs follow it, raises no end event.
+                    For Each openStep In Steps
+                        If openStep.Status = DiagStatus.Running Then openStep.Status = DiagStatus.Passed
+                    Next
+                    Navigator.NavigateToUserControl(CommonUtils.GetResultsPage())
+                End Sub))
         End Sub
 
         Private Sub AddStep(textKey As String, Optional isRepair As Boolean = False, Optional duration As Integer = 0)
