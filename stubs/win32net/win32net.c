@@ -3,7 +3,9 @@
    HPNDFInterface.dll (Windows Network Diagnostics: DiagnoseIncident, GetRootCauseInfo, GetRepairInfo, RepairIncident,
    CloseAndCleanupIncident). Connection state comes from the route table (/proc/net/route, or the file in that layout
    that the run names in IXVEVO_ROUTES) and ARP from /proc/net/arp. The diagnosis checks
-   what Linux can: no default gateway; the host of the URL to test does not resolve; it does not answer on its port (80 unless the URL names one).
+   what Linux can: no default gateway (for the interface of the adapter that the WMI stand-in's machine description,
+   IXVEVO_WMI, configures without DefaultIPGateway); the host of the URL to test does not resolve; it does not answer
+   on its port (80 unless the URL names one).
    NDF repairs cannot run here, so RepairIncident reports failure.
    Build: gcc -shared -fPIC -o libixwin32net.so win32net.c */
 #include <stdio.h>
@@ -53,6 +55,25 @@ static int HasDefaultGateway(void)
     return ok;
 }
 
+/* The GUID of the first Win32_NetworkAdapterConfiguration in IXVEVO_WMI with no DefaultIPGateway; all zero if none. */
+static GUID AdapterWithoutGateway(void)
+{
+    static char xml[65536]; GUID g = {0}; char *obj = xml, *end, *id;
+    const char *wmi = getenv("IXVEVO_WMI");
+    FILE *f = wmi && *wmi ? fopen(wmi, "r") : NULL;
+    if (!f) return g;
+    xml[fread(xml, 1, sizeof xml - 1, f)] = 0;
+    fclose(f);
+    while ((obj = strstr(obj, "\"Win32_NetworkAdapterConfiguration\"")) && (end = strstr(obj, "</object>"))) {
+        *end = 0;
+        if (!strstr(obj, "\"DefaultIPGateway\"") && (id = strstr(obj, "\"SettingID\">")) &&
+            sscanf(id + 12, "{%8x-%4hx-%4hx-%2hhx%2hhx-%2hhx%2hhx%2hhx%2hhx%2hhx%2hhx}", &g.d1, &g.d2, &g.d3, &g.d4[0],
+                   &g.d4[1], &g.d4[2], &g.d4[3], &g.d4[4], &g.d4[5], &g.d4[6], &g.d4[7]) == 11) break;
+        obj = end + 1;
+    }
+    return g;
+}
+
 int InternetGetConnectedState(int *flags, int reserved)
 {
     int ok = HasDefaultGateway();
@@ -87,8 +108,10 @@ int DiagnoseIncident(int incidentType, const char16_t *additionalInfo, int *root
     char url[512] = "", port[8] = "80", *host, *end;
     for (int i = 0; additionalInfo && additionalInfo[i] && i < 511; i++) url[i] = (char)additionalInfo[i], url[i + 1] = 0;
     foundCount = 0;
-    if (!HasDefaultGateway()) found[foundCount++] = known[0];
-    else if (url[0]) {
+    if (!HasDefaultGateway()) {
+        found[foundCount] = known[0];
+        found[foundCount++].interfaceID = AdapterWithoutGateway();
+    } else if (url[0]) {
         host = strstr(url, "://") ? strstr(url, "://") + 3 : url;
         if ((end = strpbrk(host, "/:?"))) { if (*end == ':') snprintf(port, sizeof port, "%d", atoi(end + 1)); *end = 0; }
         struct addrinfo hints = {0}, *ai = NULL;

@@ -32,6 +32,31 @@ Public Class NorlaFenTests
         Assert.True(nd.IsConnected)
     End Sub
 
+    ''' <summary>Job 2 without a default route: the NDF cause "no default gateway" (vendor code 110) names the adapter
+    ''' that the machine description configures without one; its automatic renewal runs on it, named in the texts.</summary>
+    <Fact>
+    Public Sub NoGatewayCauseRenewsTheAdapter()
+        Dim routes = Environment.GetEnvironmentVariable("IXVEVO_ROUTES")
+        File.WriteAllText(Path.Combine(TestEnv.Root, "route-nogateway"), "Iface Destination Gateway Flags" & vbLf)
+        Environment.SetEnvironmentVariable("IXVEVO_ROUTES", Path.Combine(TestEnv.Root, "route-nogateway"))
+        Dim nd As New NetworkDiag
+        Try
+            ' The renewal brings the default route back.
+            AddHandler nd.OnRepairEnd, Sub(succeeded) Environment.SetEnvironmentVariable("IXVEVO_ROUTES", routes)
+            nd.RunScan()
+            Dim rc = nd.RootCauses.Single()
+            Assert.Equal(110, rc.HPResultCode)
+            Assert.Equal("The adapter Gigabit Ethernet Adapter has no default gateway, so it cannot reach the Internet.", rc.HPDescription)
+            Assert.Equal("Renew the network address of Gigabit Ethernet Adapter", rc.Repairs(0).HPActionDescription)
+            Assert.True(rc.Repairs(0).RepairSucceeded)
+            Assert.True(nd.IsConnected)
+        Finally
+            Environment.SetEnvironmentVariable("IXVEVO_ROUTES", routes)
+            ' As Recheck does: the vendor repairs are shared by the causes of one check only.
+            nd.ResetCauses()
+        End Try
+    End Sub
+
     ''' <summary>Job 5: SimulateErrorN gives vendor causes without NDF; with PerformRepairs unset, repairs are
     ''' simulated; the first that works ends the repairs; placeholders get the adapter's name.</summary>
     <Fact>

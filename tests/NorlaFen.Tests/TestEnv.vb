@@ -4,8 +4,9 @@ Imports Microsoft.Win32
 ''' <summary>
 ''' One isolated machine per test run, set before the first registry use: Mono's registry and ProgramData under a
 ''' temp folder, UI language en-US, reporting opted in (CIP.ini = 1), the test root trusted (for the signed
-''' NorlaFen.exe), a route table with a default route for the network stand-in (the machine's may have none), and
-''' the stand-in web server on a free port as http_proxy.
+''' NorlaFen.exe), a route table with a default route for the network stand-in (the machine's may have none), the
+''' sample machine for WMI and that stand-in (stubs/machine.xml), and the stand-in web server on a free port as
+''' http_proxy.
 ''' </summary>
 Public Module TestEnv
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "nf-tests-" & Guid.NewGuid().ToString("N"))
@@ -18,12 +19,13 @@ Public Module TestEnv
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"))
         File.WriteAllText(Path.Combine(Root, "route"), "Iface Destination Gateway Flags" & vbLf & "eth0 00000000 0100000A 0003" & vbLf)
         Environment.SetEnvironmentVariable("IXVEVO_ROUTES", Path.Combine(Root, "route"))
-        Dim certmgr = Process.Start(New ProcessStartInfo("certmgr", "-add -c Trust """ & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "certs", "TestRoot.cer") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim stubs = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs")
+        Environment.SetEnvironmentVariable("IXVEVO_WMI", Path.Combine(stubs, "machine.xml"))
+        Dim certmgr = Process.Start(New ProcessStartInfo("certmgr", "-add -c Trust """ & Path.Combine(stubs, "certs", "TestRoot.cer") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         certmgr.StandardOutput.ReadToEnd()
         Registry.LocalMachine.CreateSubKey("Software\MellaDor\HPActiveSupport\HPHC").SetValue("Lang", "en-US")
-        Dim web = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "web")
         Dim port = FreePort()
-        IxStubs.StubWebServer.Start(port, web)
+        IxStubs.StubWebServer.Start(port, Path.Combine(stubs, "web"))
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:" & port)
     End Sub
 
