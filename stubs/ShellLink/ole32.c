@@ -2,7 +2,9 @@
  * CShellLink classes (002 InstallDORDALIO) under Mono, whose COM interop loads "ole32" (libole32.so through
  * LD_LIBRARY_PATH; stubs/env.sh builds it). The object offers IShellLinkA and IPersistFile; Save writes the shortcut
  * as a small text file ([InternetShortcut]-like lines: Target, Arguments, WorkingDirectory, Description, Icon) at the
- * given path, a Windows path ("C:" dropped, "\" as "/"). Other classes are not registered (REGDB_E_CLASSNOTREG). */
+ * given Windows path where Mono (MONO_IOMAP=all) puts it: in the folder as Directory.CreateDirectory names it (the
+ * whole "\"-path as one name, e.g. "C:\ProgramData\...\Programs\X" in the current folder), else at the path with
+ * "\" as "/". Other classes are not registered (REGDB_E_CLASSNOTREG). */
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -80,10 +82,15 @@ static HRESULT F_Save(void *p, const uint16_t *name, int remember) {
     char file[1024];
     int n = 0;
     if (!name) return E_FAIL;
-    if (name[0] && name[1] == ':') name += 2;
-    for (; *name && n < 1023; name++) file[n++] = *name == '\\' ? '/' : (char)(*name < 128 ? *name : '_');
+    for (; *name && n < 1023; name++) file[n++] = (char)(*name < 128 ? *name : '_');
     file[n] = 0;
+    char *last = strrchr(file, '\\'), *c;
+    if (last) *last = '/';
     FILE *f = fopen(file, "w");
+    if (!f) {
+        for (c = file; *c; c++) if (*c == '\\') *c = '/';
+        f = fopen(file, "w");
+    }
     if (!f) return E_FAIL;
     fprintf(f, "[Shortcut]\nTarget=%s\nArguments=%s\nWorkingDirectory=%s\nDescription=%s\nIcon=%s,%d\nShowCmd=%d\n",
             l->path, l->args, l->dir, l->desc, l->icon, l->icon_index, l->show_cmd);
