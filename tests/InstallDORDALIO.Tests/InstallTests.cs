@@ -20,7 +20,8 @@ public class InstallTests : IDisposable
     {
         string res = Path.Combine(Bin, "Package", "Resources");
         Directory.CreateDirectory(res);
-        File.Copy(Path.Combine(Bin, "GARRIRA.exe"), Path.Combine(Bin, "Package", "GARRIRA.exe"), true);
+        foreach (string exe in new[] { "GARRIRA.exe", "GARRIRA_Utils.exe" })
+            File.Copy(Path.Combine(Bin, exe), Path.Combine(Bin, "Package", exe), true);
         foreach (string f in Directory.GetFiles(Bin, "*.dll").Concat(new[] { Path.Combine(Bin, "LHAdmin.exe") }))
             File.Copy(f, Path.Combine(res, Path.GetFileName(f)), true);
     }
@@ -45,7 +46,7 @@ public class InstallTests : IDisposable
         string t = Path.Combine(Run, "Temp");
         foreach (var v in new[] { "MONO_IOMAP=all", "MONO_REGISTRY_PATH=" + Path.Combine(Run, "registry"), "TEMP=" + t, "temp=" + t, "TMP=" + t,
             "windir=" + Path.Combine(Run, "Windows"), "SystemRoot=" + Path.Combine(Run, "Windows"), "ProgramData=" + Path.Combine(Run, "ProgramData"),
-            "programdata=" + Path.Combine(Run, "ProgramData"), "ProgramFiles=" + Path.Combine(Run, "Program Files"), "USERPROFILE=" + Path.Combine(Run, "User"),
+            "programdata=" + Path.Combine(Run, "ProgramData"), "ProgramFiles=" + Path.Combine(Run, "Program Files"), "USERPROFILE=" + Path.Combine(Run, "User"), "IXRUN=" + Run,
             "MONO_PATH=" + Path.Combine(Run, "Program Files/MellaDor/IXVEVO Support Framework/Resources"), "LD_LIBRARY_PATH=" + Bin,
             "IXVEVO_WMI=" + Path.Combine(Repo, "stubs/machine.xml"), "MSIINSTALLER_EXITCODE=" + msiExitCode,
             "MONO_LOG_LEVEL=debug", "MONO_LOG_MASK=io-layer-process" })
@@ -87,6 +88,7 @@ public class InstallTests : IDisposable
         Assert.Equal("103C_5335KV", Reg(@"LocalMachine\Software\MellaDor\HPActiveSupport", "ProductLine"));
         Assert.True(File.Exists(Path.Combine(Run, "ProgramData/MellaDor/IXVEVO Support Framework/Resources/GARRIRAMessenger/GARRIRAMsgrStatus.xml")));
         Assert.True(File.Exists(Path.Combine(Run, "User/Desktop/IXVEVO Support Assistant.lnk")));
+        Assert.Contains("Arguments=\"True False False\"", File.ReadAllText(Path.Combine(Run, "Tasks/MellaDor/IXVEVO Support Assistant/First Boot.xml")));
     }
 
     [Fact]
