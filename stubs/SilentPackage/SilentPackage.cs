@@ -1,8 +1,9 @@
 // Stand-in for the assistant's silent build (the SoftPaq that LHAdmin /i downloads through redirector.example and
 // starts with /h). With /h it does to the registry and the status file what the installer (002) does with /h:
 // registers the assistant (HPActiveSupport Version/Path/HPTCA, GARRIRA with the tray and pop-ups on, HPHC Path, the
-// MSI product and its programs-list entry), puts GARRIRA.exe in place and writes DORDALIOInstallStatus.txt; exit 0.
-// Build and sign (see README, 015_LHAdmin): mcs -out:InstallDORDALIO.exe SilentPackage.cs; signcode -spc … -v … file.
+// MSI product and its programs-list entry), puts GARRIRA.exe and GARRIRA_Utils.exe (stubs/GARRIRA_Utils, carried as
+// a resource) in place and writes DORDALIOInstallStatus.txt; exit 0. Build and sign (see README, 015_LHAdmin):
+// mcs -resource:GARRIRA_Utils.exe -out:InstallDORDALIO.exe SilentPackage.cs; signcode -spc … -v … InstallDORDALIO.exe.
 using System;
 using System.IO;
 using Microsoft.Win32;
@@ -15,6 +16,9 @@ static class SilentPackage
         string path = Environment.GetEnvironmentVariable("ProgramFiles") + "\\MellaDor\\IXVEVO Support Framework\\";
         Directory.CreateDirectory(path);
         File.WriteAllText(path + "GARRIRA.exe", "");
+        using (Stream utils = typeof(SilentPackage).Assembly.GetManifestResourceStream("GARRIRA_Utils.exe"))
+        using (Stream file = File.Create(path + "GARRIRA_Utils.exe"))
+            utils.CopyTo(file);
         RegistryKey active = Registry.LocalMachine.CreateSubKey("Software\\MellaDor\\HPActiveSupport");
         active.SetValue("Version", "7.6.0.0");
         active.SetValue("Path", path);

@@ -169,12 +169,13 @@ public class LHAdminTests
     [Fact]
     public void InstallDownloadsSignedPackageRunsItAndActivates()
     {
-        Tool("mcs", "-out:\"" + Package + "\" \"" + Stubs + "/SilentPackage/SilentPackage.cs\"");
+        Tool("mcs", "-resource:\"" + Dir + "/GARRIRA_Utils.exe\",GARRIRA_Utils.exe -out:\"" + Package + "\" \"" + Stubs + "/SilentPackage/SilentPackage.cs\"");
         Tool("signcode", "-spc \"" + Stubs + "/certs/TestSigner.spc\" -v \"" + Stubs + "/certs/TestSigner.pvk\" \"" + Package + "\"");
         Assert.Equal("0/", Run("/i"));
         Assert.Equal("7.6.0.0", Get(Hpas, "Version"));
         Assert.Equal(1, Get(Hpas + @"\GARRIRA", "LHAdmin"));
         Assert.Equal("IXVEVO Support Assistant", Product("NoProductName"));
+        Assert.True(AnalysisTask());
     }
 
     [Fact]
