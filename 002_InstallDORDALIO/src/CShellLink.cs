@@ -59,17 +59,17 @@ namespace InstallDORDALIO
 
         [DllImport("ole32", ExactSpelling=true, SetLastError=true)]
 
-        static extern void CoTaskMemFree(int hMem);
+        static extern void CoTaskMemFree(IntPtr hMem);
 
         [DllImport("Shell32", EntryPoint = "SHGetPathFromIDListA", ExactSpelling=true, CharSet = CharSet.Ansi, SetLastError=true)]
 
-        static extern int SHGetPathFromIDList(int pidl, StringBuilder szPath);
+        static extern int SHGetPathFromIDList(IntPtr pidl, StringBuilder szPath);
 
 
 
         [DllImport("Shell32", ExactSpelling=true, SetLastError=true)]
 
-        static extern int SHGetSpecialFolderLocation(IntPtr hwndOwner, int nFolder, ref int ppidl);
+        static extern int SHGetSpecialFolderLocation(IntPtr hwndOwner, int nFolder, ref IntPtr ppidl);
 		#endregion		
 
         private IShellLinkA link;
@@ -221,7 +221,7 @@ namespace InstallDORDALIO
 
             void SetDescription([MarshalAs(UnmanagedType.LPStr)] string pszName);
 
-            void GetWorkingDirectory(StringBuilder pszDir, int cch);
+            void GetWorkingDirectory([Out, MarshalAs(UnmanagedType.LPStr)]StringBuilder pszDir, int cch);
 
             void SetWorkingDirectory([MarshalAs(UnmanagedType.LPStr)] string pszDir);
 
@@ -272,7 +272,7 @@ namespace InstallDORDALIO
         public string GetSystemFolderPath(IntPtr hwnd, int Id)
         {
 
-            int pidl = 0;
+            IntPtr pidl = IntPtr.Zero;
 
             StringBuilder sPath = null;
 
@@ -289,7 +289,7 @@ namespace InstallDORDALIO
 
                 {
 
-                    CoTaskMemFree((int)pidl);
+                    CoTaskMemFree(pidl);
 
                     return (sPath.ToString());
 
@@ -297,7 +297,7 @@ namespace InstallDORDALIO
 
 
 
-                CoTaskMemFree((int)pidl);
+                CoTaskMemFree(pidl);
 
             }
             return ("");

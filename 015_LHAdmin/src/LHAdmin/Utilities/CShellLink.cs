@@ -98,20 +98,17 @@ namespace LHAdmin.Utilities
             public string cAlternate;
         }
 
-        /// <summary>
-        /// The item list is returned as an Int32. This only holds a pointer on a 32-bit process.
-        /// </summary>
         [DllImport("Shell32", CharSet = CharSet.Ansi, SetLastError = true, ExactSpelling = true)]
         private extern static Int32 SHGetSpecialFolderLocation(IntPtr hwndOwner,
         Int32 nFolder,
-        ref Int32 ppidl);
+        ref IntPtr ppidl);
 
         [DllImport("Shell32", EntryPoint = "SHGetPathFromIDListA", CharSet = CharSet.Ansi, SetLastError = true, ExactSpelling = true)]
-        private extern static Int32 SHGetPathFromIDList(Int32 pidl,
+        private extern static Int32 SHGetPathFromIDList(IntPtr pidl,
         StringBuilder szPath);
 
         [DllImport("ole32", CharSet = CharSet.Ansi, SetLastError = true, ExactSpelling = true)]
-        private extern static void CoTaskMemFree(Int32 hMem);
+        private extern static void CoTaskMemFree(IntPtr hMem);
 
         #endregion
 
@@ -201,7 +198,7 @@ namespace LHAdmin.Utilities
 
         public string GetSystemFolderPath(IntPtr hwnd, int Id)
         {
-            Int32 pidl = 0;
+            IntPtr pidl = IntPtr.Zero;
             StringBuilder sPath = null;
 
             sPath = new StringBuilder(MAX_PATH);
