@@ -107,7 +107,7 @@ namespace InstallDORDALIO
 			// dialog result.
 			if (_runTasks == InstallTasks.RunTasks.InstallTaskBar)
 			{
-				if ((bool)e.Result)
+				if (e.Error == null && (bool)e.Result)
 				{
 					this.DialogResult = DialogResult.Yes;
 				}
