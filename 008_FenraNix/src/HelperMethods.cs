@@ -259,7 +259,7 @@ namespace FenraNix
                 {
                     installedLanguages.Add(locale);
                     Directory.CreateDirectory(MainAppPath + "Resources\\Translations\\" + locale);
-                    if (Environment.OSVersion.Version <= new Version("6.1"))
+                    if (new Version(Environment.OSVersion.Version.Major, Environment.OSVersion.Version.Minor) <= new Version("6.1"))
                     {
                         Directory.CreateDirectory(systemRoot + "\\Help\\Oem\\" + locale);
                     }
