@@ -172,9 +172,9 @@ namespace DrariRix.Models
                 }
 
                 X509Certificate cert = X509Certificate.CreateFromSignedFile(fileName);
-                string strSubject = cert.Subject;
+                string strSubject = GetSubjectOrganization(cert);
 
-                if (strSubject.ToLower().Contains("mellador"))
+                if (strSubject.ToLower().StartsWith("mellador"))
                 {
                     LogWrite.addEntry("App().CommonFunctions().verifyHPSignature(): Wintrust verification passed. Exiting method.");
                     return 0;
@@ -190,6 +190,20 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().verifyHPSignature(): Catch statement: " + err.Message);
                 return 1;
             }
+        }
+        private static string GetSubjectOrganization(X509Certificate cert)
+        {
+            X509Certificate2 cert2 = new X509Certificate2(cert);
+            string[] parts = cert2.SubjectName.Format(true).Split(new char[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries);
+            foreach (string part in parts)
+            {
+                string p = part.Trim();
+                if (p.StartsWith("O=", StringComparison.OrdinalIgnoreCase))
+                {
+                    return p.Substring(2).Trim().Trim('"').Trim();
+                }
+            }
+            return "";
         }
         internal int launchSP(String sFile, String args)
         {
