@@ -958,7 +958,7 @@ namespace DrariRix.Models
             sessionStartTime.SetAttribute("name", "start");
             // Month and hour have no leading zero. For example, 5 Mar 2021 09:07:02 gives
             // "3/5/2021 9:07:02 UTC".
-            sessionStartTime.SetAttribute("value", start.ToString("M/d/yyyy h:mm:ss UTC"));
+            sessionStartTime.SetAttribute("value", start.ToString("M/d/yyyy H:mm:ss UTC"));
             sessionTrackingInfo.AppendChild(sessionStartTime);
 
             string serverSessionList;
