@@ -103,7 +103,10 @@ namespace DrariRix.Models
                     events.JobError += new JobEvents.JobErrorEventHandler(myEvents_JobError);
 
                     LogWrite.addEntry("BITSDownloadManager.DownloadItems(): ActionItem: Calling doJob()");
-                    doJob(job);
+                    if (!doJob(job))
+                    {
+                        isSuccessful = false;
+                    }
                 }
                 else if (!isConntectedtoInternet)
                 {
