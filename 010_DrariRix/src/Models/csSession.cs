@@ -139,18 +139,17 @@ namespace DrariRix.Models
                 }
 
                 StringBuilder sb = new StringBuilder();
-                // Attribute values are concatenated into markup, so a quote or angle bracket in a
-                // name or GUID makes the fragment unparsable and the whole action is silently
-                // dropped by the catch.
+                // Text attribute values are escaped before being concatenated into markup, so
+                // quotes or angle brackets in a name or GUID keep the fragment parsable.
                 sb.Append("<element name='Action' type='Description' sequence-id='" + iSequence.ToString() + "'>");
-                sb.Append("<attribute name='GUID' value='" + ActionGuid + "' />");
-                sb.Append("<attribute name='Name' value='" + ActionName + "' />");
+                sb.Append("<attribute name='GUID' value='" + System.Security.SecurityElement.Escape(ActionGuid) + "' />");
+                sb.Append("<attribute name='Name' value='" + System.Security.SecurityElement.Escape(ActionName) + "' />");
                 // GetHashCode on an enum returns its underlying integer, so the report holds
                 // numbers, e.g. ActionStatusEnum.Ignored is written as 2.
                 sb.Append("<attribute name='Type' value='" + ActionType.GetHashCode() + "' />");
                 sb.Append("<attribute name='Importance' value='" + ActionImportance.GetHashCode() + "' />");
                 sb.Append("<attribute name='Source' value='" + ActionSource.GetHashCode() + "' />");
-                sb.Append("<attribute name='SoftPAQ' value='" + ActionSoftPaq + "' />");
+                sb.Append("<attribute name='SoftPAQ' value='" + System.Security.SecurityElement.Escape(ActionSoftPaq) + "' />");
                 sb.Append("<attribute name='Status' value='" + ActionStatus.GetHashCode() + "' />");
                 int iTempStatus = ActionStatus.GetHashCode();
                 // The last recorded status is also published globally as its integer text, e.g.
@@ -165,14 +164,14 @@ namespace DrariRix.Models
                 }
                 else
                 {
-                    sb.Append("<attribute name='Result' value='" + strOtherCode + "' />");
+                    sb.Append("<attribute name='Result' value='" + System.Security.SecurityElement.Escape(strOtherCode) + "' />");
                 }
 
                 // Only other code "15" carries the caller's sub code; every other case writes the
                 // ActionResultSubCode property.
                 if (strOtherCode == "15")
                 {
-                    sb.Append("<attribute name='Result2' value='" + strSubCode + "' />");
+                    sb.Append("<attribute name='Result2' value='" + System.Security.SecurityElement.Escape(strSubCode) + "' />");
                 }
                 else
                 {
