@@ -96,9 +96,9 @@ namespace DrariRix.Models
             {
                 if (TestExistanceLangRegistryKeyValue())
                 {
-                    // CreateSubKey opens the key, or creates it if missing, and needs write access
-                    // to HKLM. A failure returns en-US, not the thread language.
-                    var valLang = (string)Registry.LocalMachine.CreateSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC").GetValue("Lang", "");
+                    // OpenSubKey opens the existing key read-only. A failure returns en-US, not
+                    // the thread language.
+                    var valLang = (string)Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC").GetValue("Lang", "");
                     // An empty or missing Lang value falls back to the UI culture mapping.
                     if (string.IsNullOrEmpty(valLang))
                     {
@@ -519,7 +519,7 @@ namespace DrariRix.Models
 
                 for (int i = 0; i < files.Length; i++)
                 {
-                    AddFileSecurity((folderName + "\\" + files[i]), FileSystemRights.FullControl, AccessControlType.Allow);
+                    AddFileSecurity(files[i], FileSystemRights.FullControl, AccessControlType.Allow);
                 }
             }
             catch { }
@@ -626,7 +626,7 @@ namespace DrariRix.Models
                 string strTask = strRegGARRIRAKeyPathValue.Substring(strRegGARRIRAKeyPathValue.LastIndexOf(@"\") + 1);
 
                 //get value based on full registry path nd task name
-                RegistryKey rk = Registry.LocalMachine.OpenSubKey(strRegGARRIRAPathValue, true);
+                RegistryKey rk = Registry.LocalMachine.OpenSubKey(strRegGARRIRAPathValue, false);
                 if (rk != null)
                 {
                     // A missing value is null, ToString throws, and the catch returns "NULL".
