@@ -188,7 +188,7 @@ namespace IXVEVO.BasicDiags.Models
                     ProcessStartInfo(executePath);
 
                 // Shell execute must be off for stdout to be redirected. Stderr is also redirected
-                // but never read.
+                // and drained in the background, but its contents are not kept.
                 startInfo.CreateNoWindow = true;
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden;
                 startInfo.UseShellExecute = false;
@@ -530,6 +530,7 @@ namespace IXVEVO.BasicDiags.Models
             startInfo.Arguments = inParams;
 
             calling = System.Diagnostics.Process.Start(startInfo);
+            calling.BeginErrorReadLine();
             // Reading stdout to the end is the only thing that waits for the child process. There
             // is no WaitForExit, and the exit code is never checked.
             resultNum = calling.StandardOutput.ReadToEnd();
