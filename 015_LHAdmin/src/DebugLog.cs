@@ -146,14 +146,17 @@ class DebugLog
             // Write to file...
             if (sw != null)
             {
-                int count = _messages.Count;
-
-                while (count > 0)
+                lock (_messagesLock)
                 {
-                    string msg = _messages[0];
-                    _messages.RemoveAt(0);
-                    sw.WriteLine(msg);
-                    count = _messages.Count;
+                    int count = _messages.Count;
+
+                    while (count > 0)
+                    {
+                        string msg = _messages[0];
+                        _messages.RemoveAt(0);
+                        sw.WriteLine(msg);
+                        count = _messages.Count;
+                    }
                 }
 
                 sw.Flush();
@@ -199,6 +202,14 @@ class DebugLog
         set
         {
             _isDebug = value;
+            lock (_messagesLock)
+            {
+                if (_isDebug && _messages == null)
+                {
+                    _messages = new ObservableCollection<string>();
+                    _messages.CollectionChanged += new NotifyCollectionChangedEventHandler(_messages_CollectionChanged);
+                }
+            }
             // If the HKLM registry path is available; save it to the registry
             if (debugFlagRegkey != null)
             {
@@ -218,6 +229,7 @@ class DebugLog
     private static volatile bool flushEntered = false;
     private static string logFileName;
     private static ObservableCollection<string> _messages;
+    private static readonly object _messagesLock = new object();
 
     private static int indentCount = 0;
     private static string indentStr = string.Empty;
@@ -252,7 +264,10 @@ class DebugLog
         {
             if (msg != null)
             {
-                _messages.Add(DateTime.Now.ToString() + ": " + indentStr + msg);
+                lock (_messagesLock)
+                {
+                    _messages.Add(DateTime.Now.ToString() + ": " + indentStr + msg);
+                }
             }
         }
         catch { }
