@@ -84,6 +84,26 @@ namespace IXVEVO.SupportFramework.Shared
             return result;
         }
 
+        private static MethodInfo FindMethod(Type classType, string memberName, Type[] argTypes)
+        {
+            foreach (MethodInfo m in classType.GetMethods())
+            {
+                if (m.Name != memberName) continue;
+                ParameterInfo[] ps = m.GetParameters();
+                if (ps.Length != argTypes.Length) continue;
+                bool ok = true;
+                for (int i = 0; i < ps.Length && ok; i++)
+                {
+                    Type pt = ps[i].ParameterType;
+                    ok = argTypes[i] == typeof(Object).MakeByRefType()
+                        ? (!pt.IsValueType || Nullable.GetUnderlyingType(pt) != null)
+                        : pt.IsAssignableFrom(argTypes[i]);
+                }
+                if (ok) return m;
+            }
+            return null;
+        }
+
         public static object Invoke(string assemblyName
                                     , string className
                                     , string memberName = null
@@ -138,9 +158,14 @@ namespace IXVEVO.SupportFramework.Shared
                         }
                     }
                 }
+                else
+                {
+                    LastParameterSet = new Object[] { args };
+                    argTypes = new Type[] { args.GetType() };
+                }
             }
 
-            string memberName_obsoleteFullKey = assemblyName + "_" + className + "_" + memberName + "_" + argTypes.Length;
+            string memberName_obsoleteFullKey = assemblyName + "_" + className + "_" + memberName + "_" + argTypes.Length + "_" + string.Join<Type>(",", argTypes);
 
             // 1. Check if the class type is already available... Get it
             if (ClassReferences.ContainsKey(uniqueClassName))
@@ -270,6 +295,10 @@ namespace IXVEVO.SupportFramework.Shared
                                 mi = classType.GetMethod(memberName, argTypes);
                                 if (mi == null)
                                 {
+                                    mi = FindMethod(classType, memberName, argTypes);
+                                }
+                                if (mi == null)
+                                {
                                     mi = classType.GetMethod(memberName);
                                 }
                                 isMethod = true;
@@ -321,7 +350,7 @@ namespace IXVEVO.SupportFramework.Shared
                 {
                     // For performance reasons...
                     if (debugLogFlag == 1) { DebugLog.debugMessage(prefix + " instantiating " + className); }
-                    classObject = Activator.CreateInstance(classType, isConstructor ? LastParameterSet : null);
+                    classObject = Activator.CreateInstance(classType, isConstructor && !classType.IsEnum ? LastParameterSet : null);
                     if (args != null && classType.BaseType.ToString() == "System.Enum")
                     {
                         classObject = Enum.Parse(classType, (string)args);
