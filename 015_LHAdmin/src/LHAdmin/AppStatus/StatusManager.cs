@@ -180,7 +180,18 @@ namespace LHAdmin.AppStatus
             {
                 XmlDocument garriraMsgrStatusDoc = new XmlDocument();
                 garriraMsgrStatusDoc.XmlResolver = null;
-                garriraMsgrStatusDoc.Load(garriraStatusFilePath);
+                try
+                {
+                    garriraMsgrStatusDoc.Load(garriraStatusFilePath);
+                }
+                catch (Exception ex)
+                {
+                    if (DebugLog.isDebug)
+                    {
+                        DebugLog.debugMessage("exception when trying to load GARRIRAMsgrStatus.xml: " + ex.Message);
+                    }
+                    return 0;
+                }
                 XmlNode pReqNode = garriraMsgrStatusDoc.SelectSingleNode("//PendingRequest");
                 if (pReqNode != null)
                 {
