@@ -28,7 +28,7 @@ namespace LHAdmin.Utilities
             void SetIDList(int pidl);
             void GetDescription([Out(), MarshalAs(UnmanagedType.LPStr)] StringBuilder pszName, int cch);
             void SetDescription([MarshalAs(UnmanagedType.LPStr)] string pszName);
-            void GetWorkingDirectory(StringBuilder pszDir, int cch);
+            void GetWorkingDirectory([Out(), MarshalAs(UnmanagedType.LPStr)] StringBuilder pszDir, int cch);
             void SetWorkingDirectory([MarshalAs(UnmanagedType.LPStr)] string pszDir);
             void GetArguments([Out(), MarshalAs(UnmanagedType.LPStr)] StringBuilder pszArgs, int cch);
             void SetArguments([MarshalAs(UnmanagedType.LPStr)] string pszArgs);
