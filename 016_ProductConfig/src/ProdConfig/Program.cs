@@ -34,7 +34,9 @@ namespace ProdConfig
             
             psgProductFamily = GetProductLineFirst11FromWMI();
             // Needs at least 11 characters. With the fallback family "103C_5335KV", productLine is
-            // "KV". A shorter or null family throws here, before any registry write.
+            // "KV". A shorter or null family is replaced by the fallback family.
+            if (psgProductFamily == null || psgProductFamily.Length < 11)
+                psgProductFamily = "103C_5335KV";
             productLine = psgProductFamily.Substring(9, 2);
             ApplyRegistryChanges();
         }
@@ -155,7 +157,7 @@ namespace ProdConfig
                                     if (SKUparts.SelectSingleNode("Id[.='" + productNumber + @"']") != null)
                                     {
                                         garriraTarget.SetValue(targetKey, targetValue);
-                                        if (targetProductId != null)
+                                        if (targetProductId != null && hpsh != null)
                                         {
                                             hpsh.SetValue("ProductID", targetProductId.InnerText);
                                         }
@@ -193,7 +195,7 @@ namespace ProdConfig
                                             if (breakLoop)
                                             {
                                                 garriraTarget.SetValue(targetKey, targetValue);
-                                                if (targetProductId != null)
+                                                if (targetProductId != null && hpsh != null)
                                                 {
                                                     hpsh.SetValue("ProductID", targetProductId.InnerText);
                                                 }
