@@ -480,8 +480,8 @@ namespace FenraNix
                 }
                 System.Security.Cryptography.X509Certificates.X509Certificate certificate = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromSignedFile(fileName);
 
-                string fileSubject = certificate.Subject;
-                if (fileSubject.ToLower().Contains("mellador") || fileSubject.ToLower().Contains("mellador"))
+                string fileSubject = Validation.GetSubjectOrganization(certificate);
+                if (fileSubject.ToLower().StartsWith("mellador"))
                 {
                     return true;
                 }

@@ -616,7 +616,7 @@ Public Class AutoUpdater
                                     Dim signature As System.Security.Cryptography.X509Certificates.X509Certificate
                                     signature = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromSignedFile(newCabFile)
 
-                                    If IsAuthenticodeSignatureValid(newCabFile) AndAlso (signature.Subject.ToLower.Contains("velvito-calmelix") Or signature.Subject.ToLower.Contains("velvito calmelix")) Then
+                                    If IsAuthenticodeSignatureValid(newCabFile) AndAlso (GetSubjectOrganization(signature).ToLower.StartsWith("velvito-calmelix") Or GetSubjectOrganization(signature).ToLower.StartsWith("velvito calmelix")) Then
                                         filesToExtract.Add(newCabFile)
                                     Else
                                         validSignature = False
@@ -712,6 +712,16 @@ Public Class AutoUpdater
             Marshal.FreeHGlobal(fileInfo)
             Marshal.FreeHGlobal(pathPtr)
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The organization (O=) of the certificate's subject, or "" when it has none.
+    ''' </summary>
+    Private Shared Function GetSubjectOrganization(ByVal cert As System.Security.Cryptography.X509Certificates.X509Certificate) As String
+        For Each part As String In New System.Security.Cryptography.X509Certificates.X509Certificate2(cert).SubjectName.Format(True).Split(New Char() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            If part.Trim().StartsWith("O=", StringComparison.OrdinalIgnoreCase) Then Return part.Trim().Substring(2).Trim().Trim(""""c).Trim()
+        Next
+        Return ""
     End Function
 
     Private Function UnzipResource(ByVal cabPath As String, ByVal destination As String) As Boolean

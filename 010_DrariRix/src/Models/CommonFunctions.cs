@@ -172,7 +172,7 @@ namespace DrariRix.Models
                 }
 
                 X509Certificate cert = X509Certificate.CreateFromSignedFile(fileName);
-                string strSubject = GetSubjectOrganization(cert);
+                string strSubject = Validation.GetSubjectOrganization(cert);
 
                 if (strSubject.ToLower().StartsWith("mellador"))
                 {
@@ -190,20 +190,6 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().verifyHPSignature(): Catch statement: " + err.Message);
                 return 1;
             }
-        }
-        private static string GetSubjectOrganization(X509Certificate cert)
-        {
-            X509Certificate2 cert2 = new X509Certificate2(cert);
-            string[] parts = cert2.SubjectName.Format(true).Split(new char[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries);
-            foreach (string part in parts)
-            {
-                string p = part.Trim();
-                if (p.StartsWith("O=", StringComparison.OrdinalIgnoreCase))
-                {
-                    return p.Substring(2).Trim().Trim('"').Trim();
-                }
-            }
-            return "";
         }
         internal int launchSP(String sFile, String args)
         {
