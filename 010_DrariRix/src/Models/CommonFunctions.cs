@@ -2052,7 +2052,7 @@ namespace DrariRix.Models
 
                 XmlElement element_start = xDoc.CreateElement("attribute");
                 element_start.SetAttribute("name", "start");
-                element_start.SetAttribute("value", dt.ToString("M/d/yyyy h:mm:ss UTC"));
+                element_start.SetAttribute("value", dt.ToString("M/d/yyyy H:mm:ss UTC"));
                 sessionInfoElement.AppendChild(element_start);
 
                 

@@ -481,7 +481,7 @@ namespace DrariRix.Models
             pStart.SetAttribute("name", "start");
             // The start time is written with a literal UTC suffix; whether it is actually UTC
             // depends on getCurrentDate.
-            pStart.SetAttribute("value", dStartTime.ToString("M/d/yyyy h:mm:ss UTC"));
+            pStart.SetAttribute("value", dStartTime.ToString("M/d/yyyy H:mm:ss UTC"));
             typeSess.AppendChild(pStart);
 
             string strServerStatus = "";
