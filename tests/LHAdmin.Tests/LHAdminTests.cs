@@ -114,6 +114,8 @@ public class LHAdminTests
         Directory.CreateDirectory(Common + "Resources/GARRIRAMessenger");
         File.WriteAllText(Common + "Resources/GARRIRAMessenger/GARRIRAMsgrStatus.xml", "<Status><PendingRequest>7</PendingRequest></Status>");
         Assert.Equal("4/7", Run("-o=2"));
+        File.WriteAllText(Common + "Resources/GARRIRAMessenger/GARRIRAMsgrStatus.xml", "");
+        Assert.Equal("0/", Run("-o=2"));
     }
 
     static void Main(string[] args) =>
