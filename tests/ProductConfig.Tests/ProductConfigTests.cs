@@ -92,6 +92,18 @@ public class ProductConfigTests
     }
 
     [Fact]
+    public void ShortFamilyFallsBackToTheKVLine()
+    {
+        string machine = Path.Combine(Dir, "short.xml");
+        File.WriteAllText(machine, File.ReadAllText(Path.Combine(Stubs, "machine.xml")).Replace("103C_5335KV Pavilion", "Pavilion"));
+        Environment.SetEnvironmentVariable("IXVEVO_WMI", machine);
+        try { RunProductConfig(); }
+        finally { Environment.SetEnvironmentVariable("IXVEVO_WMI", Path.Combine(Stubs, "machine.xml")); }
+        Assert.Equal("B2C55AA#ABA", Get(Hpas, "ProductID"));
+        Assert.Equal(new[] { Windows }, Targeting());
+    }
+
+    [Fact]
     public void SignedSkuFileAppliesRulesInProcessingOrder()
     {
         SignedSku();
