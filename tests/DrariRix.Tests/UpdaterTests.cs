@@ -148,7 +148,7 @@ public class UpdaterTests
     public void PostponeRecordsAndReportsEachItem()
     {
         GlobalDataClass.boolReportingEnabled = true;
-        GlobalDataClass.strArrayGARRIRADetectObjectList = new[] { "P1", "One", "sp1", "sp1.cab", "", "P2", "Two", "sp2", "sp2.cab", "" };
+        GlobalDataClass.strArrayGARRIRADetectObjectList = new[] { "P1", "One", "sp1", "sp1.cab", "", "P2", "Tom's Tools", "sp2", "sp2.cab", "" };
         string cee = Env.Run + "/config/MellaDor/IXVEVO Support Framework/CEE/";
         foreach (var f in Directory.GetFiles(cee)) File.Delete(f);
 
@@ -160,6 +160,7 @@ public class UpdaterTests
         string[] sessions = Directory.GetFiles(cee, "*.cee");
         Assert.Equal(2, sessions.Length);
         Assert.All(sessions, s => Assert.Equal(Path.GetFileNameWithoutExtension(s), new CRC32Util().getCRC32(File.ReadAllBytes(s)).ToString()));
+        Assert.Contains("Tom's Tools", sessions.Select(s => Node(s, "//element[@name='Action']/attribute[@name='Name']/@value")));
         Assert.Contains("Postpone1Week", File.ReadAllText(Env.Run + "/web/updates.vendor.example/reports.log"));
     }
 
