@@ -108,7 +108,7 @@ namespace ContactOptionParameters
             byte[] array = Encoding.UTF8.GetBytes(postData);
             // ContentLength must be set before the request stream is opened. It counts UTF-8
             // bytes, not characters.
-            httpWebRequest.ContentLength = (long)array.Length;
+            httpWebRequest.ContentLength = array.Length;
 
             try
             {
