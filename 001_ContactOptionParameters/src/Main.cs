@@ -146,8 +146,7 @@ namespace ContactOptionParameters
         {
             var ser = new System.Runtime.Serialization.Json.DataContractJsonSerializer(typeof(T));
             var stream = new MemoryStream(Encoding.UTF8.GetBytes(jsonString));
-            var obj = (T)ser.ReadObject(stream);
-            return obj;
+            return (T)ser.ReadObject(stream);
         }
 
         /// <summary>
