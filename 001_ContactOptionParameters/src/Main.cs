@@ -278,8 +278,8 @@ namespace ContactOptionParameters
             m_serviceInterface.UpdateContactOptionParameter("ProductId", productID.ToString());
 
             //Update the Local production line info.
-            string localProductLineInfo = new SystemInformation.HPSystemInformation().ProductNumber;
-            m_serviceInterface.UpdateContactOptionParameter("ProductNumber", localProductLineInfo);
+            string localProductNumber = new SystemInformation.HPSystemInformation().ProductNumber;
+            m_serviceInterface.UpdateContactOptionParameter("ProductNumber", localProductNumber);
 
             //Update the resource versions info.
             updateResourcesVersion();
@@ -295,10 +295,10 @@ namespace ContactOptionParameters
             }
 
             //Set the new value for ProductNameOid, ProductSeriesOid, ProductBigSeriesOid. 
-            if (!ProductOIDValuesExist() && !string.IsNullOrEmpty(localProductLineInfo))
+            if (!ProductOIDValuesExist() && !string.IsNullOrEmpty(localProductNumber))
             {
                 //eliminate the region code when product number contains '#2ABCD' format.
-                string productNumberPK = localProductLineInfo.Contains('#') ? localProductLineInfo.Substring(0, localProductLineInfo.IndexOf('#')) : localProductLineInfo;
+                string productNumberPK = localProductNumber.Contains('#') ? localProductNumber.Substring(0, localProductNumber.IndexOf('#')) : localProductNumber;
                 ProductInformation productInfo = new ProductInformation();
                 // If the lookup fails or returns an empty array, the OIDs are left unset, and the
                 // next run tries the lookup again.
