@@ -285,12 +285,12 @@ namespace ContactOptionParameters
             updateResourcesVersion();
 
             //Update the sysID info.
-            var localSystemID = Registry.LocalMachine.OpenSubKey("Software\\" + SharedCommon.Set64BitPath() + "MellaDor\\CPSS\\ActiveCheck");
+            var activeCheckKey = Registry.LocalMachine.OpenSubKey("Software\\" + SharedCommon.Set64BitPath() + "MellaDor\\CPSS\\ActiveCheck");
             // SysId is written only when the ActiveCheck key exists. Unlike the ProductID key
             // above, a missing key here is tolerated.
-            if (localSystemID != null)
+            if (activeCheckKey != null)
             {
-                var systemID = localSystemID.GetValue("SysID", "");
+                var systemID = activeCheckKey.GetValue("SysID", "");
                 m_serviceInterface.UpdateContactOptionParameter("SysId", systemID.ToString());
             }
 
