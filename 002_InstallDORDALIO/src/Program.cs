@@ -641,7 +641,7 @@ namespace InstallDORDALIO
                     if (exitCode == 3010)
                     {
                         LogMessage("Reboot Window displayed. A reboot is requested");
-                        // Issue #9 For Setup: When it prompts for Reboot, it misses launching DORDALIO on reboot
+                        // For Setup: When it prompts for Reboot, it misses launching DORDALIO on reboot
                         Process.Start(InstallSettings.getMainAppPath() + "GARRIRA.exe","/Reboot");
                     }
                     else
