@@ -1168,8 +1168,7 @@ namespace InstallDORDALIO
         private static string getAslPath()
         {
             Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport");
-            object CM_PCGuard = CM_PCGuardKey.GetValue("Path");
-            return (string)CM_PCGuard;
+            return (string)CM_PCGuardKey.GetValue("Path");
         }
 
         private static bool is64BitSystem()
@@ -1189,8 +1188,7 @@ namespace InstallDORDALIO
             try
             {
                 Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
-                object CM_PCGuard = CM_PCGuardKey.GetValue("Version", "0.0.0.0");
-                return (string)CM_PCGuard;
+                return (string)CM_PCGuardKey.GetValue("Version", "0.0.0.0");
             }
             catch
             {
