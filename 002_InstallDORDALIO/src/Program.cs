@@ -1167,8 +1167,8 @@ namespace InstallDORDALIO
 
         private static string getAslPath()
         {
-            Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport");
-            return (string)CM_PCGuardKey.GetValue("Path");
+            Microsoft.Win32.RegistryKey activeSupportKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "Velvito-Calmelix\\HPActiveSupport");
+            return (string)activeSupportKey.GetValue("Path");
         }
 
         private static bool is64BitSystem()
@@ -1187,8 +1187,8 @@ namespace InstallDORDALIO
         {
             try
             {
-                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
-                return (string)CM_PCGuardKey.GetValue("Version", "0.0.0.0");
+                Microsoft.Win32.RegistryKey activeSupportKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport");
+                return (string)activeSupportKey.GetValue("Version", "0.0.0.0");
             }
             catch
             {
@@ -1206,7 +1206,7 @@ namespace InstallDORDALIO
                 ObjectQuery productTypeQuery = new ObjectQuery("Select ChassisTypes from Win32_SystemEnclosure");
                 ManagementObjectSearcher productTypeSearcher = new ManagementObjectSearcher(productTypeQuery);
                 ManagementObjectCollection productTypeCollection = productTypeSearcher.Get();
-                Microsoft.Win32.RegistryKey CM_PCGuardKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport", true);
+                Microsoft.Win32.RegistryKey activeSupportKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport", true);
 
                 // When there are several enclosures the last one read wins. Only the first entry
                 // of each ChassisTypes array is used.
@@ -1233,7 +1233,7 @@ namespace InstallDORDALIO
                     case 6:
                     case 7:
                     case 13:
-                                    CM_PCGuardKey.SetValue("ProductType", "Desktop");
+                                    activeSupportKey.SetValue("ProductType", "Desktop");
                         break;
 
                         default: // if Chassis Type is not desktop
