@@ -33,7 +33,7 @@ namespace InstallDORDALIO
         private static string sSchedulerFrequency;
         private static string sSchedulerTime;
         private static string tuneUpFrequencey;
-        private static string tuenUpRunTime;
+        private static string tuneUpRunTime;
         private static string tuneUpRunDay;
         private static string installSetting;
         private static string NotifyTray;
@@ -955,7 +955,7 @@ namespace InstallDORDALIO
             SysID = InstallSettings._SysID;
             ProductID = InstallSettings._ProductID;
 
-            tuenUpRunTime = InstallSettings.DORDALIOTuneupRunTime;
+            tuneUpRunTime = InstallSettings.DORDALIOTuneupRunTime;
             tuneUpFrequencey = InstallSettings.DORDALIOTuneupFrequnecy;
             tuneUpRunDay = InstallSettings.DORDALIOTuneupRunDay;
 
@@ -969,7 +969,7 @@ namespace InstallDORDALIO
             LogMessage("Analysis Run Time: " + sSchedulerTime);
             LogMessage("Reporting Optin: " + isSendEnabled.ToString());
 
-            LogMessage("Tuneup Run Time: " + tuenUpRunTime);
+            LogMessage("Tuneup Run Time: " + tuneUpRunTime);
             LogMessage("Tuneup Frequency: " + tuneUpFrequencey);
             LogMessage("Tuneup Run Day: " + tuneUpRunDay);
 
@@ -1057,9 +1057,9 @@ namespace InstallDORDALIO
                     {
                         Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("Frequency", tuneUpFrequencey);
                     }
-                    if (tuenUpRunTime != null && tuenUpRunTime != "")
+                    if (tuneUpRunTime != null && tuneUpRunTime != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunTime", tuenUpRunTime);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunTime", tuneUpRunTime);
                     }
                 }
             }
