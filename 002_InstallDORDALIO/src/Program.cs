@@ -32,7 +32,7 @@ namespace InstallDORDALIO
 
         private static string sSchedulerFrequency;
         private static string sSchedulerTime;
-        private static string tuneUpFrequencey;
+        private static string tuneUpFrequency;
         private static string tuneUpRunTime;
         private static string tuneUpRunDay;
         private static string installSetting;
@@ -956,7 +956,7 @@ namespace InstallDORDALIO
             ProductID = InstallSettings._ProductID;
 
             tuneUpRunTime = InstallSettings.DORDALIOTuneupRunTime;
-            tuneUpFrequencey = InstallSettings.DORDALIOTuneupFrequnecy;
+            tuneUpFrequency = InstallSettings.DORDALIOTuneupFrequnecy;
             tuneUpRunDay = InstallSettings.DORDALIOTuneupRunDay;
 
             InstallSettings.portNotifySettingsFromDORDALIO6();
@@ -970,7 +970,7 @@ namespace InstallDORDALIO
             LogMessage("Reporting Optin: " + isSendEnabled.ToString());
 
             LogMessage("Tuneup Run Time: " + tuneUpRunTime);
-            LogMessage("Tuneup Frequency: " + tuneUpFrequencey);
+            LogMessage("Tuneup Frequency: " + tuneUpFrequency);
             LogMessage("Tuneup Run Day: " + tuneUpRunDay);
 
             LogMessage("Install Optin: " + installSetting);
@@ -1053,9 +1053,9 @@ namespace InstallDORDALIO
                     {
                         Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("RunDay", tuneUpRunDay);
                     }
-                    if (tuneUpFrequencey != null && tuneUpFrequencey != "")
+                    if (tuneUpFrequency != null && tuneUpFrequency != "")
                     {
-                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("Frequency", tuneUpFrequencey);
+                        Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\\" + InstallSettings.str64RegPath + "MellaDor\\HPActiveSupport\\GARRIRA\\Tune-up", true).SetValue("Frequency", tuneUpFrequency);
                     }
                     if (tuneUpRunTime != null && tuneUpRunTime != "")
                     {
