@@ -1215,8 +1215,8 @@ namespace InstallDORDALIO
                     {
                         // ChassisTypes is an array of integer values
                         // Get the first value in the array
-                        short[] shortTypecasting = (short[])productType.Properties["ChassisTypes"].Value;
-                        chassisType = shortTypecasting[0];
+                        short[] chassisTypes = (short[])productType.Properties["ChassisTypes"].Value;
+                        chassisType = chassisTypes[0];
                     }
                 }
                 productTypeSearcher.Dispose();
