@@ -1124,16 +1124,16 @@ namespace InstallDORDALIO
         {
             try
             {
-                string EchoPath = new csSettings().GetMSIInstallLocation();
+                string msiInstallLocation = new csSettings().GetMSIInstallLocation();
 
-                if (File.Exists(EchoPath + "IXVEVO Support Assistant.msi"))
+                if (File.Exists(msiInstallLocation + "IXVEVO Support Assistant.msi"))
                 {
-                    File.Delete(EchoPath + "IXVEVO Support Assistant.msi");
-                    LogMessage("Previous MSI Deleted: " + EchoPath + "IXVEVO Support Assistant.msi");
+                    File.Delete(msiInstallLocation + "IXVEVO Support Assistant.msi");
+                    LogMessage("Previous MSI Deleted: " + msiInstallLocation + "IXVEVO Support Assistant.msi");
                 }
                 else
                 {
-                    LogMessage("Previous MSI Not Found: " + EchoPath + "IXVEVO Support Assistant.msi");
+                    LogMessage("Previous MSI Not Found: " + msiInstallLocation + "IXVEVO Support Assistant.msi");
                 }
             }
             catch
