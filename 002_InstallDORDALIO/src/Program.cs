@@ -1108,11 +1108,11 @@ namespace InstallDORDALIO
             {
                 // Creates asl.txt with a new GUID the first time only. Existing content is never
                 // replaced.
-                string AslUUID = InstallSettings.getHCAppPath() + "tools\\asl.txt";
-                if (!File.Exists(AslUUID))
+                string aslIdPath = InstallSettings.getHCAppPath() + "tools\\asl.txt";
+                if (!File.Exists(aslIdPath))
                 {
                     Guid NewID = Guid.NewGuid();
-                    File.WriteAllText(AslUUID, NewID.ToString());
+                    File.WriteAllText(aslIdPath, NewID.ToString());
                 }
             }
             catch
