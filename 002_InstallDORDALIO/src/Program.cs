@@ -1072,10 +1072,10 @@ namespace InstallDORDALIO
         {
             try
             {
-                string InstallDir = InstallSettings.getHCAppPath() + "tools\\UninstallDORDALIO.exe";
-                removeFile(InstallDir);
-                File.Copy(Application.StartupPath + "\\UninstallDORDALIO.exe", InstallDir, true);
-                LogMessage("Copying Uninstaller: " + Application.StartupPath + "\\UninstallDORDALIO.exe --> " + InstallDir);
+                string uninstallerPath = InstallSettings.getHCAppPath() + "tools\\UninstallDORDALIO.exe";
+                removeFile(uninstallerPath);
+                File.Copy(Application.StartupPath + "\\UninstallDORDALIO.exe", uninstallerPath, true);
+                LogMessage("Copying Uninstaller: " + Application.StartupPath + "\\UninstallDORDALIO.exe --> " + uninstallerPath);
                 LogMessage("");
             }
             catch
