@@ -221,8 +221,7 @@ namespace InstallDORDALIO
             try
             {
                 RegistryKey Shell_Folders = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders");
-                object startUpPath = Shell_Folders.GetValue("Common Programs");
-                return (string)startUpPath;
+                return (string)Shell_Folders.GetValue("Common Programs");
             }
             catch 
             {
@@ -468,9 +467,7 @@ namespace InstallDORDALIO
                 ObjectQuery objQuery = new ObjectQuery(query);
 
                 ManagementObjectSearcher searcher = new ManagementObjectSearcher(globalNamespace, objQuery);
-                ManagementObjectCollection collection = searcher.Get();
-
-                return collection;
+                return searcher.Get();
             }
             catch
             {
