@@ -51,16 +51,16 @@ namespace InstallDORDALIO
                         Install.DeleteSubKey(strProductCode);
                     }
 
-                    string InstallShieldKey = Environment.GetEnvironmentVariable("programfiles");
+                    string installShieldInfoDir = Environment.GetEnvironmentVariable("programfiles");
                     if (set64BitPath() != "")
                     {
-                        InstallShieldKey = Environment.GetEnvironmentVariable("programfiles(x86)");
+                        installShieldInfoDir = Environment.GetEnvironmentVariable("programfiles(x86)");
                     }
-                    InstallShieldKey = InstallShieldKey + @"\Installshield Installation Information\" + strProductCode;
-                    if (Directory.Exists(InstallShieldKey))
+                    installShieldInfoDir = installShieldInfoDir + @"\Installshield Installation Information\" + strProductCode;
+                    if (Directory.Exists(installShieldInfoDir))
                     {
-                        Directory.Delete(InstallShieldKey, true);
-                        Program.LogMessage("Deleted directory: " + InstallShieldKey);
+                        Directory.Delete(installShieldInfoDir, true);
+                        Program.LogMessage("Deleted directory: " + installShieldInfoDir);
                         Program.LogMessage("");
                     }
                 }
