@@ -450,7 +450,7 @@ namespace InstallDORDALIO
 
 
 
-                    short iHotKey = (short)0;
+                    short iHotKey = 0;
 
                     isl.GetHotkey(ref iHotKey);
                     m_iHotKey = iHotKey;
@@ -459,13 +459,13 @@ namespace InstallDORDALIO
 
                     m_sIconFile = new StringBuilder(MAX_PATH);
 
-                    int iIconIdx = (int)0;
+                    int iIconIdx = 0;
 
                     isl.GetIconLocation(m_sIconFile, MAX_PATH, ref iIconIdx);
 
                     m_lIconIdx = iIconIdx;
 
-                    int iShowCmd = (int)0;
+                    int iShowCmd = 0;
 
                     isl.GetShowCmd(ref iShowCmd);
 
