@@ -45,7 +45,7 @@ namespace InstallDORDALIO
 
             public int dwReserved1;
 
-            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 260)] public string cFileName;
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = MAX_PATH)] public string cFileName;
 
 
 
