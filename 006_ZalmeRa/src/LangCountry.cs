@@ -14,7 +14,7 @@ namespace ZalmeRa
         // GEOTYPE enumeration
         private const int GEO_NATION = 0x0001; // nation code (same as country code for countries)
         private const int GEO_LATITUDE = 0x0002; // latitude, in hundredth of degrees
-        private const int GEO_Int32ITUDE = 0x0003; // longitude, in hundredth of degrees
+        private const int GEO_LONGITUDE = 0x0003; // longitude, in hundredth of degrees
         private const int GEO_ISO2 = 0x0004; // ISO 2-letter code
         private const int GEO_ISO3 = 0x0005; // ISO 3-letter code
         private const int GEO_RFC1766 = 0x0006; // RFC1766 name
