@@ -52,8 +52,7 @@ namespace ZalmeRa
             // The shared buffer is overwritten on each call; the return value of GetGeoInfo is not
             // checked, so a failure yields whatever the buffer held.
             GetGeoInfo(gId, GEO_RFC1766, geoData, 64, CultureInfo.CurrentUICulture.LCID);
-            string st = geoData.ToString().Trim().ToLower();
-            return st;
+            return geoData.ToString().Trim().ToLower();
         }
 
         public string GetCountryCode()
