@@ -239,8 +239,7 @@ namespace ZalmeRa
                 ManagementScope scope = new ManagementScope(@"\\localhost\root\" + svr);
                 ObjectQuery sq = new ObjectQuery(query);
                 ManagementObjectSearcher mob = new ManagementObjectSearcher(scope, sq);
-                ManagementObjectCollection queryCollection = mob.Get();
-                return queryCollection;
+                return mob.Get();
             }
             catch (Exception e)
             {
