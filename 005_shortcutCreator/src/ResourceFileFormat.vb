@@ -382,8 +382,8 @@ continueHere:
             If midChar = "-" Or midChar = "_" Then
                 For chri As Integer = 0 To src.Length - 1
                     If Not chri = 2 Then
-                        Dim tempStr As Char = src(chri)
-                        If (Asc(tempStr) >= 65 And Asc(tempStr) <= 90) Or (Asc(tempStr) >= 97 And Asc(tempStr) <= 122) Then
+                        Dim ch As Char = src(chri)
+                        If (Asc(ch) >= 65 And Asc(ch) <= 90) Or (Asc(ch) >= 97 And Asc(ch) <= 122) Then
                         Else
                             Return False
                         End If
