@@ -105,8 +105,7 @@ namespace PelroNo
             // Throws if the product key does not exist, since the null key is dereferenced on the
             // next line.
             Microsoft.Win32.RegistryKey Hp_64 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"Velvito-Calmelix\ZalneTo");
-            Object o = Hp_64.GetValue("Path");
-            return (String)o;
+            return (String)Hp_64.GetValue("Path");
 
         }
 
