@@ -461,8 +461,7 @@ namespace FenraNix
             {
                 RegistryKey cpssRepair = Registry.LocalMachine.OpenSubKey(@"Software\" + Set64BitPath() + @"MellaDor\CPSS");
                 object cpssObject = cpssRepair.GetValue("ServerName");
-                string sRetVal = (string)cpssObject;
-                return sRetVal;
+                return (string)cpssObject;
             }
             catch { }
             return "";
