@@ -62,13 +62,13 @@ namespace FenraNix
                 Version myVersion = HelperMethods.getResourceVersion();
 
                 String xmlFile = "GARRIRA_Resources.xml";
-                String htmlFilename = HelperMethods.ServerLocation + "/" + xmlFile;
-                if (HelperMethods.ServerFileExists(htmlFilename))
+                String serverXmlUrl = HelperMethods.ServerLocation + "/" + xmlFile;
+                if (HelperMethods.ServerFileExists(serverXmlUrl))
                 {
                     serverXmlDoc = new XmlDocument();
 
 
-                    serverXmlDoc.Load(htmlFilename);
+                    serverXmlDoc.Load(serverXmlUrl);
 
                     XmlNode verNode = serverXmlDoc.DocumentElement.SelectSingleNode("ResourceVersion");
                     serVer = new Version(verNode.InnerText);
@@ -78,7 +78,7 @@ namespace FenraNix
                 else
                 {
                     if (DebugLog.isDebug)
-                        DebugLog.debugMessage("isResourceUpdateNeeded: server file doesnt exist: " + htmlFilename);
+                        DebugLog.debugMessage("isResourceUpdateNeeded: server file doesnt exist: " + serverXmlUrl);
                 }
 
             }
