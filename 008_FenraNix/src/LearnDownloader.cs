@@ -203,7 +203,7 @@ namespace FenraNix
                     return false;
                 }
 
-                string strTmpFile = "";
+                string strSystemRoot = "";
                 string strH1SExt = "";
                 string strDir = "";
                 string strLocalFile = "";
@@ -220,10 +220,10 @@ namespace FenraNix
                     {
                         try
                         {
-                            strTmpFile = Environment.GetEnvironmentVariable("SystemRoot");
+                            strSystemRoot = Environment.GetEnvironmentVariable("SystemRoot");
                             strDir = supportLangs[iLang].ToString();
                             strH1SExt = "_" + strDir + ".cab";
-                            strLocalFile = strTmpFile + "\\Help\\OEM\\" + strDir + "\\" + strFile + strH1SExt;
+                            strLocalFile = strSystemRoot + "\\Help\\OEM\\" + strDir + "\\" + strFile + strH1SExt;
                             strDownUrl = HelperMethods.ServerLocation + "/HAS/" + strDir + "/" + strFile + strH1SExt;
                             if (!HelperMethods.ServerFileExists(strDownUrl))
                             {
@@ -233,16 +233,16 @@ namespace FenraNix
                             {
                                 strDir = "en-US";
                                 strH1SExt = "_" + strDir + ".cab";
-                                strLocalFile = strTmpFile + "\\Help\\OEM\\" + strDir + "\\" + strFile + strH1SExt;
+                                strLocalFile = strSystemRoot + "\\Help\\OEM\\" + strDir + "\\" + strFile + strH1SExt;
                                 strDownUrl = HelperMethods.ServerLocation + "/HAS/" + strDir + "/" + strFile + strH1SExt;
                                 if (!HelperMethods.ServerFileExists(strDownUrl))
                                 {
                                     strDownUrl = HelperMethods.ServerLocation + "/HAS/" + strDir + "/" + strFile + ".cab";
                                 }
                             }
-                            if (isInsideFolder(strLocalFile, strTmpFile + "\\Help\\OEM\\" + strDir) && HelperMethods.DownloadFileFromServer(strDownUrl, strLocalFile))
+                            if (isInsideFolder(strLocalFile, strSystemRoot + "\\Help\\OEM\\" + strDir) && HelperMethods.DownloadFileFromServer(strDownUrl, strLocalFile))
                             {
-                                if (HelperMethods.UnzipFile(strLocalFile, strTmpFile + "\\Help\\OEM\\" + strDir))
+                                if (HelperMethods.UnzipFile(strLocalFile, strSystemRoot + "\\Help\\OEM\\" + strDir))
                                 {
                                     // Set the title of the topic to the filename
                                     // And set the GARRIRA version of the H1S
@@ -303,19 +303,19 @@ namespace FenraNix
 
         internal bool downloadScript(string strFile)
         {
-            string strTmpFile = "";
+            string strSystemRoot = "";
             string strH1SExt = "";
             string strLocalFile = "";
             string strDownUrl = "";
             try
             {
-                strTmpFile = Environment.GetEnvironmentVariable("SystemRoot");
+                strSystemRoot = Environment.GetEnvironmentVariable("SystemRoot");
                 strH1SExt = ".cab";
-                strLocalFile = strTmpFile + "\\Help\\OEM\\scripts\\" + strFile + strH1SExt;
+                strLocalFile = strSystemRoot + "\\Help\\OEM\\scripts\\" + strFile + strH1SExt;
                 strDownUrl = HelperMethods.ServerLocation + "/HAS/scripts/" + strFile + strH1SExt;
-                if (isInsideFolder(strLocalFile, strTmpFile + "\\Help\\OEM\\scripts") && HelperMethods.DownloadFileFromServer(strDownUrl, strLocalFile))
+                if (isInsideFolder(strLocalFile, strSystemRoot + "\\Help\\OEM\\scripts") && HelperMethods.DownloadFileFromServer(strDownUrl, strLocalFile))
                 {
-                    if (HelperMethods.UnzipFile(strLocalFile, strTmpFile + "\\Help\\OEM\\scripts"))
+                    if (HelperMethods.UnzipFile(strLocalFile, strSystemRoot + "\\Help\\OEM\\scripts"))
                     {
                         return true;
                     }
