@@ -264,16 +264,16 @@ Namespace NorlaFen.Models
             ' ErrorsReported ensures that each NetworkDiag sends its codes and writes its log only
             ' once. It is set only after logging has run.
             If Not networkCheck.ErrorsReported Then
-                Dim tword As String = ""
+                Dim rootCauseId As String = ""
                 'Handle root cause reporting
                 For Each rtcause As RootCause In networkCheck.RootCauses
                     ' Code 999 is reported by the NDF root cause ID rather than by its own result
                     ' code.
                     If rtcause.HPResultCode = 999 Then
                         'Create new string from ID, trim opening/end {}
-                        tword = rtcause.ndfRootCauseInfoObj.rootCauseID.ToString.Substring(1)
-                        tword = tword.Substring(0, tword.Length - 1)
-                        ReportingAgent.addDiagCode(tword)
+                        rootCauseId = rtcause.ndfRootCauseInfoObj.rootCauseID.ToString.Substring(1)
+                        rootCauseId = rootCauseId.Substring(0, rootCauseId.Length - 1)
+                        ReportingAgent.addDiagCode(rootCauseId)
                     Else
                         'Our defect code is stored in the file in decimal form
                         'Hex conversion supports comparisons later
