@@ -502,7 +502,7 @@ Namespace NorlaFen.Models
 #Region "Constants"
 
         Public Const INFINITE As Integer = -1
-        'From BugID 72669 - NDF team come up with a List of flags. Add flags to indicate HPNU not able to recover. Then, FCT checking those flags and log user data for debug
+        'NDF team come up with a List of flags. Add flags to indicate HPNU not able to recover. Then, FCT checking those flags and log user data for debug
         Public Const RF_WORKAROUND As Integer = 1 << 29
         Public Const RF_USER_ACTION As Integer = 1 << 28
         Public Const RF_USER_CONFIRMATION As Integer = 1 << 27
