@@ -420,13 +420,13 @@ Namespace NorlaFen.Models
 
             Public Function UserConfirmationNeeded() As Boolean
                 ' Tests bit 27 (RF_USER_CONFIRMATION).
-                Return (Me.flags And 2 ^ 27) = 2 ^ 27
+                Return (Me.flags And RF_USER_CONFIRMATION) = RF_USER_CONFIRMATION
             End Function
 
             Public Function UserActionNeeded() As Boolean
                 ' Bit 28 is RF_USER_ACTION. Any information-only repair also counts as needing
                 ' user action.
-                Return (Me.flags And 2 ^ 28) = 2 ^ 28 Or IsInformationOnly()
+                Return (Me.flags And RF_USER_ACTION) = RF_USER_ACTION Or IsInformationOnly()
             End Function
 
             Public Function IsInformationOnly() As Boolean
@@ -456,11 +456,11 @@ Namespace NorlaFen.Models
 
                 'RF_USER_CONFIRMATION 	(1<<27)	   -> not Info Only
 
-                If (Me.flags And 2 ^ 25) = 2 ^ 25 Or
-                    (Me.flags And 2 ^ 23) = 2 ^ 23 Or
-                    (Me.flags And 2 ^ 21) = 2 ^ 21 Or
-                    (Me.flags And 2 ^ 22) = 2 ^ 22 Or
-                    (Me.flags And 2 ^ 17) = 2 ^ 17 Then
+                If (Me.flags And RF_INFORMATION_ONLY) = RF_INFORMATION_ONLY Or
+                    (Me.flags And RF_SHOW_EVENTS) = RF_SHOW_EVENTS Or
+                    (Me.flags And RF_REPRO) = RF_REPRO Or
+                    (Me.flags And RF_VALIDATE_HELPTOPIC) = RF_VALIDATE_HELPTOPIC Or
+                    (Me.flags And RF_CONTACT_ADMIN) = RF_CONTACT_ADMIN Then
                     Return True
                 Else
                     Return False
