@@ -1173,14 +1173,14 @@ Class NetworkDiag
             Dim inparam As System.Management.ManagementBaseObject = Nothing
             Dim outParams As System.Management.ManagementBaseObject
             outParams = _win32_NetworkAdapterObj.InvokeMethod("Disable", inparam, Nothing)
-            If (CType(Convert.ToUInt32(outParams.Properties("ReturnValue").Value), ULong)) <> 0 Then
+            If (Convert.ToUInt32(outParams.Properties("ReturnValue").Value)) <> 0 Then
                 Return False
             End If
             System.Threading.Thread.Sleep(3000)
 
             ' Now to Enable it
             outParams = _win32_NetworkAdapterObj.InvokeMethod("Enable", inparam, Nothing)
-            If (CType(Convert.ToUInt32(outParams.Properties("ReturnValue").Value), ULong)) <> 0 Then
+            If (Convert.ToUInt32(outParams.Properties("ReturnValue").Value)) <> 0 Then
                 Return False
             End If
 
@@ -1221,14 +1221,14 @@ Class NetworkDiag
             Dim outParams As System.Management.ManagementBaseObject
 
             outParams = _win32_NetworkAdapterConfigurationObj.InvokeMethod("ReleaseDHCPLease", inparam, Nothing)
-            If (CType(Convert.ToUInt32(outParams.Properties("ReturnValue").Value), ULong)) <> 0 Then
+            If (Convert.ToUInt32(outParams.Properties("ReturnValue").Value)) <> 0 Then
                 Return False
             End If
 
             System.Threading.Thread.Sleep(3000)
 
             outParams = _win32_NetworkAdapterConfigurationObj.InvokeMethod("RenewDHCPLease", inparam, Nothing)
-            If (CType(Convert.ToUInt32(outParams.Properties("ReturnValue").Value), ULong)) <> 0 Then
+            If (Convert.ToUInt32(outParams.Properties("ReturnValue").Value)) <> 0 Then
                 Return False
             End If
 
