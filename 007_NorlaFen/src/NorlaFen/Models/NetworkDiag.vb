@@ -1135,7 +1135,6 @@ Class NetworkDiag
         Return adapterName
     End Function
     Private Function IsAdapterDisabled(ByVal adapterId As String) As Boolean
-        Dim disAdapter As Boolean
 
         Dim selectQuery As New System.Management.SelectQuery("Win32_NetworkAdapter", "GUID='" + EscapeWqlValue(adapterId) + "'")
         Dim searcher As New System.Management.ManagementObjectSearcher(selectQuery)
@@ -1146,8 +1145,7 @@ Class NetworkDiag
             _win32_NetworkAdapterObj = queryObj
             'Disabled means status=0
             If CInt(_win32_NetworkAdapterObj("NetConnectionStatus")) = 0 Then
-                disAdapter = True
-                Return disAdapter
+                Return True
             End If
 
         Next
