@@ -1066,14 +1066,14 @@ Class NetworkDiag
     End Sub
 
     Private Function GetProductLine() As String
-        Dim roProdID As String = ""
+        Dim productLine As String = ""
         Try
             Dim qstring As String
             Dim searcher As System.Management.ManagementObjectSearcher
             qstring = "Select SystemFamily from MS_SystemInformation"
             searcher = New System.Management.ManagementObjectSearcher("root\wmi", qstring)
             For Each queryObj As System.Management.ManagementObject In searcher.Get
-                roProdID = queryObj.Item("SystemFamily")
+                productLine = queryObj.Item("SystemFamily")
                 Exit For
             Next
 
@@ -1082,14 +1082,14 @@ Class NetworkDiag
                 debugMessage("Exception in getProductLine: " & ex.Message)
             End If
         End Try
-        If roProdID <> "" Then
-            If roProdID.Length >= 11 Then
-                roProdID = roProdID.Substring(9, 2)
+        If productLine <> "" Then
+            If productLine.Length >= 11 Then
+                productLine = productLine.Substring(9, 2)
             End If
 
         End If
 
-        Return roProdID
+        Return productLine
     End Function
 
     Private Shared Function EscapeWqlValue(ByVal value As String) As String
