@@ -645,8 +645,8 @@ Class NetworkDiag
             debugMessage("entered updateStatus")
         End If
         RaiseEvent OnUpdateStatusBegin()
-        Dim productLine As String
-        productLine = System.Net.Dns.GetHostName
+        Dim hostName As String
+        hostName = System.Net.Dns.GetHostName
         _computerName = _mycomputer.Name
         'Set host IP address
         _IPAddress = GetIPAddress(Dns.GetHostName)
