@@ -456,10 +456,10 @@ namespace IXVEVO.BasicDiags.Models
                 // tool's defaults.
                 arguments = "-subtest=VideoMemoryTest";
 
-                int diag7 = 1;
+                int diag4 = 1;
                 if (TCResults.DiagResultType != BasicDiagsResultsData.ResultType.INCOMPLETE)
                 {
-                    diag7 = RunDiagTest(startInfo, arguments, result4);
+                    diag4 = RunDiagTest(startInfo, arguments, result4);
                 }
                 else
                 {
@@ -471,10 +471,10 @@ namespace IXVEVO.BasicDiags.Models
                     "-interactive=false " +
                     "-Calibrate=false " +
                     "-VerifyChecksum=false";
-                int diag8 = 1;
+                int diag5 = 1;
                 if (TCResults.DiagResultType != BasicDiagsResultsData.ResultType.INCOMPLETE)
                 {
-                    diag8 = RunDiagTest(startInfo, arguments, result5);
+                    diag5 = RunDiagTest(startInfo, arguments, result5);
                 }
                 else
                 {
@@ -483,15 +483,15 @@ namespace IXVEVO.BasicDiags.Models
 
                 arguments = "-subtest=GPUTest";
                 
-                int diag9 = 1;
+                int diag6 = 1;
                 if (TCResults.DiagResultType != BasicDiagsResultsData.ResultType.INCOMPLETE)
                 {
-                    diag9 = RunDiagTest(startInfo, arguments, result6);
+                    diag6 = RunDiagTest(startInfo, arguments, result6);
 
                     // The failure check happens only after the sixth subtest has run. If a cancel
                     // is detected at that point, INCOMPLETE is returned even when earlier subtests
                     // failed.
-                    if (diag1 == -1 || diag2 == -1 || diag3 == -1 || diag7 == -1 || diag8 == -1 || diag9 == -1)
+                    if (diag1 == -1 || diag2 == -1 || diag3 == -1 || diag4 == -1 || diag5 == -1 || diag6 == -1)
                     {
                         return (BasicDiagsResultsData.ResultType.FAILED);
                     }
