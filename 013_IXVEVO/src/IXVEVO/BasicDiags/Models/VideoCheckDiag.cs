@@ -564,16 +564,16 @@ namespace IXVEVO.BasicDiags.Models
 
             try
             {
-                uint X = SHHPVideoCheckBin(IntPtr.Zero, null, FlagSet);
+                uint ret = SHHPVideoCheckBin(IntPtr.Zero, null, FlagSet);
                 // This return value is mapped to 0, and every other value is returned as-is, cast
                 // to int. A failed P/Invoke, for example a missing entry point, is caught and
                 // returns -1.
-                if (X == 0x8000FFFF)
+                if (ret == 0x8000FFFF)
                 {
                     return (0);
                 }
                 else
-                    return ((int)X);
+                    return ((int)ret);
             }
             catch (Exception)
             {
