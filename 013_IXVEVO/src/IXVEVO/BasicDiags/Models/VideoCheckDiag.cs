@@ -58,9 +58,7 @@ namespace IXVEVO.BasicDiags.Models
         /// </summary>
         public override int GetDiagDuration()
         {
-            int totalTime = 0;
-            totalTime = 80000;
-            return totalTime;
+            return 80000;
         }
 
         /// <summary>
