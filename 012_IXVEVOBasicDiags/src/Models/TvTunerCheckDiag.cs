@@ -43,10 +43,8 @@ namespace IXVEVO.BasicDiags.Models
         /// <returns></returns>
         public override int GetDiagDuration()
         {
-            int duration = 0;
             // Same value as the test-mode sleep in RunTvTunerCheck; keep the two in step.
-            duration = 5000;
-            return duration;
+            return 5000;
         }
 
         string arguments = string.Empty;
