@@ -36,13 +36,11 @@ namespace ProductConfig
             {
                 if (_featureByteInfo.FeatureByteIsAvailable())
                 {
-                    bool m_isPFPremium = _featureByteInfo.IsPremiumProduct;
-                    return m_isPFPremium;
+                    return _featureByteInfo.IsPremiumProduct;
                 }
                 else if (Environment.GetEnvironmentVariable("SEG.PRM") == "1")
                 {
-                    bool m_isPFPremium = true;
-                    return m_isPFPremium;
+                    return true;
                 }
                 return false;
             }
