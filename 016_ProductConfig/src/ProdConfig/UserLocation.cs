@@ -18,7 +18,7 @@ namespace ProdConfig
         /// </summary>
         static public string GetLocation()
         {
-            string sid;
+            string valueName;
             string Loc = "";
             try
             {
@@ -33,7 +33,7 @@ namespace ProdConfig
                 // Builds a path under HKEY_USERS of the form "SID\Control
                 // Panel\International\Geo".
                 subKey = subKey + @"\Control Panel\International\Geo";
-                sid = "Nation";
+                valueName = "Nation";
                 RegistryKey key = Registry.Users.OpenSubKey(subKey, true);
 
                 if (key == null) 
@@ -44,7 +44,7 @@ namespace ProdConfig
                 {
                     // A missing Nation value makes GetValue return null and ToString throw, which
                     // the catch turns into "NULL".
-                    Loc = key.GetValue(sid).ToString();
+                    Loc = key.GetValue(valueName).ToString();
                     key.Close();
                     return GetLocationCode(Loc);
 
