@@ -630,9 +630,9 @@ namespace ProdConfig
 
                 ManagementObjectCollection collection = results.Get();
 
-                foreach (ManagementObject result1 in collection)
+                foreach (ManagementObject wmiObj in collection)
                 {
-                    result = result1["UserName"].ToString();
+                    result = wmiObj["UserName"].ToString();
                 } 
 
                 // Strip the domain or machine prefix from the account name.
