@@ -179,20 +179,20 @@ namespace ProdConfig
                                         // is written for this SKU.
                                         if (valueList.Contains(deviceSysID))
                                         {
-                                            bool breakLoop = false;
+                                            bool writeTarget = false;
                                             if (valueList.Contains("DtoPremium"))
                                             {
                                                 ProductInfo prdInfo = new ProductInfo();
                                                 if (prdInfo.IsPremiumProduct)
                                                 {
-                                                    breakLoop = true;
+                                                    writeTarget = true;
                                                 }
                                             }
                                             else
                                             {
-                                                breakLoop = true;
+                                                writeTarget = true;
                                             }
-                                            if (breakLoop)
+                                            if (writeTarget)
                                             {
                                                 garriraTarget.SetValue(targetKey, targetValue);
                                                 if (targetProductId != null && hpsh != null)
