@@ -299,9 +299,9 @@ namespace ProdConfig
 
                 // Only the first instance is used. A null SystemSKU throws, and the method returns
                 // "".
-                foreach (ManagementObject share in searcher.Get())
+                foreach (ManagementObject wmiObj in searcher.Get())
                 {
-                    return share["SystemSKU"].ToString();
+                    return wmiObj["SystemSKU"].ToString();
                 }
             }
             catch
@@ -326,9 +326,9 @@ namespace ProdConfig
 
                 // Only the first baseboard is used. A null Product returns "", and an empty SysID
                 // disables SysID matching.
-                foreach (ManagementObject share in searcher.Get())
+                foreach (ManagementObject wmiObj in searcher.Get())
                 {
-                    return share["Product"].ToString();
+                    return wmiObj["Product"].ToString();
                 }
             }
             catch (Exception)
@@ -404,9 +404,9 @@ namespace ProdConfig
             string ret = "103C_5335KV";
             try
             {
-                foreach (ManagementObject share in searcher.Get())
+                foreach (ManagementObject wmiObj in searcher.Get())
                 {
-                    ret = (string)share["SystemFamily"];
+                    ret = (string)wmiObj["SystemFamily"];
                     break;
                 }
                 // Example: a family of "103c_5335kv extra" becomes "103C_5335KV".
