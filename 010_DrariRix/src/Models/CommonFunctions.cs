@@ -1424,7 +1424,7 @@ namespace DrariRix.Models
 
                 XmlDocument xmlDoc = new XmlDocument();
                 xmlDoc.XmlResolver = null;
-                Version intTargetValue = new Version(0, 0, 0, 0);
+                Version targetVersion = new Version(0, 0, 0, 0);
 
                 LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): Loading XML file: " + strXMLContent);
                 xmlDoc.LoadXml(strXMLContent);
@@ -1437,9 +1437,9 @@ namespace DrariRix.Models
 
                     if (strRefNodeValue == strRefNodeNameExpectedValue)
                     {
-                        intTargetValue = new Version(xn[strTargetNodeName].InnerText);
+                        targetVersion = new Version(xn[strTargetNodeName].InnerText);
                         LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): Node value found.");
-                        LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): Node value found: FileVersionXML = " + intTargetValue.ToString());
+                        LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): Node value found: FileVersionXML = " + targetVersion.ToString());
                     }
                 }
 
@@ -1447,9 +1447,9 @@ namespace DrariRix.Models
                 LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): strRefNodeName = " + strRefNodeName);
                 LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): strRefNodeNameExpectedValue = " + strRefNodeNameExpectedValue);
                 LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): strTargetNodeName = " + strTargetNodeName);
-                LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): FileVersionXML = " + intTargetValue.ToString());
+                LogWrite.addEntry("App().CommonFunctions().ReturnXMLNodeValueByNodeReference(): FileVersionXML = " + targetVersion.ToString());
 
-                return intTargetValue;
+                return targetVersion;
             }
             catch (Exception ex)
             {
