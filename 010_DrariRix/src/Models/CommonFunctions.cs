@@ -3772,7 +3772,7 @@ namespace DrariRix.Models
                     return strResult;
                 }
 
-                strResult = ((DateTime)(dt)).ToString("yyyy-MM-ddTHH:mm:ss", new CultureInfo("en-US"));
+                strResult = dt.ToString("yyyy-MM-ddTHH:mm:ss", new CultureInfo("en-US"));
 
                 LogWrite.addEntry("App().CommonFunctions().getLocalizedDateString(): strResult = " + strResult);
 
@@ -3782,7 +3782,7 @@ namespace DrariRix.Models
             {
                 LogWrite.addEntry("App().CommonFunctions().getLocalizedDateString(): Catch statement. e = " + ex.Message);
 
-                strResult = ((DateTime)(dt).Date).ToString("yyyy-MM-ddTHH:mm:ss", new CultureInfo("en-US"));
+                strResult = dt.Date.ToString("yyyy-MM-ddTHH:mm:ss", new CultureInfo("en-US"));
 
                 LogWrite.addEntry("App().CommonFunctions().getLocalizedDateString(): strResult = " + strResult);
 
