@@ -32,7 +32,7 @@ namespace DrariRix.Models
                 for (int j = 8; j > 0; j--)
                 {
                     if ((temp & 1) == 1)
-                        temp = (uint)((temp >> 1) ^ poly);
+                        temp = (temp >> 1) ^ poly;
                     else
                         temp >>= 1;
                 }
@@ -97,7 +97,7 @@ namespace DrariRix.Models
         {
             // XORs the low byte of the running value with the input byte to pick a table entry,
             // then folds that entry into the value shifted right by 8.
-            _crc32_value = (uint)((_crc32_value >> 8) ^ tableCRC32_[_byte_buff ^ (_crc32_value & 0xff)]);
+            _crc32_value = (_crc32_value >> 8) ^ tableCRC32_[_byte_buff ^ (_crc32_value & 0xff)];
         }
     }
 }
