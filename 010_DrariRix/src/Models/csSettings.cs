@@ -935,8 +935,8 @@ namespace DrariRix.Models
             try
             {
                 LogWrite.addEntry("App().csSettings().getScheduleRunTime(): Entering method.");
-                var OSVersion = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC");
-                var val = OSVersion.GetValue("RunTime");
+                var hphcKey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\HPHC");
+                var val = hphcKey.GetValue("RunTime");
                 LogWrite.addEntry("App().csSettings().getScheduleRunTime(): val = " + (string)val);
                 return (string)val;
             }
