@@ -1589,8 +1589,8 @@ namespace DrariRix.Models
         {
             try
             {
-                var OSkey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\");
-                var version = (string)OSkey.GetValue("Version");
+                var activeSupportKey = Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\");
+                var version = (string)activeSupportKey.GetValue("Version");
                 if (version == "" || version == null)
                 {
                     return new Version(0, 0, 0, 0);                    
