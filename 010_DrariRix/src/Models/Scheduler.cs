@@ -1106,18 +1106,18 @@ using System.Windows.Controls;
 
                 // The key is opened writable, so without write access to HKLM this throws and the
                 // result is "NULL".
-                RegistryKey strRegkey = Registry.LocalMachine.OpenSubKey(strRegKeyPath, true);
+                RegistryKey regKey = Registry.LocalMachine.OpenSubKey(strRegKeyPath, true);
 
-                if (strRegkey == null) 
+                if (regKey == null) 
                 { 
                     // Callers get the literal string "NULL", not null, both for a missing key and
                     // for any error, including a missing value.
                     return "NULL" ; 
                 }
 
-                string Result = strRegkey.GetValue(strRegKeyValue).ToString();
+                string Result = regKey.GetValue(strRegKeyValue).ToString();
 
-                strRegkey.Close();
+                regKey.Close();
                 return Result;
 
             }
