@@ -9,7 +9,7 @@ Public Class LangCountry
     'Win32 APIs to get country/language info                    
     Private Const GEO_NATION = 1              'the unique 2-digit geograph
     Private Const GEO_LATITUDE = 2            'the latitude of the location.
-    Private Const GEO_Int32ITUDE = 3          'the longitude of the location.
+    Private Const GEO_LONGITUDE = 3           'the longitude of the location.
     Private Const GEO_ISO2 = 4                'the 2-letter ISO language de
     Private Const GEO_ISO3 = 5                'the 3-letter ISO language de
     Private Const GEO_RFC1766 = 6             'this Unicode value is the na
