@@ -28,7 +28,7 @@ Public Class Dashboard
         ' With no loaded status window, closing the dashboard shuts down the whole application.
         If (Common.AppInstance.StatusWindow Is Nothing OrElse Not Common.AppInstance.StatusWindow.IsLoaded) Then
             Application.Current.Shutdown() ' getting closing even without initializing the status window
-        ElseIf Common.AppInstance.StatusWindow.IsVisible Then ' SNOW-1022 - don't activate if hidden
+        ElseIf Common.AppInstance.StatusWindow.IsVisible Then ' don't activate if hidden
             Common.AppInstance.StatusWindow.Topmost = True
         End If
     End Sub
