@@ -189,7 +189,7 @@ Public Class WarrantyWindow
                 ' FindName returns Nothing when the name is missing or the template has not
                 ' been applied, and those names are skipped. A part that is not a
                 ' FrameworkElement makes CType throw.
-                Dim part = CType(Template.FindName(element, CType(Me, FrameworkElement)), FrameworkElement)
+                Dim part = CType(Template.FindName(element, Me), FrameworkElement)
                 If part IsNot Nothing Then
                     Yield part
                 End If
