@@ -387,15 +387,13 @@ namespace IXVEVO.SupportFramework.Shared
                 {
                     pi.SetValue(classObject, ((object[])args)[0]);
                 }
-                object obj = pi.GetValue(classObject);
-                return obj;
+                return pi.GetValue(classObject);
             }
             if (isMethod)
             {
                 // For performance reasons...
                 if (debugLogFlag == 1) { DebugLog.debugMessage(prefix + " calling method " + memberName + " and returning", DebugLog.IndentType.Outdent); }
-                object result = mi.Invoke(classObject, LastParameterSet);
-                return result;
+                return mi.Invoke(classObject, LastParameterSet);
             }
             // For performance reasons...
             if (debugLogFlag == 1) { DebugLog.debugMessage(prefix + " returning null", DebugLog.IndentType.Outdent); }
