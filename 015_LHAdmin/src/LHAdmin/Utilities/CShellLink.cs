@@ -92,7 +92,7 @@ namespace LHAdmin.Utilities
             public int dwReserved0;
             public int dwReserved1;
             [MarshalAsAttribute(UnmanagedType.ByValTStr,
-            SizeConst = 260)]
+            SizeConst = MAX_PATH)]
             public string cFileName;
             [MarshalAsAttribute(UnmanagedType.ByValTStr, SizeConst = 14)]
             public string cAlternate;
