@@ -616,7 +616,8 @@ Public Class AutoUpdater
                                     Dim signature As System.Security.Cryptography.X509Certificates.X509Certificate
                                     signature = System.Security.Cryptography.X509Certificates.X509Certificate.CreateFromSignedFile(newCabFile)
 
-                                    If IsAuthenticodeSignatureValid(newCabFile) AndAlso (GetSubjectOrganization(signature).ToLower.StartsWith("velvito-calmelix") Or GetSubjectOrganization(signature).ToLower.StartsWith("velvito calmelix")) Then
+                                    Dim organization As String = GetSubjectOrganization(signature).ToLower
+                                    If IsAuthenticodeSignatureValid(newCabFile) AndAlso (organization.StartsWith("velvito-calmelix") Or organization.StartsWith("velvito calmelix")) Then
                                         filesToExtract.Add(newCabFile)
                                     Else
                                         validSignature = False
