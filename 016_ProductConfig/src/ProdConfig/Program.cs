@@ -21,6 +21,7 @@ namespace ProdConfig
     {
         static string psgProductFamily;
         static string productLine;
+        const string fallbackProductFamily = "103C_5335KV";
         /// <summary>
         /// PROCESSOR_ARCHITECTURE describes the running process. A 64-bit process inserts
         /// Wow6432Node explicitly, while a 32-bit process on a 64-bit OS is redirected there by the
@@ -36,7 +37,7 @@ namespace ProdConfig
             // Needs at least 11 characters. With the fallback family "103C_5335KV", productLine is
             // "KV". A shorter or null family is replaced by the fallback family.
             if (psgProductFamily == null || psgProductFamily.Length < 11)
-                psgProductFamily = "103C_5335KV";
+                psgProductFamily = fallbackProductFamily;
             productLine = psgProductFamily.Substring(9, 2);
             ApplyRegistryChanges();
         }
@@ -401,7 +402,7 @@ namespace ProdConfig
                  new ManagementObjectSearcher("root\\wmi", query);
             // Used when WMI returns no instance. If the query itself throws, this value is
             // returned unchanged. A null SystemFamily makes Length throw and returns null.
-            string ret = "103C_5335KV";
+            string ret = fallbackProductFamily;
             try
             {
                 foreach (ManagementObject wmiObj in searcher.Get())
