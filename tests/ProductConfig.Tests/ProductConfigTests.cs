@@ -48,6 +48,16 @@ public class ProductConfigTests
 
     static void RunProductConfig() => Tool("mono", "\"" + Path.Combine(AppContext.BaseDirectory, "ProductConfig.exe") + "\"");
 
+    // Runs ProductConfig on a copy of machine.xml with another system family.
+    static void RunProductConfigWithFamily(string family)
+    {
+        string machine = Path.Combine(Dir, "family.xml");
+        File.WriteAllText(machine, File.ReadAllText(Path.Combine(Stubs, "machine.xml")).Replace("103C_5335KV Pavilion", family));
+        Environment.SetEnvironmentVariable("IXVEVO_WMI", machine);
+        try { RunProductConfig(); }
+        finally { Environment.SetEnvironmentVariable("IXVEVO_WMI", Path.Combine(Stubs, "machine.xml")); }
+    }
+
     static string Get(string key, string name)
     {
         using (var k = Registry.LocalMachine.OpenSubKey(key)) return (string)k?.GetValue(name);
@@ -80,13 +90,9 @@ public class ProductConfigTests
     [Fact]
     public void SixJLineSetsPavilionAndTouchSmartProductId()
     {
-        string machine = Path.Combine(Dir, "6j.xml");
-        File.WriteAllText(machine, File.ReadAllText(Path.Combine(Stubs, "machine.xml")).Replace("103C_5335KV", "103C_53356J"));
         using (var k = Registry.LocalMachine.CreateSubKey(@"SYSTEM\CurrentControlSet\services\mssmbios\Data"))
             k.SetValue("SMBiosData", System.Text.Encoding.ASCII.GetBytes("FBYTE#7R."));
-        Environment.SetEnvironmentVariable("IXVEVO_WMI", machine);
-        try { RunProductConfig(); }
-        finally { Environment.SetEnvironmentVariable("IXVEVO_WMI", Path.Combine(Stubs, "machine.xml")); }
+        RunProductConfigWithFamily("103C_53356J Pavilion");
         Assert.Equal("Pavilion", Get(Hpas, "SysID"));
         Assert.Equal("TS", Get(Hpas, "ProductID"));
     }
@@ -94,11 +100,7 @@ public class ProductConfigTests
     [Fact]
     public void ShortFamilyFallsBackToTheKVLine()
     {
-        string machine = Path.Combine(Dir, "short.xml");
-        File.WriteAllText(machine, File.ReadAllText(Path.Combine(Stubs, "machine.xml")).Replace("103C_5335KV Pavilion", "Pavilion"));
-        Environment.SetEnvironmentVariable("IXVEVO_WMI", machine);
-        try { RunProductConfig(); }
-        finally { Environment.SetEnvironmentVariable("IXVEVO_WMI", Path.Combine(Stubs, "machine.xml")); }
+        RunProductConfigWithFamily("Pavilion");
         Assert.Equal("B2C55AA#ABA", Get(Hpas, "ProductID"));
         Assert.Equal(new[] { Windows }, Targeting());
     }
