@@ -268,10 +268,12 @@ Public Class DocUtils
                         Dim customDetectEXE As Process = Process.Start(customAppExe)
                         ' Blocks until the helper exits, with no timeout.
                         customDetectEXE.WaitForExit()
-                        debugLog.debugMessage("Exit code=" & customDetectEXE.ExitCode.ToString)
+                        Dim customExitCode As Integer = customDetectEXE.ExitCode
+                        customDetectEXE.Dispose()
+                        debugLog.debugMessage("Exit code=" & customExitCode.ToString)
                         ' Numeric comparison, so "1" and "1.0" both match exit code 1. The value
                         ' must be numeric, or CDbl throws.
-                        If customDetectEXE.ExitCode = CDbl(individualDetectionValue) Then
+                        If customExitCode = CDbl(individualDetectionValue) Then
                             'This node is a match if the exit code matches the value
                             bInnerMatchFlag = True
                             debugLog.debugMessage("SKU match found for custom exe")
