@@ -41,7 +41,9 @@ Public Class CaslWLAN
 
     Public Sub New()
         Try
-            Dim asm = System.Reflection.Assembly.LoadFrom(getHPCaslAssembly())
+            Dim asmPath As String = getHPCaslAssembly()
+            Dim asm As System.Reflection.Assembly = Nothing
+            If asmPath <> "" Then asm = System.Reflection.Assembly.LoadFrom(asmPath)
 
             If asm Is Nothing Then
                 caslWireless = System.Type.GetTypeFromProgID("hpCasl.Wireless")
@@ -56,7 +58,7 @@ Public Class CaslWLAN
             Dim caslCommand As System.Type = Nothing
 
             If asm Is Nothing Then
-                caslWireless = System.Type.GetTypeFromProgID("hpCasl.Command")
+                caslCommand = System.Type.GetTypeFromProgID("hpCasl.Command")
             Else
                 caslCommand = asm.GetType("hpCasl.Command", False)
             End If
