@@ -303,7 +303,7 @@ Namespace NorlaFen.Models
 
             Dim LogID As String = LogPath & "\NorlaFen.log"
             Dim EntryCount As Integer
-            Dim sw As StreamWriter
+            Dim sw As StreamWriter = Nothing
             Dim tword As String
             Dim currentRootCause As RootCause
             Dim L0 As Integer
@@ -440,10 +440,13 @@ Namespace NorlaFen.Models
                     ' vbNewLine after the separator leaves a blank line between causes.
                     sw.WriteLine("-------------------------------------------------------------------------------------" & vbNewLine)
                 Next
-                sw.Close()
             Catch ex As Exception
                 If debugLog.isDebug Then
                     debugLog.debugMessage("Exception in LogDiagnosticData: " & ex.Message)
+                End If
+            Finally
+                If sw IsNot Nothing Then
+                    sw.Close()
                 End If
             End Try
             ' The log path is returned even when writing failed part way. An empty string is
