@@ -867,6 +867,7 @@ Class NetworkDiag
                                         debugMessage("Setting UrlTest to success under HKCU")
                                     End If
                                     netButtonCurrentUserKey.SetValue("UrlTest", "Success")
+                                    netButtonCurrentUserKey.Close()
                                 End If
 
 
@@ -888,10 +889,12 @@ Class NetworkDiag
                                             debugMessage("Setting UrlTest to success under InternetRegistry")
                                         End If
                                         netButtonCurrentUserKey.SetValue("UrlTest", "Success")
+                                        netButtonCurrentUserKey.Close()
                                     End If
 
 
                                 Next
+                                internetRegistryKey.Close()
                             Catch ex As Exception
                                 If isDebug = True Then
 
@@ -1041,10 +1044,10 @@ Class NetworkDiag
                 Dim response As HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
                 Dim reader As New System.IO.StreamReader(response.GetResponseStream)
                 _wanIP = reader.ReadToEnd
-                Dim startIndex As Integer = _wanIP.IndexOf("<BODY>") + 8
-                _wanIP = _wanIP.Substring(startIndex, _wanIP.IndexOf(ControlChars.CrLf, startIndex) - startIndex)
                 response.Close()
                 reader.Close()
+                Dim startIndex As Integer = _wanIP.IndexOf("<BODY>") + 8
+                _wanIP = _wanIP.Substring(startIndex, _wanIP.IndexOf(ControlChars.CrLf, startIndex) - startIndex)
 
                 'safety check- format and maybe smth confusing was returned. We are expecting an x.x.x.x 
                 System.Net.IPAddress.Parse(_wanIP)
