@@ -7,6 +7,7 @@ Imports NorlaFen.NorlaFen.Models.CommonUtils
 Imports NorlaFen.NorlaFen.Models.NetworkDiag
 Imports IXVEVO.SupportFramework.Localization
 Imports System.IO
+Imports System.Threading.Tasks
 
 Namespace NorlaFen.ViewModels
 ''' <summary>
@@ -542,37 +543,40 @@ Inherits ViewModelBase
         End Set
     End Property
 
-    Public Sub TestURL(ByVal param As Object)
+    Public Async Sub TestURL(ByVal param As Object)
         If (debugLog.isDebug) Then debugLog.debugMessage("TestURL clicked")
         ReportingAgent.addTracking(12)
 
         ' Disables the test control while the call runs. NetworkCheckObj.TestUrl is called
-        ' synchronously on this thread.
+        ' on a worker thread.
         IsURLTestReady = False
 
-        Dim severity As MessageBoxImage = MessageBoxImage.Information
+        Try
+            Dim severity As MessageBoxImage = MessageBoxImage.Information
+            Dim url As String = SelectedTestURL
 
-        ' Only Failure and InvalidURL change the icon to Error. Any other result keeps the
-        ' Information icon.
-        Select Case NetworkCheckObj.TestUrl(SelectedTestURL)
-            Case testUrlStatus.Failure
-                severity = MessageBoxImage.Error
-                URLTestResult = SelectedTestURL & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_fail")
+            ' Only Failure and InvalidURL change the icon to Error. Any other result keeps the
+            ' Information icon.
+            Select Case Await Task.Run(Function() NetworkCheckObj.TestUrl(url))
+                Case testUrlStatus.Failure
+                    severity = MessageBoxImage.Error
+                    URLTestResult = url & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_fail")
 
-            Case testUrlStatus.InvalidURL
-                severity = MessageBoxImage.Error
-                URLTestResult = SelectedTestURL & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_invalid")
+                Case testUrlStatus.InvalidURL
+                    severity = MessageBoxImage.Error
+                    URLTestResult = url & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_invalid")
 
-            Case testUrlStatus.Success
-                URLTestResult = SelectedTestURL & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_pass")
-                ' Only URLs that passed are added to the list, so the list offers addresses that
-                ' have been reached before.
-                addToURLs(SelectedTestURL)
-        End Select
+                Case testUrlStatus.Success
+                    URLTestResult = url & ": " & Translations.Instance.GetTranslationFromKey("NC_Information_testURL_pass")
+                    ' Only URLs that passed are added to the list, so the list offers addresses that
+                    ' have been reached before.
+                    addToURLs(url)
+            End Select
 
-        IXVEVO.SupportFramework.UI.Utilities.MessageBox.Show(URLTestResult, Translations.Instance.GetTranslationFromKey("NC_AppTitle"), MessageBoxButton.OK, severity)
-
-        IsURLTestReady = True
+            IXVEVO.SupportFramework.UI.Utilities.MessageBox.Show(URLTestResult, Translations.Instance.GetTranslationFromKey("NC_AppTitle"), MessageBoxButton.OK, severity)
+        Finally
+            IsURLTestReady = True
+        End Try
 
     End Sub
 
