@@ -47,8 +47,9 @@ Public Class AttachedDevice
             m_ProductName = sModel
         Else
             Dim newDevice As Boolean = False
+            Dim DevicesRegKey As Microsoft.Win32.RegistryKey = Nothing
             Try
-                Dim DevicesRegKey As Microsoft.Win32.RegistryKey = WarrantyChecerRegKey.OpenSubKey("Devices", True)
+                DevicesRegKey = WarrantyChecerRegKey.OpenSubKey("Devices", True)
                 If DevicesRegKey Is Nothing Then
                     DevicesRegKey = WarrantyChecerRegKey.CreateSubKey("Devices")
                 End If
@@ -60,6 +61,8 @@ Public Class AttachedDevice
                 End If
             Catch ex As Exception
                 If isDebug Then debugMessage("Error creating ProductRegistryKey in GenericProductBase constructor: " & ex.Message, debugLog.IndentType.None)
+            Finally
+                If DevicesRegKey IsNot Nothing Then DevicesRegKey.Close()
             End Try
             ' Only a newly created key gets the passed number, serial and name assigned
             ' through the properties; an existing device just takes the serial here.
