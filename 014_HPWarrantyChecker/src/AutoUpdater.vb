@@ -191,7 +191,7 @@ Public Class AutoUpdater
                 m_IsUserOptedInForUpdates = CBool(userOptedInForUpdates)
             End If
         Catch ex As Exception
-            If ErrorText <> String.Empty Then ErrorText = ex.Message
+            If ErrorText = String.Empty Then ErrorText = ex.Message
             If debugLog.isDebug Then debugLog.debugMessage("Exception in AutoUpdater comparing versions: " & ex.Message, debugLog.IndentType.None)
         End Try
        
@@ -672,8 +672,8 @@ Public Class AutoUpdater
                 DeleteFile(progressXmlFile)
                 UpdateFiles(hitList, tempFolder, DORDALIOResourcesPath, newExeStartArgsList)
             Else
-                If ErrorText <> String.Empty Then ErrorText = "no cab file present to update"
-                UpdateStatus = UpdateStatusType.UpdateTimedout
+                If ErrorText = String.Empty Then ErrorText = "no cab file present to update"
+                If m_UpdateStatus >= 0 Then UpdateStatus = UpdateStatusType.UpdateTimedout
             End If
         Catch ex As Exception
             DeleteFile(progressXmlFile)
@@ -731,7 +731,7 @@ Public Class AutoUpdater
             unzipStartInfo.WindowStyle = ProcessWindowStyle.Hidden
             unzipStartInfo.Arguments = "-qq """ & cabPath & """ -d """ & destination & """"
             Dim unzipProc As Process = System.Diagnostics.Process.Start(unzipStartInfo)
-            Return unzipProc.WaitForExit(5 * 60 * 1000) ' wait for 5 minutes
+            Return unzipProc.WaitForExit(5 * 60 * 1000) AndAlso unzipProc.ExitCode = 0 ' wait for 5 minutes
         Catch ex As Exception
             If debugLog.isDebug Then debugLog.debugMessage("Exception in UnzipResource: " & ex.Message, debugLog.IndentType.None)
             ErrorText = ex.Message
@@ -816,7 +816,7 @@ Public Class AutoUpdater
             If ErrorTextTruncated <> String.Empty Then ErrorTextTruncated = "&ErrorText=" & ErrorTextTruncated
             request = CType(HttpWebRequest.Create(postUrl & "?pl=" & ComputerProduct.GetPCProductLine() & "&cc=" & ComputerProduct.CountryCode + "&from=" & PreviousVersion & "&to=" & Version & "&attempt=" & DownloadAttemtCount.ToString() + "&statusCode=" & statusCode.ToString() & ErrorTextTruncated & "&end"), HttpWebRequest)
             request.Timeout = 10000
-            request.GetResponse()
+            request.GetResponse().Close()
         Catch ex As Exception
         End Try
         request = Nothing

@@ -17,6 +17,7 @@ Public Class UpdateTests
         Dim updater As New AutoUpdater()
         updater.FinalizeUpdate()
         Assert.True(updater.UpdateStatus < 0)
+        Assert.Equal(AutoUpdater.UpdateStatusType.CertificateError, updater.UpdateStatus)
         Assert.False(File.Exists(cab))
         Assert.False(Directory.Exists(Path.Combine(Environment.GetEnvironmentVariable("TEMP"), "HPWarrantyChecker")))
     End Sub
