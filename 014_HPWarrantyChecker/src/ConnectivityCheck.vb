@@ -106,9 +106,12 @@ Public Class ConnectivityCheck
                                 End If
                             End If
                         End If
+                        InternetCloseHandle(hRequest)
                     End If
+                    InternetCloseHandle(hConnect)
                 End If
             Next
+            InternetCloseHandle(hInternet)
         End If
         checkCompleted = True
     End Sub
