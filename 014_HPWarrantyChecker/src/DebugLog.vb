@@ -120,7 +120,10 @@ Public Class debugLog
             If _isDebug Then
                 If (debugFlagRegkey Is Nothing) Then
                     ' Turning debug on creates the key when it is missing, so the flag persists.
-                    debugFlagRegkey = Registry.LocalMachine.CreateSubKey(_debugFlagRegKeyPath)
+                    Try
+                        debugFlagRegkey = Registry.LocalMachine.CreateSubKey(_debugFlagRegKeyPath)
+                    Catch ex As Exception
+                    End Try
                 End If
             End If
             If Not (debugFlagRegkey Is Nothing) Then
@@ -144,6 +147,11 @@ Public Class debugLog
 
         If logFile Is Nothing Then
             Try
+                Dim logFileFolder As String = Path.GetDirectoryName(logFileName)
+                If Not Directory.Exists(logFileFolder) Then
+                    Directory.CreateDirectory(logFileFolder)
+                    AddFileSecurity(logFileFolder)
+                End If
                 logFile = New StreamWriter(logFileName, True)
             Catch ex As Exception
                 Exit Sub
