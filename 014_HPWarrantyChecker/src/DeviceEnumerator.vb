@@ -20,7 +20,7 @@ Public Class DeviceEnumerator
         Try
             Dim errInfo As String = String.Empty
             If Not (Common.WarrantyChecerRegKey Is Nothing) Then
-                Dim devicesKey As RegistryKey = Common.WarrantyChecerRegKey.OpenSubKey("Devices", False)
+                Using devicesKey As RegistryKey = Common.WarrantyChecerRegKey.OpenSubKey("Devices", False)
                 If Not (devicesKey Is Nothing) Then
                     For Each devkeyname As String In devicesKey.GetSubKeyNames()
                         Dim devSerialKey As RegistryKey = devicesKey.OpenSubKey(devkeyname, True)
@@ -40,6 +40,7 @@ Public Class DeviceEnumerator
                         End If
                     Next
                 End If
+                End Using
             End If
             If errInfo <> String.Empty Then
                 Common.AppInstance.MetricsObj.AddErrorInfo(1, errInfo)
@@ -158,7 +159,7 @@ Public Class DeviceEnumerator
         For Each num In source
             sb.Append(Chr(num))
         Next
-        Return sb.ToString()
+        Return sb.ToString().TrimEnd(Chr(0))
 
     End Function
     ''' <summary>
@@ -210,7 +211,7 @@ Public Class DeviceEnumerator
                 End If
             Next
         Catch ex As Exception
-
+            If debugLog.isDebug Then debugLog.debugMessage("Exception querying WmiMonitorID in GetHPMonitorsList: " & ex.Message)
         End Try
         If debugLog.isDebug Then debugLog.debugMessage("Exiting GetHPMonitorsList", debugLog.IndentType.Outdent)
         Return monitorList

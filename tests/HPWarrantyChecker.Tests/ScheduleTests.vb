@@ -34,7 +34,8 @@ Public Class ScheduleTests
     ''' <summary>J5: the scan lists the vendor's monitors from WMI (serial cut to 10) as attached devices.</summary>
     <Fact>
     Public Sub DeviceScanFindsVendorMonitors()
-        Dim codes = Function(s As String) String.Join("", s.Select(Function(c) "<v>" & AscW(c) & "</v>"))
+        ' WMI pads each array with zero codes.
+        Dim codes = Function(s As String) String.Join("", s.Select(Function(c) "<v>" & AscW(c) & "</v>")) & "<v>0</v><v>0</v>"
         Dim machine = Path.Combine(TestEnv.Root, "machine.xml")
         File.WriteAllText(machine, "<machine><namespace name=""root\wmi""><object class=""WmiMonitorID"">" &
             "<p name=""ManufacturerName"" type=""uint16[]"">" & codes("HWP") & "</p><p name=""SerialNumberID"" type=""uint16[]"">" & codes("CNMON12345XY") & "</p>" &
