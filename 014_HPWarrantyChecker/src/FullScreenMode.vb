@@ -117,7 +117,12 @@ Class FullScreenMode
                     ' Reset before enumerating, or a visible app from an earlier check would still
                     ' count.
                     isMetroAppVisible = False
-                    EnumDisplayMonitors(IntPtr.Zero, IntPtr.Zero, callBack, Marshal.GetComInterfaceForObject(appVisibility, GetType(IAppVisibility)))
+                    Dim pAppVisibility As IntPtr = Marshal.GetComInterfaceForObject(appVisibility, GetType(IAppVisibility))
+                    Try
+                        EnumDisplayMonitors(IntPtr.Zero, IntPtr.Zero, callBack, pAppVisibility)
+                    Finally
+                        Marshal.Release(pAppVisibility)
+                    End Try
                 Catch ex As Exception
                     ' If the visibility service fails, the flag stays False and the check goes on
                     ' as if no Store app were visible.
