@@ -36,13 +36,9 @@ Namespace HPUnzip
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            ' CInt would overflow above Int32.MaxValue, so all larger sizes share one clamped
-            ' hash.
-            If Size <= Int32.MaxValue Then
-                Return CInt(Size)
-            Else
-                Return Int32.MaxValue
-            End If
+            ' Built from Path and Name, ignoring case, to agree with Equals.
+            Dim comparer As StringComparer = StringComparer.CurrentCultureIgnoreCase
+            Return comparer.GetHashCode(If(Path, "")) Xor comparer.GetHashCode(If(Name, ""))
         End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
