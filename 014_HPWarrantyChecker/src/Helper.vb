@@ -23,7 +23,7 @@ Public Class RegistryUtilities
 
   Private Shared Sub RecurseCopyKey(ByVal sourceKey As RegistryKey, ByVal destinationKey As RegistryKey)
     For Each valueName As String In sourceKey.GetValueNames()
-      Dim objValue As Object = sourceKey.GetValue(valueName)
+      Dim objValue As Object = sourceKey.GetValue(valueName, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
       ' Passing the original kind keeps the value's registry type instead of letting SetValue
       ' infer one.
       Dim valKind As Microsoft.Win32.RegistryValueKind = sourceKey.GetValueKind(valueName)
@@ -223,10 +223,10 @@ Public Class TaskCreator
           ' The delay passed is Nothing, a zero TimeSpan. If the old task has no next run (year
           ' 1), the new start boundary is the current time. isWeekly is not passed, so the new
           ' task gets a one-time trigger with 15-minute repetition.
-          RegisterTask(Common.WarrantyTaskName(product), existingTask.Definition.RegistrationInfo.Description, Common.WarrantyTaskSwitch(product), Nothing, existingTask.NextRunTime)
+          If Not RegisterTask(Common.WarrantyTaskName(product), existingTask.Definition.RegistrationInfo.Description, Common.WarrantyTaskSwitch(product), Nothing, existingTask.NextRunTime) Then Return False
           existingTask = Nothing
           dordalioFolder = Nothing
-          RemoveTask(oldTaskName)
+          Return RemoveTask(oldTaskName)
         End If
       End If
     Catch ex As Exception
