@@ -65,8 +65,11 @@ Public Class LangCountry
     Public Shared Function GetRegion(Optional ByVal countryCode As String = "") As String
         ' In Visual Basic, Nothing compares equal to String.Empty, so passing Nothing also
         ' triggers detection. The detected tag is assumed to be in the form "ll-cc", e.g. "en-us"
-        ' gives "US". Substring(3) needs at least three characters.
-        If countryCode = String.Empty Then countryCode = GetLangCountryCode.Substring(3).ToUpper
+        ' gives "US". A shorter tag leaves the code empty, which gives "WW".
+        If countryCode = String.Empty Then
+            Dim langCountry As String = GetLangCountryCode()
+            If langCountry.Length >= 3 Then countryCode = langCountry.Substring(3).ToUpper
+        End If
         Select Case countryCode
             Case "US", "CA"
                 Return "NA"
@@ -283,7 +286,10 @@ Public Class LangCountry
     Public Shared Function GetOOBECountryCode() As String
 
         ' A missing Nation value becomes "" and falls through to "WW".
-        Dim keyVal As String = Microsoft.Win32.Registry.Users.OpenSubKey("S-1-5-18\Control Panel\International\Geo").GetValue("Nation", "").ToString
+        Dim keyVal As String
+        Using geoKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.Users.OpenSubKey("S-1-5-18\Control Panel\International\Geo")
+            keyVal = geoKey.GetValue("Nation", "").ToString
+        End Using
 
         ' Nation holds a numeric geo ID as decimal text. Each known ID maps to a two-letter
         ' country code, and any other value gives "WW".
