@@ -43,11 +43,11 @@ Public Class Localization
             LocXMLDataProvider.IsAsynchronous = False
             LocXMLDataProvider.Source = locXMLUri
         End If
-        If LocXMLDataProvider IsNot Nothing Then
+        If LocXMLDataProvider IsNot Nothing AndAlso LocXMLDataProvider.Document IsNot Nothing Then
             LocalizationXmlDoc = LocXMLDataProvider.Document
         End If
 
-        If LocalizationXmlDoc Is Nothing Then
+        If LocalizationXmlDoc.DocumentElement Is Nothing Then
             If LocXMLDataProvider.Error IsNot Nothing Then
                 If isDebug Then debugLog.debugMessage("Error in translation xml: " & LocXMLDataProvider.Error.Message, IndentType.None)
             End If
@@ -149,10 +149,10 @@ Public Class Localization
                             Dim index As Integer = xNodeString.InnerText.IndexOf(dordalio)
 
                             ' Only the first occurrence is turned into a link. If the phrase
-                            ' is missing or starts the text, the plain Text set above stays.
+                            ' is missing, the plain Text set above stays.
                             ' For example, with index 5 the inlines are the first 5
                             ' characters, the link run, and the rest.
-                            If index > 0 Then
+                            If index >= 0 Then
 
                                 Dim myText As TextBlock = CType(uiItem, TextBlock)
                                 myText.Inlines.Clear()
