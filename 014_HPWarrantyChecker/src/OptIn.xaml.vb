@@ -122,6 +122,7 @@ Partial Public Class Optin
             ' The flag lasts 500 ms, so a later real click on the checkbox is not reverted if no
             ' toggle followed the image click.
             isAlwaysUseImageClick = True
+            If resetFlagTimer IsNot Nothing Then resetFlagTimer.Stop()
             resetFlagTimer = New DispatcherTimer()
             resetFlagTimer.Interval = New TimeSpan(0, 0, 0, 0, 500)
             AddHandler resetFlagTimer.Tick, AddressOf OnTimerTick
@@ -148,7 +149,7 @@ Partial Public Class Optin
             WarrantyWindowInstance.OverlayVisibility = Windows.Visibility.Visible
 
             e.Handled = True
-            isDontSendImageClick = True
+            isDontSendImageClick = Not optDontSendData.IsChecked.GetValueOrDefault()
         End If
     End Sub
 
