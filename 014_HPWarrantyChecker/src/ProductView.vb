@@ -764,6 +764,7 @@ Public Class ProductView
 
                 ' Remove the event handler for this delegate
                 RemoveHandler .schedulerPopup.txtOK.Click, OKButtonAddress
+                RemoveHandler .schedulerPopup.btnExit.MouseLeftButtonUp, AddressOf SchedulerPopupExit_MouseLeftButtonUp
 
                 ' Get the corresponding user reminder option
                 Dim userReminderResponse As UserOptions
