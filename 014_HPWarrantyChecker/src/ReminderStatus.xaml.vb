@@ -65,8 +65,8 @@ Partial Public Class ReminderStatus
             ' Anchors the window to the bottom-right of the working area. TransformFromDevice.M11
             ' converts device pixels to WPF units, so at 150% scaling M11 ≈ 0.667 and a 1920 px
             ' width becomes 1280. The height uses the same horizontal factor.
-            Me.Left = screen.Bounds.X + screen.WorkingArea.Width * source.CompositionTarget.TransformFromDevice.M11 - Me.ActualWidth
-            Me.Top = screen.Bounds.Y + screen.WorkingArea.Height * source.CompositionTarget.TransformFromDevice.M11 - Me.ActualHeight
+            Me.Left = (screen.Bounds.X + screen.WorkingArea.Width) * source.CompositionTarget.TransformFromDevice.M11 - Me.ActualWidth
+            Me.Top = (screen.Bounds.Y + screen.WorkingArea.Height) * source.CompositionTarget.TransformFromDevice.M11 - Me.ActualHeight
         End If
 
     End Sub
