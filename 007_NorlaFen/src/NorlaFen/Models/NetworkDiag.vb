@@ -553,9 +553,9 @@ Class NetworkDiag
                         Dim extendedNic As New ExtendedNetworkInterface(adapter, nicIsWireless)
                         
                         Try
-                            Dim temp As System.Net.NetworkInformation.GatewayIPAddressInformationCollection = adapter.GetIPProperties.GatewayAddresses
-                            If temp.Count > 0 Then
-                                extendedNic.gatewayIP = temp(0).Address.ToString
+                            Dim gatewayAddresses As System.Net.NetworkInformation.GatewayIPAddressInformationCollection = adapter.GetIPProperties.GatewayAddresses
+                            If gatewayAddresses.Count > 0 Then
+                                extendedNic.gatewayIP = gatewayAddresses(0).Address.ToString
                             End If
                         Catch ex2 As Exception
                             'ignore
