@@ -170,20 +170,18 @@ Public Class DeviceEnumerator
         If debugLog.isDebug Then debugLog.debugMessage("Entered GetHPMonitorsList", debugLog.IndentType.Indent)
         Dim monitorList As New Microsoft.VisualBasic.Collection
         Try
-            Dim pClassName As String
-            pClassName = "Select * from WmiMonitorID"
             If debugLog.isDebug Then debugLog.debugMessage("GetHPMonitorsList: Running wmi query for WmiMonitorID")
-            Dim RetrieveSysFamily As New ManagementObjectSearcher("root\wmi", pClassName)
-            For Each mgtInstance As ManagementObject In RetrieveSysFamily.Get
+            Dim monitorSearcher As New ManagementObjectSearcher("root\wmi", "Select * from WmiMonitorID")
+            For Each mgtInstance As ManagementObject In monitorSearcher.Get
                 If ConvertArrayToString(mgtInstance("ManufacturerName")) = "HWP" Then
-                    Dim i As Integer
-                    Dim wk As Integer
+                    Dim mfgYear As Integer
+                    Dim mfgWeek As Integer
                     Try
-                        i = CType(mgtInstance("YearOfManufacture"), Integer)
-                        wk = CType(mgtInstance("WeekOfManufacture"), Integer)
+                        mfgYear = CType(mgtInstance("YearOfManufacture"), Integer)
+                        mfgWeek = CType(mgtInstance("WeekOfManufacture"), Integer)
                         ' 2009 week 36 is excluded, week 37 is included, and every week of 2010
                         ' onward is included.
-                        If i >= 2010 Or (i = 2009 And wk >= 37) Then
+                        If mfgYear >= 2010 Or (mfgYear = 2009 And mfgWeek >= 37) Then
                             Dim serialNo As String = ConvertArrayToString(mgtInstance("SerialNumberID"))
                             If serialNo.Length >= 10 Then
                                 Dim productName As String = ConvertArrayToString(mgtInstance("UserFriendlyName"))
@@ -195,10 +193,10 @@ Public Class DeviceEnumerator
                                 If mon.IsEligbleForOffers Then
                                     If debugLog.isDebug Then debugLog.debugMessage("Adding following eligible monitor to the list: " & mon.ToString)
                                     monitorList.Add(mon, mon.SerialNumber, Nothing, Nothing)
-                                    ' The first of January plus wk weeks, so week 10 gives 70 days
+                                    ' The first of January plus that many weeks, so week 10 gives 70 days
                                     ' later. It is set after Add on the same object, so the listed
                                     ' entry receives it.
-                                    mon.MFGDate = DateAdd(DateInterval.WeekOfYear, wk, New Date(i, 1, 1))
+                                    mon.MFGDate = DateAdd(DateInterval.WeekOfYear, mfgWeek, New Date(mfgYear, 1, 1))
                                 Else
                                     If debugLog.isDebug Then debugLog.debugMessage("The monitor " & productName & "(" & serialNo & ") is not eligible since: " & mon.IneligibilityReason)
                                     mon = Nothing
