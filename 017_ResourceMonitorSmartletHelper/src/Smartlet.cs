@@ -275,10 +275,10 @@ namespace ResourceMonitorSmartletHelper
             try
             {
                 // retrieving "xmlData" comes from the <Data ... id="xmlData"> entry of the resources
-                XamlElement elementId = _resEntries["xmlData"];
-                if (elementId != null)
+                XamlElement xmlDataElement = _resEntries["xmlData"];
+                if (xmlDataElement != null)
                 {
-                    string dataFile = (elementId.Value as Uri).OriginalString;
+                    string dataFile = (xmlDataElement.Value as Uri).OriginalString;
                     // convert it to full path
                     dataFile = TsUtility.ConvertToFullPath(TsUtility.SmarletPath(), dataFile, ReturnType.AbsolutePath);
                     // When the converted path is empty or does not exist, a relative path is
@@ -294,10 +294,10 @@ namespace ResourceMonitorSmartletHelper
                     }
                     // The resource value is rewritten only when the resolved path differs,
                     // ignoring case, from the original text.
-                    if (string.Compare(dataFile, (elementId.Value as Uri).OriginalString, true) != 0)
+                    if (string.Compare(dataFile, (xmlDataElement.Value as Uri).OriginalString, true) != 0)
                     {
                         // update file name;
-                        elementId.Value = new Uri(dataFile);
+                        xmlDataElement.Value = new Uri(dataFile);
                     }
 
                     return dataFile;
