@@ -338,8 +338,7 @@ namespace ResourceMonitorSmartletHelper
                 // logging failed so don't let it crash the app
                 return;
             }
-            DateTime now = System.DateTime.Now;
-            logFile.WriteLine(now.ToString() + ": " + msg);
+            logFile.WriteLine(System.DateTime.Now.ToString() + ": " + msg);
             logFile.Close();
             logFile = null;
         }
