@@ -51,7 +51,7 @@ Public Class DocProcessor
     'generic function to be used for any doc or docType node
     Public Sub New(ByRef docNode As XmlNode, Optional ByRef docTypeProcessorExt As DocProcessor = Nothing)
         Dim specXPathPrefix As String = ""
-        Dim isDocParent As Boolean = False
+        Dim isDocument As Boolean = False
 
         ' A docType node sets a spec as present when any child document carries it, through the
         ' "document/" prefix. A document node checks only its own children.
@@ -73,7 +73,7 @@ Public Class DocProcessor
             docTypeCode = docNode.ParentNode.Attributes.GetNamedItem("Code").Value
             ' Each document needs a fileName element and a parent with a Code attribute.
             documentFile = docNode.SelectSingleNode("fileName").InnerText
-            isDocParent = True
+            isDocument = True
         End If
 
         skuSpecPresent = (docNode.SelectNodes(specXPathPrefix + "skus/sku/detection/name").Count > 0)
@@ -81,7 +81,7 @@ Public Class DocProcessor
         countrySpecPresent = (docNode.SelectNodes(specXPathPrefix + "countries/country/countryOptionCode").Count > 0)
         localeSpecPresent = (docNode.SelectNodes(specXPathPrefix + "locales/locale/localeId").Count > 0)
 
-        If isDocParent Then
+        If isDocument Then
             debugLog.debugMessage("----" + documentFile + ": " + "countrySpecPresentForThisDoc=" + countrySpecPresent.ToString + " localeSpecPresentForThisDoc=" + localeSpecPresent.ToString + " skuSpecPresentForThisDoc=" + skuSpecPresent.ToString + " warrantySpecPresentForThisDoc=" + warrantySpecPresent.ToString, {})
 
             ' A document is tested against a spec only when its docType has that spec on at least
