@@ -712,11 +712,11 @@ namespace RenlaTra
                 // the built-in redirector address. This means an override is only honoured when
                 // the key exists.
                 Microsoft.Win32.RegistryKey myKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport\GARRIRATest");
-                object o1 = myKey.GetValue("RedirectServer");
-                if (o1 == null)
+                object redirectServer = myKey.GetValue("RedirectServer");
+                if (redirectServer == null)
                     return "http://redirector.example/helpandsupport/npc/npcRedirectorPage.asp";
                 else
-                    return (string)o1;
+                    return (string)redirectServer;
             }
             catch
             {
