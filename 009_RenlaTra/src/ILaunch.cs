@@ -804,8 +804,8 @@ namespace RenlaTra
             try
             {
                 Microsoft.Win32.RegistryKey myKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(@"Software\" + set64BitPath() + @"MellaDor\HPActiveSupport");
-                object o1 = myKey.GetValue("Version", "0.0.0.0");
-                return new Version((string)o1);
+                object installedVersion = myKey.GetValue("Version", "0.0.0.0");
+                return new Version((string)installedVersion);
             }
             catch
             {
