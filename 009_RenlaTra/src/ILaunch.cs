@@ -672,19 +672,19 @@ namespace RenlaTra
         /// <returns>A string containing the default browser</returns>
         public string GetDefaultBrowser()
         {
-            string kPath = string.Empty;
+            string browserPath = string.Empty;
             Microsoft.Win32.RegistryKey httpKey = null;
             try
             {
                 // Reads the default verb command for the HTTP class. Quotes are stripped and the
                 // text is lower-cased before the path is trimmed.
                 httpKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(@"HTTP\shell\open\command", false);
-                kPath = httpKey.GetValue(null).ToString().ToLower().Replace("\"", "");
+                browserPath = httpKey.GetValue(null).ToString().ToLower().Replace("\"", "");
                 // Commands usually carry arguments after the executable, so everything after the
                 // last ".exe" is cut. For example, "c:\b\app.exe -- %1" becomes "c:\b\app.exe".
-                if (!kPath.EndsWith("exe"))
+                if (!browserPath.EndsWith("exe"))
                 {
-                    kPath = kPath.Substring(0, kPath.LastIndexOf(".exe") + 4);
+                    browserPath = browserPath.Substring(0, browserPath.LastIndexOf(".exe") + 4);
                 }
             }
             catch
@@ -697,7 +697,7 @@ namespace RenlaTra
                 // found nothing.
                 httpKey?.Close();
             }
-            return kPath;
+            return browserPath;
         }
 
         /// <summary>
