@@ -192,9 +192,6 @@ namespace FenraNix
                         if (DebugLog.isDebug)
                             DebugLog.debugMessage("downloadResources: " + name + " need to be downloaded");
 
-                        localResource = localXmlDoc.ImportNode(serverResource, true);
-                        localXmlDoc.DocumentElement.AppendChild(localResource);
-
                         // download cab file
                         String downloadedFilename = HelperMethods.MainAppPath + "Resources\\" + name + ".cab";
                         if (HelperMethods.DownloadFileFromServer(HelperMethods.ServerLocation + "/" + name + ".cab", downloadedFilename))
@@ -223,6 +220,8 @@ namespace FenraNix
                                     if (DebugLog.isDebug)
                                         DebugLog.debugMessage("downloadResources: saving local xml file");
 
+                                    localResource = localXmlDoc.ImportNode(serverResource, true);
+                                    localXmlDoc.DocumentElement.AppendChild(localResource);
                                     localXmlDoc.Save(localXmlFile);
                                     resourcesDownloadedNumber++;
                                 }

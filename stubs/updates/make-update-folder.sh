@@ -2,8 +2,8 @@
 # Stand-in for the update server's content (008_FenraNix's {server}): writes an update folder, usable as the folder
 # form of DORDALIOTest\FenraNix "ServerLocation" (or served by stubs/WebServer), and the installed side it updates.
 # Usage: make-update-folder.sh SERVER_DIR INSTALL_DIR [FENRANIX_BUILD_DIR]
-#  SERVER_DIR: GARRIRA_Resources.xml (ResourceVersion 2.0.0.0; ToolA 2.0 newer, ToolB 1.0 as installed, ToolC 2.0
-#    whose cab was altered after signing), the resource cabs, Translations/de-DE and en-US, GARRIRA_Config.cab,
+#  SERVER_DIR: GARRIRA_Resources.xml (ResourceVersion 2.0.0.0; ToolC 2.0 whose cab was altered after signing, ToolA
+#    2.0 newer, ToolB 1.0 as installed), the resource cabs, Translations/de-DE and en-US, GARRIRA_Config.cab,
 #    GARRIRA_Warranty.xml + HPWSD.cab, Disc/GARRIRA_Disc.xml + Disc/Privacy.cab; with FENRANIX_BUILD_DIR also a
 #    FenraNix.cab (self-update) holding FenraNix/FenraNix.exe of that build (the framework assemblies it uses are
 #    shared: the GAC on Windows, MONO_PATH=FENRANIX_BUILD_DIR here).
@@ -25,9 +25,9 @@ mkdir -p "$server/Translations/de-DE" "$server/Translations/en-US" "$server/Disc
 cat > "$server/GARRIRA_Resources.xml" <<XML
 <GARRIRA_Resources><ResourceVersion>2.0.0.0</ResourceVersion>
   $([ -n "$build" ] && echo '<Resource><Name>FenraNix</Name><Version>7.3.0.0</Version></Resource>')
+  <Resource DepKill="ToolC.exe"><Name>ToolC</Name><Version>2.0.0.0</Version></Resource>
   <Resource><Name>ToolA</Name><Version>2.0.0.0</Version></Resource>
   <Resource><Name>ToolB</Name><Version>1.0.0.0</Version></Resource>
-  <Resource DepKill="ToolC.exe"><Name>ToolC</Name><Version>2.0.0.0</Version></Resource>
 </GARRIRA_Resources>
 XML
 for t in ToolA ToolB ToolC; do content "$t/$t.txt" "$t 2.0"; cab "$server/$t.cab" "$work/c"; done

@@ -51,6 +51,20 @@ public class UpdateTests
     }
 
     [Fact]
+    public void FailedResourceIsNotRecordedAsInstalled()
+    {
+        File.WriteAllText(Res + "GARRIRA_Resources.xml", "<GARRIRA_Resources><ResourceVersion>1.0.0.0</ResourceVersion>" +
+            "<Resource><Name>ToolA</Name><Version>1.0.0.0</Version></Resource><Resource><Name>ToolB</Name><Version>1.0.0.0</Version></Resource></GARRIRA_Resources>");
+        var downloader = new ResourceDownloader();
+        downloader.isResourceUpdateNeeded();
+        Assert.False(downloader.downloadResources());   // ToolC fails, then ToolA succeeds and saves the list
+        var local = new XmlDocument();
+        local.Load(Res + "GARRIRA_Resources.xml");
+        Assert.Equal("2.0.0.0", local.SelectSingleNode("//Resource[Name='ToolA']/Version").InnerText);
+        Assert.Null(local.SelectSingleNode("//Resource[Name='ToolC']"));
+    }
+
+    [Fact]
     public void WarrantyToolIsUpdated()
     {
         Assert.True(File.Exists(Dir + "/HPAS/Warranty/HPWSD.exe"));
