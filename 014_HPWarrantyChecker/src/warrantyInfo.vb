@@ -738,11 +738,12 @@ RunHPWSD:
         '2005-09-30 00:00:0
         Dim d As Date
         Try
-            ' The year is read from characters 0-3, the month from 5-6 and the day from 8 to the
-            ' end. Any failure returns the default Date, year 1, which callers treat as missing.
+            ' The year is read from characters 0-3, the month from 5-6 and the day from 8-9; a time
+            ' after the date is ignored. Any failure returns the default Date, year 1, which callers
+            ' treat as missing.
             Dim y As Integer = CInt(dateStr.Substring(0, 4))
             Dim m As Integer = CInt(dateStr.Substring(5, 2))
-            Dim day As Integer = CInt(dateStr.Substring(8))
+            Dim day As Integer = CInt(dateStr.Substring(8, 2))
             d = New Date(y, m, day)
 
         Catch ex As Exception
