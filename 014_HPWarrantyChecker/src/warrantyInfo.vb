@@ -599,13 +599,13 @@ RunHPWSD:
                             If Not overallWarrantyEndDateNode Is Nothing Then
                                 WarrantyEndDate = Me.GetDateFromESString(overallWarrantyEndDateNode.InnerText)
                                 ' latestDate takes the warranty end here. The contract end below
-                                ' replaces it whenever that node exists, even when it is earlier.
+                                ' replaces it only when it is later.
                                 latestDate = WarrantyEndDate
                             End If
                             Dim contractEndDateNode As XmlNode = offerEntitlementStream.DocumentElement.SelectSingleNode("CombinedUnitEntitlement/OverallContractEndDate")
                             If Not contractEndDateNode Is Nothing Then
                                 ContractEndDate = GetDateFromESString(contractEndDateNode.InnerText)
-                                latestDate = ContractEndDate
+                                If ContractEndDate > latestDate Then latestDate = ContractEndDate
                             End If
 
                             If debugLog.isDebug Then debugLog.debugMessage("Calculating base warranty", debugLog.IndentType.None)

@@ -14,7 +14,7 @@ Public Class WarrantyTests
         Dim tool = Path.Combine(Common.DORDALIOPath, "Warranty")
         Directory.CreateDirectory(tool)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "HPWSD.exe"), Path.Combine(tool, "HPWSD.exe"), True)
-        File.WriteAllText(Path.Combine(tool, "HPWSD.xml"), "<Entitlements><Product serial=""CNQUERY001"" start=""2025-03-01 00:00:00"" end=""2026-03-01 00:00:00"" carePack=""true""/></Entitlements>")
+        File.WriteAllText(Path.Combine(tool, "HPWSD.xml"), "<Entitlements><Product serial=""CNQUERY001"" start=""2025-03-01 00:00:00"" end=""2026-03-01 00:00:00"" contractEnd=""2025-09-01 00:00:00"" carePack=""true""/></Entitlements>")
         Dim dev As New AttachedDevice("PRN", "CZ123A", "CNQUERY001", "Test Printer")
         Assert.False(dev.IsEntitlementAvailable)
         ' As a /fordevice run takes it from the cache (Mono's registry gives the serial in lower case).
