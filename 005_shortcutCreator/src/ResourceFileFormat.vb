@@ -137,21 +137,25 @@ Public Class ResourceFileFormat
         End Try
         If myXMLloaded Then
             Dim myDocument As XmlNode = myDoc.DocumentElement
-            ' This branch is outside the Try, so a non-comment child without an x:Key attribute
-            ' throws out of the constructor.
+            ' A non-comment child without an x:Key attribute marks the file Invalid, and resources
+            ' added before it stay in the list.
             If fileExt = "xaml" Then
                 type = fileFormatType.LocaleXAML
                 'Format for 2-letter locale XAML files
-                For Each resElement As XmlNode In myDocument.ChildNodes
-                    If resElement.Name = "#comment" Then
-                        'Skip comments
-                    Else
-                        resources.Add(New locResource( _
-                            resElement.Attributes("x:Key").Value, _
-                            resElement.InnerText, _
-                            locale2or5Letter))
-                    End If
-                Next
+                Try
+                    For Each resElement As XmlNode In myDocument.ChildNodes
+                        If resElement.Name = "#comment" Then
+                            'Skip comments
+                        Else
+                            resources.Add(New locResource( _
+                                resElement.Attributes("x:Key").Value, _
+                                resElement.InnerText, _
+                                locale2or5Letter))
+                        End If
+                    Next
+                Catch ex As Exception
+                    type = fileFormatType.Invalid
+                End Try
             Else
                 Dim result As Boolean
                 Dim isAllFiveLetterLocales As Boolean

@@ -26,6 +26,9 @@ Public Class ResourceFileFormatTests
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "scInvalid.xml")
         IO.File.WriteAllText(path, "<root><appName><title>x</title></appName></root>")
         Assert.Equal(ResourceFileFormat.fileFormatType.Invalid, New ResourceFileFormat(path).type)
+        path = IO.Path.Combine(IO.Path.GetTempPath(), "scNoKey.xaml")
+        IO.File.WriteAllText(path, "<ResourceDictionary><String>x</String></ResourceDictionary>")
+        Assert.Equal(ResourceFileFormat.fileFormatType.Invalid, New ResourceFileFormat(path).type)
     End Sub
 
     <Fact>
