@@ -122,6 +122,7 @@ Public Class ResourceFileFormat
                 End If
             End If
         End If
+        Dim isPathLocale As Boolean = (locale2or5Letter <> "")
         If locale2or5Letter = "" Then
             locale2or5Letter = "en-us"
         End If
@@ -207,10 +208,10 @@ Public Class ResourceFileFormat
                         If result Then
                             type = fileFormatType.LocaleResXML
                             ' Counts every child node, comments included. With at most one child,
-                            ' the locale from the path is used instead of the element name, so a
+                            ' a locale from the path is used instead of the element name, so a
                             ' lone <de-de> element in a file under a "fr" folder is stored as
-                            ' fr-FR.
-                            isAllFiveLetterLocales = (myDocument.ChildNodes.Count <= 1)
+                            ' fr-FR. Without one in the path, the element name is kept.
+                            isAllFiveLetterLocales = (myDocument.ChildNodes.Count <= 1) AndAlso isPathLocale
                             'Format for file with root node that is a list of loc keys for specific LCIDs
                             For Each locElement As XmlNode In myDocument.ChildNodes
                                 If locElement.Name = "#comment" Then
@@ -268,8 +269,8 @@ Public Class ResourceFileFormat
                                 'Skip comments
                             Else
                                 ' Same rule per element: an element with at most one child takes
-                                ' its locale from the path, not from the child's name.
-                                isAllFiveLetterLocales = (resElement.ChildNodes.Count <= 1)
+                                ' a locale from the path, not from the child's name.
+                                isAllFiveLetterLocales = (resElement.ChildNodes.Count <= 1) AndAlso isPathLocale
                                 For Each locElement As XmlNode In resElement.ChildNodes
                                     If locElement.Name = "#comment" Then
                                         'Skip comments

@@ -31,6 +31,16 @@ Public Class ResourceFileFormatTests
         Assert.Equal(ResourceFileFormat.fileFormatType.Invalid, New ResourceFileFormat(path).type)
     End Sub
 
+    ''' <summary>With no locale in the path, a lone locale element keeps its own locale in both layouts.</summary>
+    <Theory>
+    <InlineData("<root><appName><de-de>Hilfe</de-de></appName></root>")>
+    <InlineData("<root><de-de><appName>Hilfe</appName></de-de></root>")>
+    Public Sub LoneLocaleElementKeepsItsLocale(xml As String)
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "scLone.xml")
+        IO.File.WriteAllText(path, xml)
+        Assert.Equal("de-DE", New ResourceFileFormat(path).resources.Single().resLocale)
+    End Sub
+
     <Fact>
     Public Sub HelpSectionOfLayout()
         Assert.StartsWith("TSRegXML:", ResourceFileFormat.FileFormatHelp(6))
