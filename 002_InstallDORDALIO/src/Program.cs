@@ -385,11 +385,13 @@ namespace InstallDORDALIO
                         exitCode = 99999;
                     }
 
-                    // This throws if msiinstaller.exe created no log. Control then passes to the
-                    // outer catch, and the code from the package has already been stored.
-                    LogMessage(File.ReadAllText(log));
-                    LogMessage(dashesLine);
-                    File.Delete(log);
+                    // A package that wrote no log leaves nothing to merge.
+                    if (File.Exists(log))
+                    {
+                        LogMessage(File.ReadAllText(log));
+                        LogMessage(dashesLine);
+                        File.Delete(log);
+                    }
                     LogMessage("MSI Return Code: " + exitCode);
 
                     if (exitCode == -3)

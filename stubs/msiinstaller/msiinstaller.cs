@@ -1,5 +1,6 @@
 // Stand-in for msiinstaller.exe, the assistant's main package that InstallDORDALIO.exe (002) starts from its own folder
-// with the msi arguments and /Verbose"<log>". It exits with MSIINSTALLER_EXITCODE (default 0) and writes that log.
+// with the msi arguments and /Verbose"<log>". It exits with MSIINSTALLER_EXITCODE (default 0) and writes that log
+// (none when MSIINSTALLER_NOLOG is set).
 // On 0 or 3010 it installs what the installer builds on: HKLM\Software\[Wow6432Node\]MellaDor\HPActiveSupport
 // (Version = MSIINSTALLER_VERSION or 7.6.0.0, Path, HPTCA = its GARRIRA.exe) with HPHC and GARRIRA(\Tune-up), the
 // programs-list entry "IXVEVO Support Assistant" (found by product code), and the framework folder, into which it copies the Package
@@ -44,7 +45,7 @@ static class MsiInstaller
                 Copy(Path.Combine(here, "Package"), mainApp);
         }
 
-        if (log != null)
+        if (log != null && Environment.GetEnvironmentVariable("MSIINSTALLER_NOLOG") == null)
             File.WriteAllText(log, "=== Verbose logging started: " + DateTime.Now + " ===" + Environment.NewLine
                 + "Command line: " + string.Join(" ", args) + Environment.NewLine
                 + "MSI (s): Product: IXVEVO Support Assistant " + version + " -- Installation "

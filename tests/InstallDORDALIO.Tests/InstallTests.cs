@@ -92,6 +92,16 @@ public class InstallTests : IDisposable
     }
 
     [Fact]
+    public void PackageWithoutVerboseLogIsStillConfigured()
+    {
+        Environment.SetEnvironmentVariable("MSIINSTALLER_NOLOG", "1");
+        try { Start("InstallDORDALIO.exe", "/s"); }
+        finally { Environment.SetEnvironmentVariable("MSIINSTALLER_NOLOG", null); }
+        Assert.Contains("Exit code: 0", Log());
+        Assert.NotNull(Reg(@"ClassesRoot\HPVideoCheck\shell\open\command", ""));
+    }
+
+    [Fact]
     public void PackageFailureEndsBeforeSetupWithItsCode()
     {
         string log = Path.Combine(Run, "install.log");
